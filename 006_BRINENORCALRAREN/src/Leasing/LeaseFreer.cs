@@ -1,0 +1,138 @@
+using System;
+using System.Collections.Generic;
+using System.Collections.ObjectModel;
+
+namespace BRINENOR.CALRAREN.Leasing
+{
+    /// <summary>
+    /// Locks the lease stores of a tenant and all nested tenants, then frees every lease at once;
+    /// any lease whose lessee reports a root makes the whole tenant unfreeable.
+    /// </summary>
+    public sealed class LeaseFreer : IDisposable
+    {
+        private readonly HashSet<LeaseStore> _lockedTenantStores;
+        private readonly List<ILeaseRoot> _unfreeable;
+        private readonly List<LeasedReference> _leasedReferences;
+        private bool _disposed;
+
+        internal LeaseFreer(IReferenceTenant tenant)
+        {
+            _lockedTenantStores = new HashSet<LeaseStore>();
+            _leasedReferences = new List<LeasedReference>();
+            _unfreeable = new List<ILeaseRoot>();
+
+            try
+            {
+                // If any store cannot be entered nothing is collected, so Free then releases no
+                // leases and IsFreeable still reports true.
+                if (LockAll(tenant))
+                {
+                    var store = tenant.LeaseStore;
+
+                    foreach (var lessee in store.GetLessees())
+                    {
+                        if (lessee == null)
+                            continue;
+
+                        var lease = store.GetReference(lessee);
+                        var leaseRoot = lessee.GetLeaseRoot(lease);
+
+                        if (leaseRoot != null)
+                            _unfreeable.Add(leaseRoot);
+                        else
+                            _leasedReferences.Add(lease);
+                    }
+                }
+            }
+            finally
+            {
+                // When some lease is unfreeable the locks are released at once, because Free will
+                // throw and never release them.
+                if (_unfreeable.Count != 0)
+                {
+                    ExitLocks();
+                }
+            }
+        }
+
+        public void Dispose()
+        {
+            if (_disposed)
+                return;
+            _disposed = true;
+
+            ExitLocks();
+
+        }
+
+        /// <summary>
+        /// Releases the locks if the caller forgot Dispose; this runs on the finalizer thread, so
+        /// LeaseStore.Exit must tolerate that.
+        /// </summary>
+        ~LeaseFreer()
+        {
+            ExitLocks();
+        }
+
+        private void ExitLocks()
+        {
+            foreach (var lockedTenantStore in _lockedTenantStores)
+            {
+                lockedTenantStore.Exit();
+            }
+            _lockedTenantStores.Clear();
+        }
+
+        /// <summary>
+        /// Recurses through lessees that are themselves tenants; a store already held is skipped
+        /// for entry, so shared sub-tenants and cycles do not deadlock or loop forever. On failure
+        /// the stores entered so far stay locked until ExitLocks.
+        /// </summary>
+        internal bool LockAll(IReferenceTenant tenant)
+        {
+            var store = tenant.LeaseStore;
+            if (!_lockedTenantStores.Contains(store)
+                && !store.TryEnter())
+                return false;
+            _lockedTenantStores.Add(store);
+
+            foreach (var lessee in store.GetLessees())
+            {
+                var subTenant = lessee as IReferenceTenant;
+                if (subTenant != null
+                    && !LockAll(subTenant))
+                    return false;
+            }
+
+            return true;
+        }
+
+        /// <summary>
+        /// Unfreeable is checked before disposal, so a disposed unfreeable freer throws
+        /// InvalidOperationException, not ObjectDisposedException.
+        /// </summary>
+        public void Free()
+        {
+            if (_unfreeable.Count != 0)
+                throw new InvalidOperationException("Cannot free lease");
+            if (_disposed)
+                throw new ObjectDisposedException(GetType().Name);
+
+            foreach (var reference in _leasedReferences)
+            {
+                var lessee = reference.Lessee;
+                if (lessee != null)
+                    lessee.Free(reference);
+            }
+
+            ExitLocks();
+        }
+
+        public ReadOnlyCollection<ILeaseRoot> Unfreeable
+        {
+            get { return _unfreeable.AsReadOnly(); }
+        }
+
+        public bool IsFreeable { get { return _unfreeable.Count == 0; } }
+    }
+}

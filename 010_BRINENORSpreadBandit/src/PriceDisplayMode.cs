@@ -1,0 +1,14 @@
+using System;
+
+namespace BRINENOR.SpreadBandit
+{
+	/// <summary>
+	/// Selects how a price is rendered: as a decimal, or in fractional form.
+	/// </summary>
+	public enum PriceDisplayMode
+	{
+		Decimal,
+		FractionalNumerator,
+		FractionalFull
+	}
+}

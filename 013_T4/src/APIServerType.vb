@@ -1,0 +1,13 @@
+Imports System.Reflection
+
+''' <summary>
+''' Explicit values fix each member's number, so reordering members keeps them.
+''' </summary>
+<Obfuscation(Feature:="renaming", Exclude:=True)> _
+Public Enum APIServerType
+	Unknown = 0
+	Live = 1
+	Simulator = 2
+	Test = 3
+	Mirror = 4
+End Enum

@@ -1,0 +1,11 @@
+Imports System.Reflection
+
+''' <summary>
+''' Implicit values, 0 to 2 in declaration order; inserting a member renumbers those after it.
+''' </summary>
+<Obfuscation(Feature:="renaming", Exclude:=True)> _
+Public Enum AccountBuffer
+	NoSubscription	'0
+	Buffered		   '1
+	All			   '2
+End Enum

@@ -1,0 +1,16 @@
+''' <summary>
+''' Implicit values 0 to 9 end at All; ExecuteAndQuotePro jumps to 11, so no member has 10.
+''' </summary>
+Public Enum DriverMode
+	QuoteOnly
+	ExecuteOnly			   'same as admin only
+	ExecuteAndQuote		   'BrokerAPI & DealerAPI
+	ChartData
+	Heartbeat
+	TraceUsers
+	WebTrader
+	AdminUsers
+	WebSite
+	All					 'used for NumDriverCalls == -1, all drivers are used
+	[ExecuteAndQuotePro] = 11    'BrokerAPI & DealerAPI with Orders-Only Heartbeats
+End Enum
