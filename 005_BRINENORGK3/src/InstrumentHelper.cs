@@ -16,13 +16,9 @@ namespace BRINENOR.GK3
 
 	using BRINENOR.GK3.Forms;
 
-	using BRINENOR.GK3.Framework;
 
-	using BRINENOR.GK3.LogMessages;
 
-	using BRINENOR.GK3.UI;
 
-	using BRINENOR.CALRAREN.EventInterfaces;
 
 	using BRINENOR.CALRAREN.Leasing;
 

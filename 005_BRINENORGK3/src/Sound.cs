@@ -129,7 +129,7 @@ namespace BRINENOR.GK3
 			QuartzTypeLib.FilgraphManager filMgr;
 			try
 			{
-				filMgr = (QuartzTypeLib.FilgraphManager)Activator.CreateInstance(Marshal.GetTypeFromCLSID(new Guid(0xE436EBB3, 0x524F, 0x11CE, 0x9F, 0x53, 0x00, 0x20, 0xAF, 0x0B, 0xA7, 0x70) /*FilgraphManager*/));
+				filMgr = (QuartzTypeLib.FilgraphManager)Activator.CreateInstance(NativeMethods.GetTypeFromCLSID(new Guid(0xE436EBB3, 0x524F, 0x11CE, 0x9F, 0x53, 0x00, 0x20, 0xAF, 0x0B, 0xA7, 0x70) /*FilgraphManager*/));
 				filMgr.RenderFile(_filePath);
 			}
 			catch (COMException e)

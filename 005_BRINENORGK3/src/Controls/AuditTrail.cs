@@ -344,7 +344,7 @@ namespace BRINENOR.GK3.Controls
             var systemStringFormat = messageObject as SystemStringFormat;
             if (systemStringFormat == null) return Side.Undefined;
 
-            foreach (object arg in systemStringFormat.Arguments) {
+            foreach (object arg in systemStringFormat.Args) {
                 var order = arg as BRINENOR.CALRAREN.Order;
                 if (order != null) return order.Side;
             }

@@ -5,7 +5,6 @@ using System.ComponentModel;
 using System.Drawing;
 using System.Linq;
 using System.Windows.Forms;
-using BRINENOR.Extensions;
 using BRINENOR.GK3.Controls.Filtering;
 using BRINENOR.GK3.Event;
 using BRINENOR.GK3.Forms;

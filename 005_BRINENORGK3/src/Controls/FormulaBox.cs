@@ -6,8 +6,6 @@ using System.Security;
 using System.Windows.Forms;
 using BRINENOR.FormulaMaster;
 using BRINENOR.GK3.Interface;
-using BRINENOR.GK3.Parsers;
-using BRINENOR.GK3.Util;
 using Color = System.Drawing.Color;
 
 namespace BRINENOR.GK3.Controls

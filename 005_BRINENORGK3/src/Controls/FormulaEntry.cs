@@ -8,7 +8,6 @@ using System.Security;
 using System.Text.RegularExpressions;
 using System.Windows.Forms;
 using BRINENOR.GK3.Enumeration;
-using BRINENOR.GK3.Util;
 
 #endregion
 

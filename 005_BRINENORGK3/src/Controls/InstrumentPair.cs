@@ -1,9 +1,7 @@
 using System;
 using System.ComponentModel;
 using System.Security;
-using BRINENOR.GK3.Utility;
 using BRINENOR.CALRAREN;
-using BRINENOR.CALRAREN.Exceptions;
 
 namespace BRINENOR.GK3.Controls
 {

@@ -7,7 +7,6 @@ using System.Linq;
 using System.Security;
 using System.Windows.Forms;
 using BRINENOR.GK3.Enumeration;
-using BRINENOR.GK3.Events;
 using BRINENOR.CALRAREN;
 using BRINENOR.CALRAREN.Enumeration;
 using BRINENOR.GK3.Properties;

@@ -8,10 +8,7 @@ using System.ComponentModel;
 using System.Drawing;
 using System.Data;
 using System.Reflection;
-using FormulaMaster;
 using BRINENOR.CALRAREN;
-using SDLib;
-using BRINENOR.CALRAREN.Exception;
 using BRINENOR.CALRAREN.Enumeration;
 using BRINENOR.GK3.Forms;
 

@@ -4,7 +4,6 @@ using System.ComponentModel;
 using System.Drawing;
 using System.Linq;
 using BRINENOR.GK3.Controls;
-using BRINENOR.GK3.Extensions;
 using BRINENOR.GK3.Strategies;
 using BRINENOR.CALRAREN;
 using BRINENOR.CALRAREN.Enumeration;

@@ -134,7 +134,7 @@ namespace BRINENOR.GK3.Forms {
 		private string _selectedFormulaName;
 
 		private System.Windows.Forms.Label lblMessage;
-		private FormulaBox txtFormulaBox;
+		private BRINENOR.GK3.Controls.FormulaBox txtFormulaBox;
 		private System.Windows.Forms.ComboBox cmbSavedFormulas;
 	}
 }

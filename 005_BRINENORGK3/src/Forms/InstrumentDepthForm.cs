@@ -7,7 +7,6 @@ using System.Threading;
 using System.Windows.Forms;
 using BRINENOR.GK3.Controls;
 using BRINENOR.GK3.Enumeration;
-using BRINENOR.GK3.Layout;
 using BRINENOR.CALRAREN;
 using BRINENOR.CALRAREN.Leasing;
 namespace BRINENOR.GK3.Forms
@@ -684,7 +683,7 @@ namespace BRINENOR.GK3.Forms
 					if (wItem.TextSize.HasValue)
 						marketDepth.TextSize = wItem.TextSize.Value;
 					else if (wItem.LargeText)
-						marketDepth.TextSize = TextSize.Large;
+						marketDepth.TextSize = Enumeration.TextSize.Large;
 					// Menu items are set rather than the control so their CheckedChanged handlers
 					// update the control and the menu stays in step.
 					if (wItem.TopPanelVisible.HasValue)

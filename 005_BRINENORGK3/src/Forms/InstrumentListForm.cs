@@ -4,13 +4,12 @@ using System.ComponentModel;
 using System.Drawing;
 using System.Linq;
 using System.Windows.Forms;
-using BRINENOR.GK3.Collections;
 using BRINENOR.GK3.Controls;
 using BRINENOR.GK3.Controls.Filtering;
 using BRINENOR.GK3.Enumeration;
 using BRINENOR.GK3.Event;
 using BRINENOR.CALRAREN;
-using BRINENOR.CALRAREN.Core;
+using static BRINENOR.CALRAREN.Core;
 using BRINENOR.CALRAREN.Enumeration;
 using BRINENOR.SpreadBandit;
 using BRINENOR.FormulaMaster;
@@ -364,7 +363,7 @@ namespace BRINENOR.GK3.Forms
 			// Any other mode throws.
 			switch (orderEntry1.PriceDisplayMode)
 			{
-				case PriceDisplayMode.Decimal:
+				case Enumeration.PriceDisplayMode.Decimal:
 					askDataGridViewTextBoxColumn.DataPropertyName = "AskDecimal";
 					bidDataGridViewTextBoxColumn.DataPropertyName = "BidDecimal";
 					settleDataGridViewTextBoxColumn.DataPropertyName = "SettleDecimal";
@@ -376,7 +375,7 @@ namespace BRINENOR.GK3.Forms
 					highLimitDataGridViewTextBoxColumn.DataPropertyName = "HighLimitDecimal";
 					lowLimitDataGridViewTextBoxColumn.DataPropertyName = "LowLimitDecimal";
 					break;
-				case PriceDisplayMode.Native:
+				case Enumeration.PriceDisplayMode.Native:
 					askDataGridViewTextBoxColumn.DataPropertyName = "Ask";
 					bidDataGridViewTextBoxColumn.DataPropertyName = "Bid";
 					settleDataGridViewTextBoxColumn.DataPropertyName = "Settle";

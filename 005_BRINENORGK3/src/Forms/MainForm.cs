@@ -16,20 +16,11 @@ using System.Windows.Forms;
 using System.Windows.Forms.DataVisualization.Charting;
 using log4net;
 using BRINENOR.GK3.Properties;
-using BRINENOR.GK3.Services;
 using BRINENOR.CALRAREN;
-using BRINENOR.CALRAREN.Core;
+using static BRINENOR.CALRAREN.Core;
 using BRINENOR.CALRAREN.Enumeration;
-using BRINENOR.CALRAREN.ExternalReference;
-using BRINENOR.CALRAREN.Gateway;
-using BRINENOR.CALRAREN.InstrumentManager;
-using BRINENOR.CALRAREN.SpreadBandit;
-using BRINENOR.CALRAREN.StrategyManager;
-using BRINENOR.CALRAREN.VSpreadStuff;
-using SDLib.Controls;
-using SpreadBandit;
 using Color = System.Drawing.Color;
-using IStrategyForm = BRINENOR.GK3.Formula.IStrategyForm;
+using IStrategyForm = BRINENOR.GK3.Forms.IStrategyForm;
 
 namespace BRINENOR.GK3.Forms
 {

@@ -6,7 +6,6 @@ using System.IO;
 using System.Linq;
 using System.Windows.Forms;
 using Printing.DataGridViewPrint;
-using Printing.DataGridViewPrint.Tools;
 using BRINENOR.GK3.Controls;
 
 namespace BRINENOR.GK3.Forms

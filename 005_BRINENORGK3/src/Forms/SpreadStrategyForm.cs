@@ -6,13 +6,11 @@ using System.Drawing;
 using System.Linq;
 using System.Reflection;
 using System.Windows.Forms;
-using BRINENOR.DesignPatterns;
 using BRINENOR.GK3.Controls;
 using BRINENOR.GK3.Properties;
 using BRINENOR.CALRAREN;
 using BRINENOR.CALRAREN.Leasing;
 using BRINENOR.SpreadBandit;
-using BRINENOR.Util;
 
 namespace BRINENOR.GK3.Forms
 {
@@ -43,8 +41,8 @@ namespace BRINENOR.GK3.Forms
 					Description = "Decimal",
 					Examples = Tuple.Create("4.0375", "0.0375", "0", "-0.0375", "-4.0375")
 				} },
-				{ PriceDisplayMode.FractionalNumeratorOnly, new PriceMode {
-					EnumMember = PriceDisplayMode.FractionalNumeratorOnly,
+				{ PriceDisplayMode.FractionalNumerator, new PriceMode {
+					EnumMember = PriceDisplayMode.FractionalNumerator,
 					Description = "Fractional (Numerator Only)",
 					Examples = Tuple.Create("4 + 3", "0 + 3", "0", "0 - 3", "-4 - 3")
 				} },
@@ -286,7 +284,7 @@ namespace BRINENOR.GK3.Forms
 				return false;
 			}
 			// AddInstrument returns false on a name clash.
-			if (!CalraRenCore.Instruments.AddInstrument(spreadInstrument))
+			if (!Core.InstrumentSet.AddInstrument(spreadInstrument))
 			{
 				spreadInstrument.Dispose();
 				MessageBox.Show(this, "Spread must have a unique name.", "Invalid Input", MessageBoxButtons.OK, MessageBoxIcon.Error);

@@ -7,8 +7,6 @@ using System.Reflection;
 using System.Runtime.Serialization;
 using System.Security;
 using System.Windows.Forms;
-using OptionsMath;
-using OptionsMath.Greeks;
 using BRINENOR.GK3.Controls;
 using BRINENOR.GK3.Enumeration;
 using BRINENOR.GK3.Event;

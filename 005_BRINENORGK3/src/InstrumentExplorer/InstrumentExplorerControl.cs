@@ -5,7 +5,6 @@ using System.Drawing;
 using System.Linq;
 using System.Threading;
 using System.Windows.Forms;
-using BRINENOR.GK3.Utilities;
 using BRINENOR.CALRAREN;
 
 namespace BRINENOR.GK3.InstrumentExplorer
