@@ -76,7 +76,9 @@ namespace BRINENOR
                 var param = Expression.Parameter(targetType);
 
                 var fiVersion = targetType.GetField("version", BindingFlags.NonPublic | BindingFlags.Instance);
-                var fiSI = targetType.GetField("siInfo", BindingFlags.NonPublic | BindingFlags.Instance);
+                // Mono names the field _siInfo.
+                var fiSI = targetType.GetField("siInfo", BindingFlags.NonPublic | BindingFlags.Instance)
+                    ?? targetType.GetField("_siInfo", BindingFlags.NonPublic | BindingFlags.Instance);
 
                 var efVersion = Expression.Field(param, fiVersion);
                 _getVersion = Expression.Lambda<Func<LinkedList<T>, int>>(efVersion, param).Compile();

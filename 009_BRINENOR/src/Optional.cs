@@ -8,6 +8,11 @@ namespace BRINENOR
     /// <summary>
     ///     Denotes "nothing"
     /// </summary>
+    public struct IgnoredS { }
+
+    /// <summary>
+    ///     Denotes "nothing"
+    /// </summary>
     public static class Ignored
     {
         /// <summary>

@@ -3,6 +3,14 @@ using System.Runtime.CompilerServices;
 
 namespace BRINENOR
 {
+    public static class Ref
+    {
+        public static Ref<T> Of<T>(T value) where T : class
+        {
+            return new Ref<T>(value);
+        }
+    }
+
     /// <summary>
     /// Wrapper whose equality and hash code go by reference identity of Value, so two distinct
     /// objects that are equal by value are still different keys.

@@ -26,6 +26,9 @@ public static class ControlUpdateHelper
       {
           BindingFlags bindingFlags = BindingFlags.Instance | BindingFlags.NonPublic;
           MethodInfo method = typeof(Control).GetMethod("BeginUpdateInternal", bindingFlags);
+          // Mono's Control has no BeginUpdateInternal: suspending layout is the nearest it offers.
+          if (method == null)
+              return c => c.SuspendLayout();
           ParameterExpression control = Expression.Parameter(typeof(Control));
           MethodCallExpression body = Expression.Call(control, method);
           return Expression.Lambda<BeginUpdateDelegate>(body, control).Compile();
@@ -39,6 +42,13 @@ public static class ControlUpdateHelper
             // invalidate flag.
             MethodInfo method = typeof(Control).GetMethod("EndUpdateInternal", bindingFlags, 
                 Type.DefaultBinder, new Type[] { typeof(Boolean) }, null);
+            if (method == null)
+                return (c, inv) =>
+                {
+                    c.ResumeLayout(inv);
+                    if (inv) c.Invalidate(true);
+                    return true;
+                };
             ParameterExpression control = Expression.Parameter(typeof(Control));
             ParameterExpression invalidate = Expression.Parameter(typeof(Boolean));
             MethodCallExpression body = Expression.Call(control, method, invalidate);

@@ -55,10 +55,11 @@ namespace BRINENOR.OptionsMath.Black76
     /// <returns>The gamma.</returns>
     public new double Evaluate(double Future, double Strike, double Rate, double Time, double Volatility)
     {
-      // This is exp(-rt)*N(d1) with the cumulative normal. It is multiplied by 1/(F*sqrt(t)*v),
-      // not by the normal density.
-      double delta = base.Evaluate(Future, Strike, Rate, Time, Volatility);
-      return delta * inv_future_sqrtTime_vol(Future, Time, Volatility);
+      // base.Evaluate refreshes the change flags; gamma is exp(-rt)*n(d1)/(F*sqrt(t)*v) with the
+      // normal density n.
+      base.Evaluate(Future, Strike, Rate, Time, Volatility);
+      return exp_negRate_Time(Rate, Time) * Gaussian.Phi(D1(Future, Strike, Time, Volatility)) *
+             inv_future_sqrtTime_vol(Future, Time, Volatility);
     }
 
     #endregion Evaluate

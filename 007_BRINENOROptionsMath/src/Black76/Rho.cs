@@ -52,8 +52,7 @@ namespace BRINENOR.OptionsMath.Black76
     public double Evaluate(double Future, double Strike, double Rate, double Time, double Volatility)
     {
       UpdateChanged(Future, Strike, Rate, Time, Volatility);
-      // Phi is used where Price uses NormalDistribution; its meaning is defined in Gaussian.
-      return Part(Strike, Rate, Time) * Gaussian.Phi(_callPutX * D2(Future, Strike, Time, Volatility));
+      return Part(Strike, Rate, Time) * Gaussian.NormalDistribution(_callPutX * D2(Future, Strike, Time, Volatility));
     }
 
     #endregion Evaluate

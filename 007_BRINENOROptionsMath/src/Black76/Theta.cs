@@ -16,8 +16,7 @@ namespace BRINENOR.OptionsMath.Black76
     /// <param name="isCall">if set to <c>true</c> [is call].</param>
     public Theta(bool isCall)
     {
-      // Kept separately because the first term uses nd1 for a call but Phi(-d1) for a put, not a
-      // simple sign flip.
+      // Kept separately because the rate term uses nd1 for a call but N(-d1) for a put.
       _isCall = isCall;
       _callPutX = isCall ? 1.0 : -1.0;
     }
@@ -38,14 +37,14 @@ namespace BRINENOR.OptionsMath.Black76
       UpdateChanged(Future, Strike, Rate, Time, Volatility);
       double d1 = D1(Future, Strike, Time, Volatility);
       double d2 = D2(Future, Strike, Time, Volatility);
-      // nd1 feeds both the rate term (call case) and the decay term.
+      // N(d1) feeds the rate term in the call case.
       var nd1 = Gaussian.NormalDistribution(d1);
 
-      // The decay term -F*nd1*v/(2*sqrt(t)) has the same sign for calls and puts; only the rate
-      // term carries cp.
+      // The decay term -F*n(d1)*v/(2*sqrt(t)), with the normal density n, has the same sign for
+      // calls and puts; only the rate term carries cp.
       return exp_negRate_Time(Rate, Time) *
-             (_callPutX * Rate * (Future * (_isCall ? nd1 : Gaussian.Phi(-d1)) - Strike * Gaussian.Phi(_callPutX * d2)) -
-              Future * nd1 * Volatility / (2 * Math.Sqrt(Time)));
+             (_callPutX * Rate * (Future * (_isCall ? nd1 : Gaussian.NormalDistribution(-d1)) - Strike * Gaussian.NormalDistribution(_callPutX * d2)) -
+              Future * Gaussian.Phi(d1) * Volatility / (2 * Math.Sqrt(Time)));
     }
 
     #endregion Evaluate

@@ -216,8 +216,8 @@ namespace BRINENOR.OptionsMath.BlackScholes
     /// <returns>The value of D1.</returns>
     protected double D1(double price, double strike, double rate, double time, double volatility, double @yield)
     {
-      // d1 = (ln S - DPart)/(v*sqrt t) = (ln(S/K) + (r-y+v²/2)t)/(v√t). Only ln S is uncached.
-      return (Math.Log(price) - DPart(strike, rate, time, volatility, @yield)) * inv_Vol_sqrt_Time(time, volatility);
+      // d1 = (ln S + DPart)/(v*sqrt t) = (ln(S/K) + (r-y+v²/2)t)/(v√t). Only ln S is uncached.
+      return (Math.Log(price) + DPart(strike, rate, time, volatility, @yield)) * inv_Vol_sqrt_Time(time, volatility);
     }
 
     /// <summary>

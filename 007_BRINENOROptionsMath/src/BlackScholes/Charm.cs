@@ -18,7 +18,7 @@ namespace BRINENOR.OptionsMath.BlackScholes
     /// <param name="isCall">if set to <c>true</c> [is call].</param>
     public Charm(bool isCall)
     {
-      // +1 for a call and -1 for a put. It sets the outer sign and the N() argument, while the
+      // +1 for a call and -1 for a put. It signs the yield term and its N() argument, while the
       // Phi(d1) term keeps d1 unsigned.
       _callPutX = isCall ? 1.0 : -1.0;
     }
@@ -72,9 +72,9 @@ namespace BRINENOR.OptionsMath.BlackScholes
       UpdateChanged(Price, Strike, Rate, Time, Volatility, Yield);
       var d1 = D1(Price, Strike, Rate, Time, Volatility, Yield);
       var d2 = D2(Price, Strike, Rate, Time, Volatility, Yield);
-      // The yield term uses N(cp*d1); the second term uses Phi(d1) times ((r-y)/(v√T) - d2/(2T)).
-      return _callPutX * exp_negYield_Time(Time, Yield) *
-             (-Yield * Gaussian.NormalDistribution(_callPutX * d1) + Gaussian.Phi(d1) * (Part1(Rate, Time, Volatility, Yield) - d2 * Part2(Time)));
+      // The yield term uses cp*N(cp*d1); the second term uses Phi(d1) times ((r-y)/(v√T) - d2/(2T)).
+      return exp_negYield_Time(Time, Yield) *
+             (_callPutX * Yield * Gaussian.NormalDistribution(_callPutX * d1) - Gaussian.Phi(d1) * (Part1(Rate, Time, Volatility, Yield) - d2 * Part2(Time)));
     }
 
     #endregion Evaluate

@@ -6,22 +6,15 @@ namespace BRINENOR.OptionsMath.BlackScholes
   public class Color : BlackScholesBase
   {
     private double _value_Part;
-    private double _value_inv_Time;
 
     #region Value Holder
 
     private double Part(double rate, double time, double volatility, double @yield)
     {
-      // (r-y)*v*sqrt(t), with the same flags as Vol_sqrt_Time plus rate and yield.
+      // 2*(r-y)*t/(v*sqrt(t)), with the same flags as inv_Vol_sqrt_Time plus rate and yield.
       if ((VariablesChanged & (VariablesChanged.Rate | VariablesChanged.Time | VariablesChanged.Volatility | VariablesChanged.Yield)) != 0)
-        _value_Part = (rate - @yield) * Vol_sqrt_Time(time, volatility);
+        _value_Part = 2 * (rate - @yield) * time * inv_Vol_sqrt_Time(time, volatility);
       return _value_Part;
-    }
-    private double inv_Time(double time)
-    {
-      if ((VariablesChanged & (VariablesChanged.Time)) != 0)
-        _value_inv_Time = 1 / time;
-      return _value_inv_Time;
     }
 
     #endregion
@@ -42,8 +35,8 @@ namespace BRINENOR.OptionsMath.BlackScholes
       UpdateChanged(Price, Strike, Rate, Time, Volatility, Yield);
       var d1 = D1(Price, Strike, Rate, Time, Volatility, Yield);
       var d2 = D2(Price, Strike, Rate, Time, Volatility, Yield);
-      // e = y*T + 0.5 + 0.5*((r-y)v√T - 0.5*d2/T)*d1, as written here.
-      var e = Yield * Time + 0.5 + 0.5 * (Part(Rate, Time, Volatility, Yield) - 0.5 * d2 * inv_Time(Time)) * d1;
+      // e = y*T + 0.5 + 0.5*(2(r-y)T/(v√T) - d2)*d1.
+      var e = Yield * Time + 0.5 + 0.5 * (Part(Rate, Time, Volatility, Yield) - d2) * d1;
       // Divisor S*T*v*sqrt(T); zero price, time or vol makes it zero.
       var f = Price * Time * Vol_sqrt_Time(Time, Volatility);
       var nd1 = Gaussian.Phi(d1);

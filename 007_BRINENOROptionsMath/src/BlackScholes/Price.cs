@@ -32,7 +32,7 @@ namespace BRINENOR.OptionsMath.BlackScholes
             double d2 = D2(Price, Strike, Rate, Time, Volatility, Yield);
             // Multiplying by _callPutX switches between the call formula and the put formula,
             // N(-d) for puts, with one expression.
-            return _callPutX * (Price * Gaussian.NormalDistribution(_callPutX * d1) - Part(Strike, Rate, Time) * Gaussian.NormalDistribution(_callPutX * d2));
+            return _callPutX * (Price * exp_negYield_Time(Time, Yield) * Gaussian.NormalDistribution(_callPutX * d1) - Part(Strike, Rate, Time) * Gaussian.NormalDistribution(_callPutX * d2));
         }
 
     }

@@ -36,8 +36,8 @@ namespace BRINENOR.OptionsMath.BlackScholes
             double d2 = D2(Price, Strike, Rate, Time, Volatility, Yield);
  
             // The first term is the decay from the density and the yield; the last term adds the
-            // rate part, signed for call or put.
-            return -exp_negYield_Time(Time, Yield) * (Price * (Gaussian.Phi(d1) * Part(Time, Volatility) - Yield * Gaussian.NormalDistribution(_callPutX * d1))) + _callPutX * Rate * Strike * Gaussian.NormalDistribution(_callPutX * d2);
+            // discounted rate part; both are signed for call or put.
+            return -exp_negYield_Time(Time, Yield) * (Price * (Gaussian.Phi(d1) * Part(Time, Volatility) - _callPutX * Yield * Gaussian.NormalDistribution(_callPutX * d1))) - _callPutX * Rate * Strike * exp_negRate_Time(Rate, Time) * Gaussian.NormalDistribution(_callPutX * d2);
             
         }
     }

@@ -7,12 +7,12 @@ namespace BRINENOR.OptionsMath.BlackScholes
     {
         public new double Evaluate(double Price, double Strike, double Rate, double Time, double Volatility, double Yield)
         {
-            UpdateChanged(Price, Strike, Rate, Time, Volatility, Yield);
+            // base.Evaluate refreshes the change flags and Vega's cached Part before d1 and d2
+            // read the caches.
+            double vega = base.Evaluate(Price, Strike, Rate, Time, Volatility, Yield);
             double d1 = D1(Price, Strike, Rate, Time, Volatility, Yield);
             double d2 = D2(Price, Strike, Rate, Time, Volatility, Yield);
-            // base.Evaluate calls UpdateChanged again with the same inputs before Vega's cached
-            // Part is read.
-            return base.Evaluate(Price, Strike, Rate, Time, Volatility, Yield) * d1 * d2/Volatility;
+            return vega * d1 * d2/Volatility;
         }
     }
 }

@@ -1,0 +1,128 @@
+using System;
+using System.Collections.Generic;
+using System.Collections.Specialized;
+using System.Linq;
+using System.Threading;
+using System.Windows.Forms;
+using BRINENOR;
+using BRINENOR.GK3;
+using Xunit;
+
+namespace GK3.Tests
+{
+    public class UtilityTests
+    {
+        [Fact]
+        public void ObservableCollectionHandsAddsAndRemovesToItsConsumer()
+        {
+            var collection = new ThreadSafeObservableCollection<string> { "a" };
+            var seen = new List<string>();
+            var events = new List<NotifyCollectionChangedAction>();
+            IDisposable subscription = collection.ConsumerManager.SubscribeWith(
+                items => seen.AddRange(items),
+                (sender, e) =>
+                {
+                    events.Add(e.Action);
+                    seen.Clear();
+                    seen.AddRange(e.View.Cast<string>());
+                });
+
+            Assert.Equal(new[] { "a" }, seen);
+            collection.Add("b");
+            Assert.Equal(new[] { "a", "b" }, seen);
+            collection.Remove("a");
+            Assert.Equal(new[] { "b" }, seen);
+            Assert.Equal(new[] { NotifyCollectionChangedAction.Add, NotifyCollectionChangedAction.Remove }, events.ToArray());
+
+            subscription.Dispose();
+            collection.Add("c");
+            Assert.Equal(2, events.Count);
+            Assert.Equal(new[] { "b", "c" }, collection.ConsumerManager.GetSnapshot());
+        }
+
+        [Fact]
+        public void CoalescerCombinesActionsPerItemAndPipesThemOn()
+        {
+            using (var coalescer = new SetActionCoalescer<int>(TimeSpan.FromMilliseconds(20)))
+            {
+                var target = new RecordingActions();
+                coalescer.PipeTo(target);
+                coalescer.AddItem(1);
+                coalescer.RemoveItem(1);                       // add then remove cancels out
+                coalescer.RemoveItem(2);
+                coalescer.AddItem(2);                          // remove then add is a change
+                coalescer.AddItem(3);
+                coalescer.ChangeItem(4, new HashSet<string> { "Bid" });
+                coalescer.ChangeItem(4, new HashSet<string> { "Ask" });
+                Assert.True(SpinWait.SpinUntil(() => target.Log.Count >= 3, 2000));
+                Thread.Sleep(100);
+                Assert.Equal(new[] { "change 2 *", "change 4 Ask,Bid", "add 3" }, target.Log);
+
+                coalescer.RemoveAllItems();
+                Assert.True(SpinWait.SpinUntil(() => target.Log.Count == 4, 2000));
+                Assert.Equal("remove all", target.Log[3]);
+            }
+        }
+
+        private class RecordingActions : ISetActions<int>
+        {
+            public readonly List<string> Log = new List<string>();
+
+            public void AddItem(int item) { Log.Add("add " + item); }
+
+            public void ChangeItem(int item, ISet<string> changedProperties = null)
+            {
+                Log.Add("change " + item + " " + (changedProperties == null ? "*" : string.Join(",", changedProperties.OrderBy(p => p))));
+            }
+
+            public void RemoveItem(int item) { Log.Add("remove " + item); }
+
+            public void RemoveAllItems() { Log.Add("remove all"); }
+
+            public void ResetItems() { Log.Add("reset"); }
+        }
+
+        [Fact]
+        public void LinkedListEnumeratesInReverseAndNoticesChanges()
+        {
+            var list = new LinkedList<int>(new[] { 1, 2, 3 });
+            Assert.Equal(new[] { 3, 2, 1 }, list.Reverse());
+            IEnumerator<int> enumerator = list.Reverse().GetEnumerator();
+            enumerator.MoveNext();
+            list.AddLast(4);
+            Assert.Throws<InvalidOperationException>(() => enumerator.MoveNext());
+        }
+
+        [Fact]
+        public void ControlUpdatePausesAndResumesLayout()
+        {
+            using (var panel = new Panel())
+            {
+                var child = new Button { Dock = DockStyle.Fill };
+                panel.Controls.Add(child);
+                panel.BeginUpdate();
+                panel.Size = new System.Drawing.Size(200, 100);
+                panel.EndUpdate();
+                Assert.Equal(panel.ClientSize, child.Size);
+            }
+        }
+
+        [Fact]
+        public void HelpersCompareAndHashByValue()
+        {
+            Assert.True(EquatableHelper.AreEqual("x", (object)"x"));
+            Assert.False(EquatableHelper.AreEqual("x", (object)1));
+            Assert.True(EquatableHelper.AreEqual<string>(null, null));
+            Assert.Equal(HashCodeHelper.GetHashCodeShallow("a", 1), HashCodeHelper.GetHashCodeShallowMany(new object[] { "a", 1 }));
+            Assert.NotEqual(HashCodeHelper.CombineHashCodes(1, 2), HashCodeHelper.CombineHashCodes(2, 1));
+
+            var dictionary = new Dictionary<string, int>();
+            Assert.Equal(1, dictionary.GetOrAdd("k", _ => 1));
+            Assert.Equal(1, dictionary.GetOrAdd("k", 2));
+            Assert.Equal(5, dictionary.AddOrUpdate("k", _ => 0, (_, old) => old + 4));
+            ReadOnlyDictionary<string, int> view = dictionary.AsReadOnly();
+            dictionary["j"] = 3;
+            Assert.Equal(2, view.Count);
+        }
+    }
+}
