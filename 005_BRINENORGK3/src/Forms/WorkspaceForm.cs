@@ -10,6 +10,10 @@ namespace BRINENOR.GK3.Forms
     {
         public WorkspaceForm()
         {
+            if (Program.WindowManager != null)
+            {
+                Program.WindowManager.Add(this);
+            }
         }
 
         public virtual WItem ToWorkspace()
