@@ -103,6 +103,11 @@ namespace BRINENOR.CALRAREN
             get { return _isActive; }
         }
 
+        public static bool IsClosed
+        {
+            get { return !_isActive; }
+        }
+
         public static UserSession UserSession
         {
             get { return _userSession; }
@@ -120,6 +125,11 @@ namespace BRINENOR.CALRAREN
         }
 
         public static InstrumentSet InstrumentSet
+        {
+            get { return _instrumentSet; }
+        }
+
+        public static InstrumentSet Instruments
         {
             get { return _instrumentSet; }
         }

@@ -3,7 +3,7 @@ using System.ComponentModel;
 using System.Collections.Generic;
 using System.Windows.Threading;
 using BRINENOR.CALRAREN.Enumeration;
-using JALVANEX.UserSession;
+using static JALVANEX.UserSession;
 using BRINENOR.CALRAREN.Leasing;
 
 namespace BRINENOR.CALRAREN

@@ -1,6 +1,6 @@
 using System;
 using BRINENOR.CALRAREN.Enumeration;
-using JALVANEX.UserSession;
+using static JALVANEX.UserSession;
 using BRINENOR.CALRAREN.Event;
 
 namespace BRINENOR.CALRAREN
@@ -82,7 +82,7 @@ namespace BRINENOR.CALRAREN
 		/// </summary>
 		/// <param name="greekModel">Model type to use, null to guess</param>
 		/// <param name="timeUntilStale">Maximum age of the greeks</param>
-		void UpdateGreeks(GreekModel? greekModel, TimeSpan timeUntilStale = default(TimeSpan));
+		void UpdateGreeks(GreekModel? greekModel = null, TimeSpan timeUntilStale = default(TimeSpan));
 
 		/// <summary>
 		/// Overrides the ask and bid prices

@@ -2,6 +2,7 @@ namespace BRINENOR.CALRAREN
 {
   using System;
   using System.Reactive.Linq;
+  using BRINENOR.CALRAREN.Enumeration;
 
   public static class InstrumentHelper
   {
@@ -59,6 +60,19 @@ namespace BRINENOR.CALRAREN
       // change in between is missed.
       onNext(target, @this);
       return subscription;
+    }
+
+    /// <summary>
+    /// Rounds for the given side: a buy down and a sell up (RoundingOption.Buy and Sell).
+    /// </summary>
+    public static Price GetPrice(this IInstrument @this, PriceDecimal price, Side side)
+    {
+      return @this.GetPrice(price, (RoundingOption)side);
+    }
+
+    public static Price GetPrice(this IInstrument @this, PriceDecimal price)
+    {
+      return @this.GetPrice(price, RoundingOption.Nearest);
     }
   }
 }

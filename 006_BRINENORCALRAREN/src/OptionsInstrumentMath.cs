@@ -108,7 +108,7 @@ namespace BRINENOR.CALRAREN
                 /// Every enum value, None included, gets a slot; None still fails later in
                 /// GetDecimalPrice.
                 /// </summary>
-                private static readonly PriceType[] s_priceTypes = (PriceType[])Enum.GetValues(typeof(PriceType));
+                private static readonly PriceType[] s_priceTypes = ((PriceType[])Enum.GetValues(typeof(PriceType))).Distinct().ToArray();
 
                 public CachedEvaluator(BaseMath root, Fn evaluateFunc)
                 {
@@ -345,6 +345,7 @@ namespace BRINENOR.CALRAREN
                 Settle,
                 Ask,
                 Bid,
+                Mid = Midpoint,
             }
 
             #region Methods:

@@ -16,6 +16,11 @@ namespace BRINENOR.CALRAREN {
 		/// <summary>
 		/// Indicates the instrument available to CALRAREN is using a custom price presentation convention.
 		/// </summary>
-		Custom = 2
+		Custom = 2,
+
+		/// <summary>
+		/// Another name for None.
+		/// </summary>
+		Empty = None
 	}
 }

@@ -1105,7 +1105,8 @@ namespace JALVANEX
             GW = 8,
             P = 9,
             SS = 10,
-            OC = 11
+            OC = 11,
+            Unknown = None
         }
     }
 }

@@ -18,6 +18,11 @@ namespace BRINENOR.CALRAREN.Enumeration
         /// <summary>
         /// The adapter was disconnected unexpectedly and the API will not attempt to automatically reconnect.
         /// </summary>
-        UnexpectedNoRetry = 3
+        UnexpectedNoRetry = 3,
+
+        /// <summary>
+        /// Not disconnected.
+        /// </summary>
+        Normal = 0
     }
 }

@@ -19,5 +19,8 @@ namespace BRINENOR.CALRAREN.Enumeration
         /// Put option {'P'}.
         /// </summary>
         Put = 80,
+
+        Unknown = None,
+        Undefined = None
     }
 }

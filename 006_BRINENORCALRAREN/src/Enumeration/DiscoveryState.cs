@@ -18,6 +18,12 @@ namespace BRINENOR.CALRAREN.Enumeration
         /// <summary>
         /// An instrument is available when its adapter can retrieve prices for it.
         /// </summary>
-        Available = 2
+        Available = 2,
+
+        // Names that callers use for the states above.
+        Discovered = Available,
+        Finished = Available,
+        Subscribed = Available,
+        NotFound = Unavailable
     }
 }

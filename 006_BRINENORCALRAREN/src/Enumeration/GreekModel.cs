@@ -13,6 +13,8 @@ namespace BRINENOR.CALRAREN.Enumeration
         /// <summary>
         /// Black-Scholes model.
         /// </summary>
-        BlackScholes = 1
+        BlackScholes = 1,
+
+        American = BlackScholes
     }
 }

@@ -16,6 +16,11 @@ namespace BRINENOR.CALRAREN.Enumeration
         /// <summary>
         /// Can hold.
         /// </summary>
-        CanHold = 1
+        CanHold = 1,
+
+        /// <summary>
+        /// The attributes are known.
+        /// </summary>
+        InstrAttrAvailable = 2
     }
 }

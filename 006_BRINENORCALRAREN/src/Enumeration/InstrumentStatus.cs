@@ -62,6 +62,19 @@ namespace BRINENOR.CALRAREN.Enumeration
 		/// <summary>
 		/// You do not have permission to the instrument {'n'}.
 		/// </summary>
-		NoPermission = 10
+		NoPermission = 10,
+
+		// Names that callers use for the statuses above.
+		Start = Open,
+		End = Closed,
+		Gray = PreOpen,
+		Offline = Unavailable,
+		Halt = Failed,
+		Ineligible = NoPermission,
+		Restricted = RestrictedOpen,
+		Limits = RestrictedOpen,
+		Block = RestrictedOpen,
+		TradeAtClose = PreClosed,
+		Undefined = Unknown
 	}
 }

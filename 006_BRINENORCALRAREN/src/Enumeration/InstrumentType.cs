@@ -33,6 +33,19 @@ namespace BRINENOR.CALRAREN.Enumeration
 		/// <summary>
 		/// The instrument is a GK spread {Enum ID: 'g'}.
 		/// </summary>
-		GKSpread = 5
+		GKSpread = 5,
+
+		/// <summary>
+		/// Strip of options.
+		/// </summary>
+		OptionStrip = 6,
+
+		/// <summary>
+		/// Index.
+		/// </summary>
+		Index = 7,
+
+		FSpread = Spread,
+		Undefined = Unknown
 	}
 }

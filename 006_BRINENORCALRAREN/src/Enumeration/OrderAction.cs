@@ -48,6 +48,14 @@ namespace BRINENOR.CALRAREN.Enumeration
         /// <summary>
         /// Cancel all {'a'}.
         /// </summary>
-        CancelAll
+        CancelAll,
+
+        // Names that callers use for the actions above.
+        Submission = Submit,
+        Deletion = Delete,
+        Cancel = Delete,
+        Update = Change,
+        NewOrReplace = Replace,
+        Undefined = Unknown
     }
 }

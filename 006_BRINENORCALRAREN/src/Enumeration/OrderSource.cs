@@ -38,6 +38,18 @@ namespace BRINENOR.CALRAREN.Enumeration
 		/// <summary>
 		/// The order was modified by the order manager to ensure it can rest as a single order.
 		/// </summary>
-		Spreader = 6
+		Spreader = 6,
+
+        /// <summary>
+        /// Transaction order.
+        /// </summary>
+        Transaction = 7,
+
+        // Names that callers use for the sources above.
+        Api = External,
+        ExternalSource = External,
+        Gatekeeper = Formula,
+        Strategy = BookStacker,
+        Unknown = Other
 	}
 }

@@ -53,6 +53,45 @@ namespace BRINENOR.CALRAREN.Enumeration
         /// <summary>
         /// Order is in an unknown state.
         /// </summary>
-        Unknown = 256
+        Unknown = 256,
+
+        // Names that callers use for the statuses above.
+        Acknowledged = Working,
+        PendingAcknowledgement = Pending,
+        PendingSubmission = Pending,
+        Suspended = Hold,
+        PartialFilled = Partial,
+        Complete = Filled,
+
+        /// <summary>
+        /// Order was cancelled on request; it keeps the Deleted flag.
+        /// </summary>
+        Cancelled = Deleted | 512,
+        Canceled = Cancelled,
+
+        /// <summary>
+        /// Order was changed and keeps working.
+        /// </summary>
+        Replaced = Working | 1024,
+
+        /// <summary>
+        /// A cancel request was refused; the order keeps working.
+        /// </summary>
+        CancelReject = Working | 4096,
+
+        /// <summary>
+        /// A change request was refused; the order keeps working.
+        /// </summary>
+        ReplaceReject = Working | 8192,
+
+        /// <summary>
+        /// One part of a combined order was filled.
+        /// </summary>
+        IndividualFill = Filled | 16384,
+
+        /// <summary>
+        /// One part of a combined order was cancelled.
+        /// </summary>
+        IndividualCancel = Deleted | 32768
     }
 }

@@ -43,6 +43,23 @@ namespace BRINENOR.CALRAREN.Enumeration
         /// <summary>
         /// Manual order fill {'f'}.
         /// </summary>
-        ManualFill
+        ManualFill,
+
+        /// <summary>
+        /// No order type; every real type is ordered above it.
+        /// </summary>
+        None = 0,
+
+        /// <summary>
+        /// Spread order.
+        /// </summary>
+        Spread = 6,
+
+        /// <summary>
+        /// Limit order with a stop trigger.
+        /// </summary>
+        StopOrBetter = 7,
+
+        Undefined = Unknown
     }
 }

@@ -29,5 +29,23 @@ namespace BRINENOR.CALRAREN.Enumeration
         /// To nearest price.
         /// </summary>
         Nearest = int.MaxValue,
+
+        /// <summary>
+        /// The price must fall on an increment; it is not rounded.
+        /// </summary>
+        Exact = 0,
+
+        /// <summary>
+        /// No rounding option given.
+        /// </summary>
+        Undefined = int.MinValue,
+
+        // Names that callers use for the options above.
+        RoundUp = Up,
+        RoundDown = Down,
+        RoundToNearest = Nearest,
+        ToNearest = Nearest,
+        Closest = Nearest,
+        Default = Nearest
     }
 }

@@ -23,6 +23,15 @@ namespace BRINENOR.CALRAREN.Enumeration
         /// Sell side.
         /// </summary>
         [EnumMember]
-        Sell = -1
+        Sell = -1,
+
+        // Names that callers use for the sides above; no side also stands for both sides.
+        None = _,
+        Both = _,
+        Blank = _,
+        Undefined = _,
+        Unknown = _,
+        Bid = Buy,
+        Offer = Sell
     }
 }

@@ -33,6 +33,20 @@ namespace BRINENOR.CALRAREN.Enumeration
         /// <summary>
         /// Order status unknown.
         /// </summary>
-        Unknown
+        Unknown,
+
+        // Names that callers use for the statuses above. CancelPending and every status after it
+        // count as done.
+        New = None,
+        Opening = None,
+        Active = Working,
+        Open = Working,
+        WorkingOrCancelled = Working,
+        Filled = Finished,
+        Cancelled = Finished,
+        Closing = Finished,
+        CancelPending = Finished,
+        Suspended = Held,
+        Undefined = Unknown
     }
 }

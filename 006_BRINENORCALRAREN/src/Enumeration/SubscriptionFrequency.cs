@@ -31,6 +31,11 @@ namespace BRINENOR.CALRAREN.Enumeration
         /// <summary>
         /// Highest frequency.
         /// </summary>
-        Highest = 5
+        Highest = 5,
+
+        /// <summary>
+        /// No data wanted.
+        /// </summary>
+        Inactive = 0
     }
 }

@@ -23,6 +23,18 @@ namespace BRINENOR.CALRAREN.Enumeration
         /// <summary>
         /// Good until canceled {'c'}
         /// </summary>
-        GTC = 2
+        GTC = 2,
+
+        /// <summary>
+        /// Good for the trading day.
+        /// </summary>
+        Day = 3,
+
+        // Names that callers use for the values above.
+        GoodTillCancel = GTC,
+        GoodTillCanceled = GTC,
+        Gtc = GTC,
+        GoodTillDate = GTD,
+        Undefined = Unknown
     }
 }
