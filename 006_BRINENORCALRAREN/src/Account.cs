@@ -69,11 +69,11 @@ namespace BRINENOR.CALRAREN {
 		}
 
 		public override int GetHashCode() {
-			return _data.GetHashCodeShallow();
+			return HashCodeHelper.GetHashCodeShallow(_data);
 		}
 
 		public override bool Equals(object obj) {
-			return this.AreEqual(obj);
+			return EquatableHelper.AreEqual(this, obj);
 		}
 
 		/// <summary>
