@@ -105,7 +105,7 @@ namespace BRINENOR.CALRAREN
         /// <summary>
         /// Works out the implied volatility from the option's mid price, then the greeks at that
         /// volatility. Values younger than timeUntilStale are reused. Without a model, Black76 is
-        /// used; an instrument without a strike gets NaN.
+        /// used.
         /// </summary>
         public void UpdateGreeks(GreekModel? greekModel = null, TimeSpan timeUntilStale = default(TimeSpan))
         {
@@ -171,20 +171,17 @@ namespace BRINENOR.CALRAREN
             SetValue(ref _bid, Price.Create(this, bid.ToString(CultureInfo.InvariantCulture), bid), InstrumentProperties.DirectBid, InstrumentProperties.MergedBid);
         }
 
+        /// <summary>
+        /// False, with the greeks made NaN, for an instrument without an underlying or a strike.
+        /// </summary>
         private bool TryGetMath(GreekModel? greekModel, out OptionsInstrumentMath.BaseMath math)
         {
-            try
-            {
+            math = null;
+            if (_underlying != null && _strike.HasValue)
                 math = Math[greekModel ?? GreekModel.Black76];
-                return true;
-            }
-            catch (InvalidOperationException)
-            {
-                // no strike
-                math = null;
+            if (math == null)
                 InvalidateGreeks();
-                return false;
-            }
+            return math != null;
         }
 
         public event EventHandler UnderlyingNotFound;
