@@ -6,7 +6,7 @@ namespace BRINENOR.GK3.Forms
 
 
 
-	using JALVANEX.UserSession;
+	using static JALVANEX.UserSession;
 
 
 

@@ -4,7 +4,7 @@ using System.ComponentModel;
 using System.Drawing;
 using System.Linq;
 using System.Windows.Forms;
-using JALVANEX.UserSession;
+using static JALVANEX.UserSession;
 
 namespace BRINENOR.GK3.Forms
 {
