@@ -192,7 +192,7 @@ namespace BRINENOR.CALRAREN
                     // Set only by the factory, so a duplicate identifier returns false and the new
                     // adapter is not leased.
                     wasAdded = true;
-                    return instrumentAdapter.LeaseStore.Add<IInstrumentAdapter> (this);
+                    return instrumentAdapter.LeaseStore.Add (this);
                 });
             };
 
@@ -291,7 +291,7 @@ namespace BRINENOR.CALRAREN
                     if (runtime != null)
                         runtime.Adapter.BeginOpenInstrument (instrument);
 
-                    return instrument.LeaseStore.Add<IInstrumentAdapter> (this);
+                    return instrument.LeaseStore.Add (this);
                 });
                 return instrumentRef.Reference;
             };
@@ -318,7 +318,7 @@ namespace BRINENOR.CALRAREN
                 var instrument = new Instrument (identifier1);
                 // The adapter instrument is attached before the entry is leased and published.
                 instrument.AdapterInstrument = addInstrumentFunc.Invoke (instrument);
-                return instrument.LeaseStore.Add<IInstrumentAdapter> (this);
+                return instrument.LeaseStore.Add (this);
             }, (identifier1, instrumentRef1) =>
             {
                 updateInstrumentFunc.Invoke (instrumentRef1.Reference);

@@ -33,6 +33,14 @@ namespace BRINENOR.CALRAREN.Leasing
             _leasedReference = leasedReference;
         }
 
+        /// <summary>
+        /// Lets the lease that LeaseStore.Add hands out be kept as a typed lease.
+        /// </summary>
+        public static implicit operator LeasedReference<T>(LeasedReference leasedReference)
+        {
+            return leasedReference == null ? null : new LeasedReference<T>(leasedReference);
+        }
+
         void IDisposable.Dispose()
         {
             Free();
