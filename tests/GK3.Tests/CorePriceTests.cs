@@ -1,7 +1,9 @@
 using System;
 using System.Collections.Generic;
 using System.Globalization;
+using System.IO;
 using System.Linq;
+using System.Runtime.Serialization;
 using BRINENOR.CALRAREN;
 using BRINENOR.CALRAREN.Enumeration;
 using Xunit;
@@ -78,6 +80,27 @@ namespace GK3.Tests
                 Assert.Equal(7u, instrument.ImpliedBidQuantity);
                 instrument.DepthUpdated -= handler;
                 Assert.False(adapterInstrument.DepthEnabled);
+            }
+        }
+
+        [Fact]
+        public void InstrumentSavedInAWorkspaceComesBackWithItsPriceModelAndTakesQuotes()
+        {
+            using (var adapter = new CoreTestAdapter())
+            {
+                var instrument = adapter.Open("RTY", 0.1);
+                instrument.PriceModel = ExponentPriceModel.For(1);
+                var serializer = new DataContractSerializer(typeof(IInstrument[]), new[] { typeof(Instrument), typeof(ExponentPriceModel) }, int.MaxValue, false, true, null);
+                var stream = new MemoryStream();
+                serializer.WriteObject(stream, new IInstrument[] { instrument });
+                stream.Position = 0;
+                var loaded = (Instrument)((IInstrument[])serializer.ReadObject(stream))[0];
+
+                Assert.Equal(instrument.Identifier, loaded.Identifier);
+                var adapterInstrument = new CoreTestAdapter.TestInstrument(adapter, loaded);
+                adapterInstrument.Writer.PriceIncrement = 0.1;
+                adapterInstrument.Quote(2000, 2000.1);
+                Assert.Equal(20001, (double)loaded.MergedAsk.Custom);
             }
         }
 
