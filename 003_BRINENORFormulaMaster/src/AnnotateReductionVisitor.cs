@@ -242,6 +242,7 @@ namespace BRINENOR.FormulaMaster
 			// "a", "b", "c" } in source order.
 			var symbolNames = ProcessQualifiedIdentifier((Reduction)((Token)r[0]).Data);
 			var resolved = _owner.ResolveSymbol(symbolNames);
+			function = resolved == null ? null : resolved.Value as IFunction;
 
 			// Determine the token type of the resolved symbol
 			var resolvedTokenType = resolved == null ? TokenType.Unknown : 
@@ -305,8 +306,6 @@ namespace BRINENOR.FormulaMaster
 			// * Determine whether the resolved symbol is a function
 
 			var parameters = new ParameterInfo[] { };
-			// function is never assigned after its null initialisation, so this branch runs every
-			// time and the else branch below is not reached.
 			if (function == null)
 			{
 				// Make all arguments marked as containing unknown identifiers

@@ -6,8 +6,9 @@ using System.Linq;
 namespace BRINENOR.FormulaMaster
 {
     /// <summary>
-    /// Either a leaf holding one Value or a branch holding child Nodes, never both. Enumerating it
-    /// flattens the whole tree in child order.
+    /// Either a leaf holding one Value or a branch holding child Nodes; a leaf's Nodes hold only what
+    /// is put before its Value, such as the comma ahead of an argument. Enumerating it flattens the
+    /// whole tree in child order.
     /// </summary>
     public class AnnotationNode : IEnumerable<Annotation>
     {
@@ -18,6 +19,12 @@ namespace BRINENOR.FormulaMaster
         {
             if (value == null) throw new ArgumentNullException("value");
             this.Value = value;
+            this.Nodes = new List<AnnotationNode>();
+        }
+
+        public static implicit operator AnnotationNode(Annotation value)
+        {
+            return new AnnotationNode(value);
         }
 
         /// <summary>
@@ -32,10 +39,10 @@ namespace BRINENOR.FormulaMaster
 
         public IEnumerator<Annotation> GetEnumerator()
         {
-            // A leaf yields its single annotation. A branch recurses lazily and skips null
-            // children, so callers can pass optional nodes as null.
+            // A leaf yields the nodes put before it, then its single annotation. A branch recurses
+            // lazily and skips null children, so callers can pass optional nodes as null.
             if (this.Value != null) {
-                return Enumerable.Repeat(this.Value, 1).GetEnumerator()
+                return this.Nodes.SelectMany(x => x).Concat(Enumerable.Repeat(this.Value, 1)).GetEnumerator()
                     ;
             }
             else

@@ -26,6 +26,10 @@ namespace BRINENOR.FormulaMaster
         Namespace = 10,        
         LocalName = 11,
         Semicolon = 12,
+        Function = FunctionName,
+        Variable = VariableName,
+        Argument = ArgumentName,
+        ParameterSeparator = ArgumentColon,
     }
     /// <summary>
     /// Values are symbol table indices of the compiled grammar and must match it exactly;
@@ -36,5 +40,5 @@ namespace BRINENOR.FormulaMaster
     /// Production indices are positions in the grammar's rule table; the visitor switches on them,
     /// so they must stay in step with the embedded grammar.
     /// </summary>
-    enum ProductionIndex: int {Localassignments_Local_Coloneq_Semi = 0, Localassignments = 1, Expression = 2, Conditionalexp_Question_Colon = 3, Conditionalexp = 4, Orexp_Pipe = 5, Orexp = 6, Andexp_Amp = 7, Andexp = 8, Xorexp_Caret = 9, Xorexp = 10, Equalityexp_Eq = 11, Equalityexp_Exclameq = 12, Equalityexp = 13, Compareexp_Lt = 14, Compareexp_Gt = 15, Compareexp_Lteq = 16, Compareexp_Gteq = 17, Compareexp = 18, Addexp_Plus = 19, Addexp_Minus = 20, Addexp = 21, Multexp_Times = 22, Multexp_Div = 23, Multexp_Percent = 24, Multexp = 25, Powexp_Timestimes = 26, Powexp = 27, Unaryexp_Exclam = 28, Unaryexp_Plus = 29, Unaryexp_Minus = 30, Unaryexp = 31, Functionexp_Lparan_Rparan = 32, Functionexp = 33, Primaryexp = 34, Primaryexp_Lparan_Rparan = 35, Primary = 36, Primary2 = 37, Primary_Local = 38, Literal_Posdecliteral = 39, Literal_Posrealliteral = 40, Literal_0 = 41, Argsopt = 42, Argsopt_Comma = 43, Argsopt2 = 44, Posarglistopt = 45, Posarglistopt2 = 46, Posarglist = 47, Posarglist_Comma = 48, Posarg = 49, Namedarglist = 50, Namedarglist_Comma = 51, Namedarg_Identifier_Colon = 52, Qualifiedidentifier_Identifier_Dot = 53, Qualifiedidentifier_Identifier = 54, };
+    enum ProductionIndex: int {Localassignments_Local_Coloneq_Semi = 0, Localassignments = 1, Expression = 2, Conditionalexp_Question_Colon = 3, Conditionalexp = 4, Orexp_Pipe = 5, Orexp = 6, Andexp_Amp = 7, Andexp = 8, Xorexp_Caret = 9, Xorexp = 10, Equalityexp_Eq = 11, Equalityexp_Exclameq = 12, Equalityexp = 13, Compareexp_Lt = 14, Compareexp_Gt = 15, Compareexp_Lteq = 16, Compareexp_Gteq = 17, Compareexp = 18, Addexp_Plus = 19, Addexp_Minus = 20, Addexp = 21, Multexp_Times = 22, Multexp_Div = 23, Multexp_Percent = 24, Multexp = 25, Powexp_Timestimes = 26, Powexp = 27, Unaryexp_Exclam = 28, Unaryexp_Plus = 29, Unaryexp_Minus = 30, Unaryexp = 31, Functionexp_Lparan_Rparan = 32, Functionexp = 33, Primaryexp = 34, Primaryexp_Lparan_Rparan = 35, Primary = 36, Primary2 = 37, Primary_Local = 38, Literal_Posdecliteral = 39, Literal_Posrealliteral = 40, Literal_0 = 41, Argsopt = 42, Argsopt_Comma = 43, Argsopt2 = 44, Posarglistopt = 45, Posarglistopt2 = 46, Posarglist = 47, Posarglist_Comma = 48, Posarg = 49, Namedarglist = 50, Namedarglist_Comma = 51, Namedarg_Identifier_Colon = 52, Qualifiedidentifier_Identifier_Dot = 53, Qualifiedidentifier_Identifier = 54, Qualifiedidentifier_Dot = Qualifiedidentifier_Identifier_Dot, };
 }

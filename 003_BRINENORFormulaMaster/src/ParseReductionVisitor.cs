@@ -162,7 +162,7 @@ namespace BRINENOR.FormulaMaster
                     // Logical not treats NaN as false, matching IsTrue: !NaN gives 1.0, !5 gives
                     // 0.0.
                     Func<double,double> mi = x => (x == 0.0) || double.IsNaN(x) ? 1.0 : 0.0;
-                    return Expression.Call(mi.Method, arg);
+                    return Expression.Invoke(Expression.Constant(mi), arg);
                 case ProductionIndex.Unaryexp_Minus:
                     return Expression.Negate(arg);
                 case ProductionIndex.Unaryexp_Plus:

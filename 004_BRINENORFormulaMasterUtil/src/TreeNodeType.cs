@@ -7,6 +7,10 @@ namespace BRINENOR.FormulaMasterUtil
         /// </summary>
         Namespace = 1,
         Function,
-        Variable
+        Variable,
+        // Other names that callers give an inner node.
+        Branch = Namespace,
+        Category = Namespace,
+        Map = Namespace
     }
 }
