@@ -65,7 +65,7 @@ namespace GOLD
         /// <summary>The name, quoted where it is punctuation, as in error messages.</summary>
         internal string Text()
         {
-            return Type != SymbolType.Content || Regex.IsMatch(Name, @"^\w+$") ? Name : "'" + Name + "'";
+            return Type != SymbolType.Content || Regex.IsMatch(Name, @"^[A-Za-z]\w*$") ? Name : "'" + Name + "'";
         }
     }
 
