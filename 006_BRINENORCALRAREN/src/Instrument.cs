@@ -10,7 +10,6 @@ using System.Security;
 using BRINENOR.CALRAREN.Enumeration;
 using BRINENOR.CALRAREN.Event;
 using BRINENOR.CALRAREN.Leasing;
-using static JALVANEX.UserSession;
 
 namespace BRINENOR.CALRAREN
 {
