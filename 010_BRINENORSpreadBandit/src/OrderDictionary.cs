@@ -4,6 +4,7 @@ using System.Collections.Generic;
 using System.Linq;
 using BRINENOR.CALRAREN;
 using BRINENOR.SpreadBandit.Native;
+using IInstrument = BRINENOR.SpreadBandit.Native.IInstrument;
 
 namespace BRINENOR.SpreadBandit
 {

@@ -9,6 +9,7 @@ namespace BRINENOR.SpreadBandit
 	{
 		Decimal,
 		FractionalNumerator,
+		FractionalNumeratorOnly = FractionalNumerator,
 		FractionalFull
 	}
 }

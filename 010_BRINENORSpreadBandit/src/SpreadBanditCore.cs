@@ -3,7 +3,7 @@ using BRINENOR.CALRAREN;
 
 namespace BRINENOR.SpreadBandit
 {
-	public sealed class SpreadBanditCore : IDisposable
+	public sealed partial class SpreadBanditCore : IDisposable
 	{
 		private ILog _globalLog;
 		private ILog _spreadBanditLog;
