@@ -242,9 +242,7 @@ namespace BRINENOR.SpreadBandit
 			var orderAdded = OrderAdded;
 			if( orderAdded != null )
 				orderAdded( this, new OrderAddedEventArgs( order, false ) );
-			var now = DateTime.Now;
-			order.SetNew( now, order.OrderID.Value );
-			order.UpdateStatus( now, SimpleOrderStatus.Working );
+			order.SetNew( DateTime.Now, order.OrderID.Value );
 			order.DoSubmitted();
 			SpreadLog.InfoFormat( "{0}: {1} {2} at {3} taken", ShortDescription, order.Side, order.BaseQuantity, order.LimitPrice );
 			lock( _mutex )
@@ -253,7 +251,8 @@ namespace BRINENOR.SpreadBandit
 		}
 
 		/// <summary>
-		/// Gives the order a new working quantity and price; its quotes follow.
+		/// Gives the order a new working quantity and price; its quotes follow. The lots already
+		/// filled stay in its base quantity.
 		/// </summary>
 		public bool ReplaceOrder(Order order, uint quantity, Price price)
 		{
@@ -261,8 +260,8 @@ namespace BRINENOR.SpreadBandit
 				SpreadOrder spreadOrder;
 				if( _disposed || !_spreadOrders.TryGetValue( order, out spreadOrder ) || spreadOrder.Cancelling )
 					return false;
-				spreadOrder.Quantity = (uint)Math.Ceiling( spreadOrder.Executed - 1e-9 ) + quantity;
-				order.Update( DateTime.Now, quantity, price );
+				spreadOrder.Quantity = spreadOrder.Done + quantity;
+				order.DoUpdated( spreadOrder.Quantity, order.BaseQuantity, quantity, order.WorkingQuantity, price, order.LimitPrice, order.StopPrice, order.StopPrice );
 				Quote( spreadOrder );
 				return true;
 			}
@@ -309,11 +308,8 @@ namespace BRINENOR.SpreadBandit
 			if( !spreadOrder.Cancelling || spreadOrder.Quotes.Any( quote => quote != null ) || !_spreadOrders.Remove( spreadOrder.Order ) )
 				return;
 			var order = spreadOrder.Order;
-			if( spreadOrder.Done < spreadOrder.Quantity ) {
-				order.Update( DateTime.Now, 0, order.LimitPrice );
-				order.UpdateStatus( DateTime.Now, SimpleOrderStatus.Finished );
+			if( spreadOrder.Done < spreadOrder.Quantity )
 				order.DoDeleted();
-			}
 			SpreadLog.InfoFormat( "{0}: order {1} cancelled, {2} of {3} filled", ShortDescription, order.OrderID, spreadOrder.Done, spreadOrder.Quantity );
 		}
 
@@ -372,7 +368,7 @@ namespace BRINENOR.SpreadBandit
 				var price = quantity == 0 ? Price.Empty : QuotePrice( i, spreadOrder, lots );
 				var quote = spreadOrder.Quotes[i];
 				if( quote != null ) {
-					if( quote.IsPending || _legOrders[quote].Cancelling )
+					if( quote.SimpleStatus != SimpleOrderStatus.Working || quote.IsPending || _legOrders[quote].Cancelling )
 						continue;
 					if( !price.IsValid )
 						CancelLegOrder( quote );
@@ -458,11 +454,13 @@ namespace BRINENOR.SpreadBandit
 				if( legOrder.IsQuote ) {
 					spreadOrder.Committed[i] += fill.Quantity;
 					spreadOrder.Executed += fill.Quantity / (double)Lot( i );
+				}
+				Finish( order, legOrder );
+				if( legOrder.IsQuote ) {
 					Hedge( spreadOrder );
 					Quote( spreadOrder );
 				}
 				ReportFills( spreadOrder );
-				Finish( order, legOrder );
 			}
 		}
 

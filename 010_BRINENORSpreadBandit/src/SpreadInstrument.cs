@@ -221,8 +221,7 @@ namespace BRINENOR.SpreadBandit
 				return (g[6].Value == "-" ? -1 : 1) * double.Parse( g[7].Value ) / double.Parse( g[8].Value );
 			var whole = double.Parse( g[2].Value );
 			var fraction = double.Parse( g[4].Value ) * (g[5].Success ? 1 / double.Parse( g[5].Value ) : increment);
-			var negative = g[1].Value == "-" || g[3].Value == "-";
-			return negative ? -(whole + fraction) : whole + fraction;
+			return (g[1].Value == "-" ? -whole : whole) + (g[3].Value == "-" ? -fraction : fraction);
 		}
 
 		/// <summary>
@@ -402,13 +401,13 @@ namespace BRINENOR.SpreadBandit
 					return false;
 				freer.Free();
 			}
-			Raise( Detaching );
 			Dispose();
 			return true;
 		}
 
 		/// <summary>
-		/// Pulls the spread's quotes, releases its native half and its legs.
+		/// Tells the listeners that the spread is detaching and closing, pulls its quotes, and
+		/// releases its native half and its legs. A second call does nothing.
 		/// </summary>
 		public void Dispose()
 		{
@@ -419,6 +418,7 @@ namespace BRINENOR.SpreadBandit
 				foreach( var spreadOrder in _spreadOrders.Values.ToList() )
 					CancelQuotes( spreadOrder );
 			}
+			Raise( Detaching );
 			Raise( Closing );
 			lock( _mutex ) {
 				foreach( var leg in _legInstruments ) {
