@@ -242,7 +242,7 @@ namespace BRINENOR.CALRAREN
 
         public void Update(DateTime time, uint workingQuantity, Price limitPrice, Price stopPrice)
         {
-            Change(time, _baseQuantity, workingQuantity, limitPrice, stopPrice);
+            ApplyUpdate(time, _baseQuantity, workingQuantity, limitPrice, stopPrice);
         }
 
         public void UpdateStatus(DateTime time, SimpleOrderStatus status)
@@ -369,7 +369,7 @@ namespace BRINENOR.CALRAREN
         /// </summary>
         public void DoUpdated(uint baseQuantity, uint oldBaseQuantity, uint workingQuantity, uint oldWorkingQuantity, Price limitPrice, Price oldLimitPrice, Price stopPrice, Price oldStopPrice)
         {
-            Change(DateTime.Now, baseQuantity, workingQuantity, limitPrice, stopPrice,
+            ApplyUpdate(DateTime.Now, baseQuantity, workingQuantity, limitPrice, stopPrice,
                 new OrderUpdatedEventArgs(this, baseQuantity, oldBaseQuantity, workingQuantity, oldWorkingQuantity, limitPrice, oldLimitPrice, stopPrice, oldStopPrice));
         }
 
@@ -418,7 +418,7 @@ namespace BRINENOR.CALRAREN
             Notify(changed);
         }
 
-        private void Change(DateTime time, uint baseQuantity, uint workingQuantity, Price limitPrice, Price stopPrice, OrderUpdatedEventArgs e = null)
+        private void ApplyUpdate(DateTime time, uint baseQuantity, uint workingQuantity, Price limitPrice, Price stopPrice, OrderUpdatedEventArgs e = null)
         {
             var changed = new List<string>();
             lock (_mutex)
