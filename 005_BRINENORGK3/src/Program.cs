@@ -1,5 +1,4 @@
 using System;
-using System.ComponentModel;
 using System.Configuration;
 using System.Threading;
 using System.Windows.Forms;
@@ -29,7 +28,7 @@ namespace BRINENOR.GK3
         public static SoundManager SoundManager { get; private set; }
 
         /// <summary>The launcher, through which work is handed to the main UI thread.</summary>
-        public static ISynchronizeInvoke MainThread { get; private set; }
+        public static Control MainThread { get; private set; }
 
         public static UserSession UserSession
         {
@@ -57,7 +56,7 @@ namespace BRINENOR.GK3
             lock (s_spreadBanditCoreLock)
             {
                 if (s_spreadBanditCore == null && create)
-                    s_spreadBanditCore = new SpreadBanditCore();
+                    s_spreadBanditCore = new SpreadBanditCore(_logger, Log.ByType(typeof(SpreadBanditCore)));
                 return s_spreadBanditCore;
             }
         }

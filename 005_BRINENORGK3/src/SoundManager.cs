@@ -9,6 +9,7 @@ using System.Security;
 using BRINENOR.GK3.Enumeration;
 using BRINENOR.GK3.Strategies;
 using BRINENOR.CALRAREN;
+using BRINENOR.CALRAREN.Enumeration;
 using BRINENOR.CALRAREN.Event;
 
 namespace BRINENOR.GK3

@@ -45,7 +45,7 @@ namespace BRINENOR.GK3 {
 
 			Version				= Assembly.GetExecutingAssembly ().GetName ().Version.ToString ();
 			this.Screens		= Screens;
-			this.Adapters		= AdapterManager.ToWorkspace();
+			this.Adapters		= Core.AdapterManager.ToWorkspace();
 			this.Windows		= Program.WindowManager.ToWorkspace();
 			this.Formulae		= Program.FormulaManager.ToWorkspace();
 			this.SoundEvents	= Program.SoundManager.ToWorkspace();
@@ -144,7 +144,7 @@ namespace BRINENOR.GK3 {
 			}
 
 			public void Load () {
-				InstrumentSet.AddInstruments(Spreads);
+				Core.InstrumentSet.AddInstruments(Spreads);
 			}
 
 			WorkspaceSpreadData (SpreadInstrument[] spreads) {
@@ -168,7 +168,7 @@ namespace BRINENOR.GK3 {
 							out IList<WorkspaceForm.WItem> heavilyAffectedWindows);
 
 			Program.WindowManager	.FromWorkspace(unaffectedWindows, partiallyAffectedWindows, heavilyAffectedWindows);
-			AdapterManager			.FromWorkspace(Adapters);
+			Core.AdapterManager		.FromWorkspace(Adapters);
 			Program.FormulaManager	.FromWorkspace(Formulae);
 			Program.SoundManager	.FromWorkspace(SoundEvents);
 			// Null when the workspace held no spreads.

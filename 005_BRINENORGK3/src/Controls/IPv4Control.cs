@@ -50,8 +50,8 @@ namespace BRINENOR.GK3.Controls
         {
             get
             {
-                if (_fields.Any(field => field.Text.Length == 0)) return null;
-                return new IPAddress(_fields.Select(field => byte.Parse(field.Text)).ToArray());
+                if (_fields.Any(box => box.Text.Length == 0)) return null;
+                return new IPAddress(_fields.Select(box => byte.Parse(box.Text)).ToArray());
             }
             set
             {

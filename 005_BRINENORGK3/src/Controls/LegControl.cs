@@ -3,6 +3,7 @@ using System.Drawing;
 using System.Windows.Forms;
 using BRINENOR.CALRAREN;
 using BRINENOR.SpreadBandit;
+using Leg = BRINENOR.SpreadBandit.Leg;
 
 namespace BRINENOR.GK3.Controls
 {

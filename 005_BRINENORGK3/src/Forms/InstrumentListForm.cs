@@ -285,7 +285,7 @@ namespace BRINENOR.GK3.Forms
 			_largeFontSize = _smallFontSize * 1.5f;
 			// Starts with each adapter's default account, keyed by adapter name. A saved workspace
 			// may replace this later.
-			_adapterAccounts = AdapterManager.Adapters.Values.ToDictionary(x => x.Name, x => x.DefaultAccount);
+			_adapterAccounts = Core.AdapterManager.Adapters.Values.ToDictionary(x => x.Name, x => x.DefaultAccount);
 			_instrumentListFormVariables = new InstrumentListFormVariables();
 			_filterFormula = null;
 			_filterParser = new Parser();

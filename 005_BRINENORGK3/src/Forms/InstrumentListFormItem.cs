@@ -21,7 +21,7 @@ namespace BRINENOR.GK3.Forms
         private const int FlashMilliseconds = 400;
         private static readonly string[] s_greekPropertyNames = { "ImpliedVolatility", "Delta", "Gamma", "Vega", "Theta", "Rho" };
 
-        private readonly Control _owner;
+        private readonly InstrumentListForm _owner;
         private readonly Timer _flashTimer;
         private Price _shownBid, _shownAsk;
         private bool _bidFlash, _askFlash, _isNewItem, _updatePending, _disposed;
@@ -92,7 +92,11 @@ namespace BRINENOR.GK3.Forms
         public uint AskQuantityFlat { get { return Instrument.MergedAskQuantity; } }
         public uint LastQuantityFlat { get { return Instrument.LastQuantity; } }
 
-        /// <summary>The quantity still working in this instrument's buy (bid) and sell (ask) orders.</summary>
+        /// <summary>
+        /// The quantity still working in this instrument's buy (bid) and sell (ask) orders, of the
+        /// account that the grid has chosen for the instrument's adapter (of every account when it
+        /// has chosen none).
+        /// </summary>
         public uint WorkingBidQuantity { get { return _workingBidQuantity; } }
         public uint WorkingAskQuantity { get { return _workingAskQuantity; } }
 
@@ -117,6 +121,13 @@ namespace BRINENOR.GK3.Forms
                 OnPropertyChanged("IsNewItem");
                 if (value) _flashTimer.Start();
             }
+        }
+
+        /// <summary>Counts the working quantities again, after the grid chose another account for the adapter.</summary>
+        public void ResetPosition()
+        {
+            UpdateWorkingQuantities();
+            OnPropertyChanged(string.Empty);
         }
 
         /// <summary>The greeks are worked out when read, so the grid is told to read them again.</summary>
@@ -184,7 +195,10 @@ namespace BRINENOR.GK3.Forms
 
         private void UpdateWorkingQuantities()
         {
-            var working = Instrument.Orders.Values.Where(order => order.SimpleStatus == SimpleOrderStatus.Working).ToList();
+            Account account;
+            _owner.AdapterAccounts.TryGetValue(Instrument.Identifier.Source, out account);
+            var working = Instrument.Orders.Values.Where(order => order.SimpleStatus == SimpleOrderStatus.Working &&
+                (!account.IsValid || order.Account.Equals(account))).ToList();
             _workingBidQuantity = (uint)working.Where(order => order.Side == Side.Buy).Sum(order => (long)order.WorkingQuantity);
             _workingAskQuantity = (uint)working.Where(order => order.Side == Side.Sell).Sum(order => (long)order.WorkingQuantity);
         }

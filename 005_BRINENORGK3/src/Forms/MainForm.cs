@@ -161,9 +161,9 @@ namespace BRINENOR.GK3.Forms
         private void MainForm_HandleCreated(object sender, EventArgs e)
         {
             if (DesignMode) return;
-            AdapterManager.LaunchAttemptStarted += AdapterManager_LaunchAttemptStarted;
-            AdapterManager.LaunchAttemptComplete += AdapterManager_LaunchAttemptComplete;
-            AdapterManager.InstrumentsDoneLoading += AdapterManager_InstrumentsDoneLoading;
+            Core.AdapterManager.LaunchAttemptStarted += AdapterManager_LaunchAttemptStarted;
+            Core.AdapterManager.LaunchAttemptComplete += AdapterManager_LaunchAttemptComplete;
+            Core.AdapterManager.InstrumentsDoneLoading += AdapterManager_InstrumentsDoneLoading;
         }
 
         private void MainForm_Load(object sender, EventArgs e)
@@ -210,9 +210,9 @@ namespace BRINENOR.GK3.Forms
 
         private void MainForm_FormClosed(object sender, FormClosedEventArgs e)
         {
-            AdapterManager.LaunchAttemptStarted -= AdapterManager_LaunchAttemptStarted;
-            AdapterManager.LaunchAttemptComplete -= AdapterManager_LaunchAttemptComplete;
-            AdapterManager.InstrumentsDoneLoading -= AdapterManager_InstrumentsDoneLoading;
+            Core.AdapterManager.LaunchAttemptStarted -= AdapterManager_LaunchAttemptStarted;
+            Core.AdapterManager.LaunchAttemptComplete -= AdapterManager_LaunchAttemptComplete;
+            Core.AdapterManager.InstrumentsDoneLoading -= AdapterManager_InstrumentsDoneLoading;
         }
 
 

@@ -7,6 +7,7 @@ using System.Linq;
 using System.Windows.Forms;
 using Printing.DataGridViewPrint;
 using BRINENOR.GK3.Controls;
+using BRINENOR.CALRAREN;
 
 namespace BRINENOR.GK3.Forms
 {

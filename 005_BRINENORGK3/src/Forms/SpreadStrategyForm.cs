@@ -9,6 +9,7 @@ using System.Windows.Forms;
 using BRINENOR.GK3.Controls;
 using BRINENOR.GK3.Properties;
 using BRINENOR.CALRAREN;
+using BRINENOR.CALRAREN.Enumeration;
 using BRINENOR.CALRAREN.Leasing;
 using BRINENOR.SpreadBandit;
 
@@ -41,8 +42,8 @@ namespace BRINENOR.GK3.Forms
 					Description = "Decimal",
 					Examples = Tuple.Create("4.0375", "0.0375", "0", "-0.0375", "-4.0375")
 				} },
-				{ PriceDisplayMode.FractionalNumerator, new PriceMode {
-					EnumMember = PriceDisplayMode.FractionalNumerator,
+				{ PriceDisplayMode.FractionalNumeratorOnly, new PriceMode {
+					EnumMember = PriceDisplayMode.FractionalNumeratorOnly,
 					Description = "Fractional (Numerator Only)",
 					Examples = Tuple.Create("4 + 3", "0 + 3", "0", "0 - 3", "-4 - 3")
 				} },

@@ -1004,7 +1004,7 @@ namespace BRINENOR.GK3.Forms
                     if(wItem.VolatilityNudgeIncrement.HasValue)
                         strategyWindow.VolatilityNudgeIncrement = wItem.VolatilityNudgeIncrement.Value;
 
-                    foreach (StrategyBase strategy in wItem.Strategies.Reverse()) {
+                    foreach (StrategyBase strategy in Enumerable.Reverse(wItem.Strategies)) {
                         strategyWindow.AddStrategy(strategy);
                         Program.StrategyManager.AddFromWorkspace(strategy);
                     }

@@ -548,7 +548,7 @@ namespace BRINENOR.GK3.Forms
                 return;
             var side = selection.Side;
             var isBuy = side == Side.Buy;
-            RoundingOption rounding = side;
+            RoundingOption rounding = (RoundingOption)side;
             var index = selection.Index;
             
             var selectedOrderIndex = new List<int>(dgvStrategies.SelectedRows.Count);

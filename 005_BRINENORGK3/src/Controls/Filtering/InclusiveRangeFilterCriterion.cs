@@ -67,6 +67,15 @@ namespace BRINENOR.GK3.Controls.Filtering
 		}
 
 		/// <summary>
+		/// A value passes when it lies from Minimum to Maximum, both included. Null, or a value of
+		/// another type, does not pass.
+		/// </summary>
+		public bool Accepts(object value)
+		{
+			return value is T && ((T)value).CompareTo(_minimum) >= 0 && ((T)value).CompareTo(_maximum) <= 0;
+		}
+
+		/// <summary>
 		/// Implements the equality operator for <see cref="InclusiveRangeFilterCriterion{T}"/>.
 		/// </summary>
 		/// <param name="a">The first instance.</param>
