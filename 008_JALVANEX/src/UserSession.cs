@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.Collections.Specialized;
+using System.Configuration;
 using System.IO;
 using System.IO.Compression;
 using System.Globalization;
@@ -365,10 +366,16 @@ namespace JALVANEX
 
         public static bool Sandbox { get; set; }
 
+        /// <summary>
+        /// The account service's base address, which every procedure URL is built from. Unless set here, the
+        /// appSetting "AccountServiceAddress" gives it ("AccountServiceSandboxAddress" when Sandbox is set).
+        /// </summary>
+        public static Uri ServiceAddress { get; set; }
+
         private static Uri GetProcedureUri(string procName)
         {
-            return Sandbox ? new Uri("http://sandbox.service.example/connect/api/" + procName + ".php") :
-                new Uri("https://login.service.example/api/" + procName + ".php");
+            var baseAddress = ServiceAddress ?? new Uri(ConfigurationManager.AppSettings[Sandbox ? "AccountServiceSandboxAddress" : "AccountServiceAddress"]);
+            return new Uri(baseAddress, procName + ".php");
         }
 
         private ResponseData GetResponse(HttpWebRequest request)
