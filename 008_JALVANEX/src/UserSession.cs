@@ -318,7 +318,11 @@ namespace JALVANEX
 
                         if (acceptStatusCodes.Contains(responseData.StatusCode))
                         {
-                            return responseTransformer(responseData);
+                            // Closing the reply frees its connection, also where the transformer reads nothing.
+                            using (responseData.Stream)
+                            {
+                                return responseTransformer(responseData);
+                            }
                         }
 
                         using (var reader = new StreamReader(responseData.Stream, Encoding.UTF8))
