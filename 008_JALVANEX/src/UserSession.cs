@@ -1116,7 +1116,8 @@ namespace JALVANEX
             GW = 8,
             P = 9,
             SS = 10,
-            OC = 11
+            OC = 11,
+            Unknown = None
         }
     }
 }
