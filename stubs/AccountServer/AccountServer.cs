@@ -117,10 +117,17 @@ namespace AccountServer
                 status = e is Refusal ? ((Refusal)e).Status : e is InvalidDataException || e is SerializationException ? 400 : 500;
                 body = Encoding.UTF8.GetBytes(e.Message);
             }
-            response.StatusCode = status;
-            response.ContentLength64 = body.Length;
-            response.OutputStream.Write(body, 0, body.Length);
-            response.Close();
+            try
+            {
+                response.StatusCode = status;
+                response.ContentLength64 = body.Length;
+                response.OutputStream.Write(body, 0, body.Length);
+                response.Close();
+            }
+            catch (Exception e) when (e is HttpListenerException || e is IOException)
+            {
+                // the client has gone
+            }
         }
 
         private byte[] Login(NameValueCollection query, HttpListenerResponse response)
