@@ -94,7 +94,7 @@ namespace BRINENOR
                     dispatcher = Dispatcher.CurrentDispatcher;
                     // Sets a synchronization context so that awaits and Rx scheduling on this
                     // thread go back to its own dispatcher.
-                    System.Threading.SynchronizationContext.SetSynchronizationContext(new DispatcherSynchronizationContext(dispatcher));
+                    System.Threading.SynchronizationContext.SetSynchronizationContext(DispatcherHelper.CreateContext(dispatcher));
                     dispatcherContext.Dispatcher = dispatcher;
                     Monitor.Pulse(dispatcherContext._threadStartupLock);
                 }

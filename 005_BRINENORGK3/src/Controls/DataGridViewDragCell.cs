@@ -68,7 +68,9 @@ namespace BRINENOR.GK3.Controls
 				// After the base handler runs, the button is cleared on the shared event args. Any
 				// later handling of this same press then sees no button and does not act on it as
 				// a left click.
-				typeof(MouseEventArgs).GetField("button", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance).SetValue(e, MouseButtons.None);
+				// Mono names the field "buttons".
+				(typeof(MouseEventArgs).GetField("button", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance)
+					?? typeof(MouseEventArgs).GetField("buttons", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance)).SetValue(e, MouseButtons.None);
 			}
 		}
 		MouseStates _mouseState;

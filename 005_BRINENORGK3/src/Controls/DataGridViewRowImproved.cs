@@ -15,15 +15,15 @@ namespace BRINENOR.GK3.Controls
 		#region Reflection helpers
 
 		private static readonly TypeHelper.ExposedInstanceField<DataGridViewElement, DataGridViewElementStates> s_state =
-			TypeHelper.ExposeInstanceField<DataGridViewElement, DataGridViewElementStates>("state");
+			FrameworkInternals.TryExpose(() => TypeHelper.ExposeInstanceField<DataGridViewElement, DataGridViewElementStates>("state"));
 
 		private static readonly TypeHelper.ExposedInstanceProperty<DataGridViewRow, bool> s_hasErrorText =
-			TypeHelper.ExposeInstanceProperty<DataGridViewRow, bool>("HasErrorText");
+			FrameworkInternals.TryExpose(() => TypeHelper.ExposeInstanceProperty<DataGridViewRow, bool>("HasErrorText"));
 		private static readonly TypeHelper.ExposedInstanceProperty<DataGridViewRow, string> s_errorTextInternal =
-			TypeHelper.ExposeInstanceProperty<DataGridViewRow, string>("ErrorTextInternal");
+			FrameworkInternals.TryExpose(() => TypeHelper.ExposeInstanceProperty<DataGridViewRow, string>("ErrorTextInternal"));
 
 		private static readonly TypeHelper.ExposedInstanceProperty<DataGridViewRow, bool> s_hasHeaderCell =
-			TypeHelper.ExposeInstanceProperty<DataGridViewRow, bool>("HasHeaderCell");
+			FrameworkInternals.TryExpose(() => TypeHelper.ExposeInstanceProperty<DataGridViewRow, bool>("HasHeaderCell"));
 
 		private delegate void CloneInternalDelegate(DataGridViewBand source, DataGridViewBand newInstance);
 		private static readonly CloneInternalDelegate s_callCloneInternal;
@@ -38,6 +38,8 @@ namespace BRINENOR.GK3.Controls
 			// The result is comparable in speed to a direct call.
 			{
 				var method = typeof(DataGridViewBand).GetMethod("CloneInternal", BindingFlags.NonPublic | BindingFlags.Instance);
+				if (method == null)
+					return;
 
 				var p1 = Expression.Parameter(typeof(DataGridViewBand));
 				var p2 = Expression.Parameter(typeof(DataGridViewBand));
@@ -71,6 +73,10 @@ namespace BRINENOR.GK3.Controls
 		{
 			// Clone is pretty slow, mainly due to the MemberwiseClone and Cell/HeaderCell cloning.
 			// NB requires checks after updating .net framework versions
+
+			// Without the framework's internal members (Mono), the framework clones the row itself.
+			if (s_callCloneInternal == null || s_state == null || s_hasErrorText == null || s_errorTextInternal == null || s_hasHeaderCell == null)
+				return base.Clone();
 
 			var newRow = (DataGridViewRowImproved)FormatterServices.GetUninitializedObject(typeof(DataGridViewRowImproved));
 

@@ -56,6 +56,12 @@ namespace BRINENOR.GK3.Controls
 
 			// Get around the [Browsable(false)] on VerticalScrollBar.Scroll
 			var method = typeof(DataGridView).GetMethod("DataGridViewVScrolled", BindingFlags.Instance | BindingFlags.NonPublic);
+			// Mono's grid has no such handler; there the throttle is applied beside its own one.
+			if (method == null)
+			{
+				VerticalScrollBar.Scroll += EventApplyAndReset;
+				return;
+			}
 			var del = (ScrollEventHandler)Delegate.CreateDelegate(typeof(ScrollEventHandler), this, method);
 			VerticalScrollBar.Scroll -= del;
 			VerticalScrollBar.Scroll += EventApplyAndReset;
@@ -227,7 +233,7 @@ namespace BRINENOR.GK3.Controls
 			get { return s_rightToLeftInternal[this]; }
 		}
 		static readonly TypeHelper.ExposedInstanceProperty<DataGridView, bool> s_rightToLeftInternal =
-			TypeHelper.ExposeInstanceProperty<DataGridView, bool>("RightToLeftInternal");
+			FrameworkInternals.TryExpose(() => TypeHelper.ExposeInstanceProperty<DataGridView, bool>("RightToLeftInternal"));
 
 		private bool CachedApplyVisualStylesToHeaderCells
 		{
@@ -248,16 +254,16 @@ namespace BRINENOR.GK3.Controls
 			get { return s_applyVisualStylesToHeaderCells[this]; }
 		}
 		static readonly TypeHelper.ExposedInstanceProperty<DataGridView, bool> s_applyVisualStylesToHeaderCells =
-			TypeHelper.ExposeInstanceProperty<DataGridView, bool>("ApplyVisualStylesToHeaderCells");
+			FrameworkInternals.TryExpose(() => TypeHelper.ExposeInstanceProperty<DataGridView, bool>("ApplyVisualStylesToHeaderCells"));
 
 		static readonly TypeHelper.ExposedInstanceProperty<DataGridViewAdvancedBorderStyle, DataGridViewAdvancedCellBorderStyle> s_leftInternal =
-			TypeHelper.ExposeInstanceProperty<DataGridViewAdvancedBorderStyle, DataGridViewAdvancedCellBorderStyle>("LeftInternal");
+			FrameworkInternals.TryExpose(() => TypeHelper.ExposeInstanceProperty<DataGridViewAdvancedBorderStyle, DataGridViewAdvancedCellBorderStyle>("LeftInternal"));
 		static readonly TypeHelper.ExposedInstanceProperty<DataGridViewAdvancedBorderStyle, DataGridViewAdvancedCellBorderStyle> s_rightInternal =
-			TypeHelper.ExposeInstanceProperty<DataGridViewAdvancedBorderStyle, DataGridViewAdvancedCellBorderStyle>("RightInternal");
+			FrameworkInternals.TryExpose(() => TypeHelper.ExposeInstanceProperty<DataGridViewAdvancedBorderStyle, DataGridViewAdvancedCellBorderStyle>("RightInternal"));
 		static readonly TypeHelper.ExposedInstanceProperty<DataGridViewAdvancedBorderStyle, DataGridViewAdvancedCellBorderStyle> s_topInternal =
-			TypeHelper.ExposeInstanceProperty<DataGridViewAdvancedBorderStyle, DataGridViewAdvancedCellBorderStyle>("TopInternal");
+			FrameworkInternals.TryExpose(() => TypeHelper.ExposeInstanceProperty<DataGridViewAdvancedBorderStyle, DataGridViewAdvancedCellBorderStyle>("TopInternal"));
 		static readonly TypeHelper.ExposedInstanceProperty<DataGridViewAdvancedBorderStyle, DataGridViewAdvancedCellBorderStyle> s_bottomInternal =
-			TypeHelper.ExposeInstanceProperty<DataGridViewAdvancedBorderStyle, DataGridViewAdvancedCellBorderStyle>("BottomInternal");
+			FrameworkInternals.TryExpose(() => TypeHelper.ExposeInstanceProperty<DataGridViewAdvancedBorderStyle, DataGridViewAdvancedCellBorderStyle>("BottomInternal"));
 
 		/// <summary>
 		/// Called for each column header. Border sides are written into the placeholder, which is
@@ -270,6 +276,9 @@ namespace BRINENOR.GK3.Controls
 			bool isFirstDisplayedColumn,
 			bool isLastVisibleColumn)
 		{
+			// Without the framework's internal members the framework draws the headers itself.
+			if (s_leftInternal == null || s_applyVisualStylesToHeaderCells == null || s_rightToLeftInternal == null)
+				return base.AdjustColumnHeaderBorderStyle(dataGridViewAdvancedBorderStyleInput, dataGridViewAdvancedBorderStylePlaceholder, isFirstDisplayedColumn, isLastVisibleColumn);
 			if (!this.ApplyVisualStylesToHeaderCells)
 			{
 				switch (dataGridViewAdvancedBorderStyleInput.All)

@@ -29,6 +29,9 @@ namespace BRINENOR.GK3.Controls
 		{
 			ParameterExpression parameterExpression = Expression.Parameter(typeof(NumericUpDown));
 			MethodInfo method = typeof(NumericUpDown).GetMethod("StopAcceleration", BindingFlags.Instance | BindingFlags.NonPublic);
+			// Mono's NumericUpDown does not accelerate, so there is nothing to call.
+			if (method == null)
+				return null;
 			MethodCallExpression body = Expression.Call(parameterExpression, method);
 			return Expression.Lambda<Action<NumericUpDown>>(body, new ParameterExpression[]
 			{
@@ -43,6 +46,9 @@ namespace BRINENOR.GK3.Controls
 		{
 			ParameterExpression parameterExpression = Expression.Parameter(typeof(NumericUpDown));
 			MethodInfo method = typeof(NumericUpDown).GetMethod("SetNextAcceleration", BindingFlags.Instance | BindingFlags.NonPublic);
+			// Mono's NumericUpDown does not accelerate, so there is nothing to call.
+			if (method == null)
+				return null;
 			MethodCallExpression body = Expression.Call(parameterExpression, method);
 			return Expression.Lambda<Action<NumericUpDown>>(body, new ParameterExpression[]
 			{
@@ -53,7 +59,7 @@ namespace BRINENOR.GK3.Controls
 		/// Reads the base class's private initializing flag so that UpdateEditText can skip work
 		/// during BeginInit and EndInit.
 		/// </summary>
-		private static readonly Lazy<TypeHelper.ExposedInstanceField<NumericUpDown, bool>> s_initializing = new Lazy<TypeHelper.ExposedInstanceField<NumericUpDown, bool>>(() => TypeHelper.ExposeInstanceField<NumericUpDown, bool>("initializing"));
+		private static readonly Lazy<TypeHelper.ExposedInstanceField<NumericUpDown, bool>> s_initializing = new Lazy<TypeHelper.ExposedInstanceField<NumericUpDown, bool>>(() => FrameworkInternals.TryExpose(() => TypeHelper.ExposeInstanceField<NumericUpDown, bool>("initializing")));
 		private bool _currentValueChanged;
 		private PriceDisplayMode _priceDisplayMode;
 		private LeasedReference<IInstrument> _currentInstrumentRef;
@@ -485,17 +491,18 @@ namespace BRINENOR.GK3.Controls
 		}
 		private void StopAcceleration()
 		{
-			PriceUpDown.s_stopAcceleration.Value(this);
+			PriceUpDown.s_stopAcceleration.Value?.Invoke(this);
 		}
 		private void SetNextAcceleration()
 		{
-			PriceUpDown.s_setNextAcceleration.Value(this);
+			PriceUpDown.s_setNextAcceleration.Value?.Invoke(this);
 		}
 		private bool initializing
 		{
 			get
 			{
-				return PriceUpDown.s_initializing.Value[this];
+				// Mono's NumericUpDown keeps no such flag; there it is never initializing.
+				return PriceUpDown.s_initializing.Value != null && PriceUpDown.s_initializing.Value[this];
 			}
 		}
 		void IReferenceLessee.Free(LeasedReference leasedRef)

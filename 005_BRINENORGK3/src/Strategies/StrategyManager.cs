@@ -47,7 +47,7 @@ namespace BRINENOR.GK3.Strategies
 
             // The synchronizing object is built inside the dispatcher, so it captures the strategy
             // thread's context and later PostOrExecute calls run there.
-            StrategyDispatcher.Invoke(() => { _sync = new GenericSynchronizingObject(GenericSynchronizingObject.AsyncExceptionAction.Rethrow); });
+            DispatcherHelper.Send(StrategyDispatcher, () => { _sync = new GenericSynchronizingObject(GenericSynchronizingObject.AsyncExceptionAction.Rethrow); });
 
             _strategies = new ThreadSafeObservableCollection<StrategyBase>();
         }

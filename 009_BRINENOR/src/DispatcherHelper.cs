@@ -1,0 +1,56 @@
+using System;
+using System.Threading;
+using System.Windows.Threading;
+
+namespace BRINENOR
+{
+    /// <summary>
+    /// Dispatcher calls that Mono's WindowsBase lacks. There DispatcherSynchronizationContext is
+    /// not implemented and Invoke does not return, so the same is done through
+    /// BeginInvoke(DispatcherPriority, Delegate, object), which works everywhere.
+    /// </summary>
+    public static class DispatcherHelper
+    {
+        /// <summary>A synchronization context that runs posted and sent work on the dispatcher's thread.</summary>
+        public static SynchronizationContext CreateContext(Dispatcher dispatcher)
+        {
+            try { return new DispatcherSynchronizationContext(dispatcher); }
+            catch (NotImplementedException) { return new PostingContext(dispatcher); }
+        }
+
+        /// <summary>Runs the action on the dispatcher's thread and waits until it is done.</summary>
+        public static void Send(Dispatcher dispatcher, Action action)
+        {
+            if (dispatcher.CheckAccess())
+            {
+                action();
+                return;
+            }
+            Exception error = null;
+            using (var done = new ManualResetEvent(false))
+            {
+                dispatcher.BeginInvoke(DispatcherPriority.Send, new Action(() =>
+                {
+                    try { action(); }
+                    catch (Exception x) { error = x; }
+                    finally { done.Set(); }
+                }));
+                done.WaitOne();
+            }
+            if (error != null) System.Runtime.ExceptionServices.ExceptionDispatchInfo.Capture(error).Throw();
+        }
+
+        private sealed class PostingContext : SynchronizationContext
+        {
+            private readonly Dispatcher _dispatcher;
+
+            public PostingContext(Dispatcher dispatcher) { _dispatcher = dispatcher; }
+
+            public override void Post(SendOrPostCallback d, object state) { _dispatcher.BeginInvoke(DispatcherPriority.Normal, d, state); }
+
+            public override void Send(SendOrPostCallback d, object state) { DispatcherHelper.Send(_dispatcher, () => d(state)); }
+
+            public override SynchronizationContext CreateCopy() { return this; }
+        }
+    }
+}
