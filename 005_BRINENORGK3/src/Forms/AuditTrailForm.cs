@@ -30,6 +30,9 @@ namespace BRINENOR.GK3.Forms
             Height = owner.Height;
             auditTrail.LogShow += auditTrail_LogShow;
             auditTrail.AttachToLogger();
+            // The handle belongs to this thread from the start, so the launcher can post to the
+            // form before it is first shown.
+            CreateHandlePublic();
         }
 
         protected override CreateParams CreateParams

@@ -82,13 +82,15 @@ namespace BRINENOR.GK3.Forms
             _auditTrailForm.FormClosing += AuditTrailForm_FormClosing;
             _auditTrailForm.NCActivated += AuditTrailForm_NCActivated;
             // The form now exists, so the button that was disabled in the constructor can be used.
-            // This has to be posted back, because the button belongs to the main form's thread.
-            ControlHelper.Post(this, () =>
+            // This has to be posted back, because the button belongs to the main form's thread,
+            // and it is tried until this form has a handle to post to.
+            while (!ControlHelper.Post(this, () =>
             {
                 btnAuditTrail.Enabled = true;
                 Focus();
                 Activate();
-            });
+            }) && !IsDisposed)
+                Thread.Sleep(5);
             ApplicationContext context = new ApplicationContext();
             EventHandler idle = null;
             idle = (sender, e) =>
