@@ -23,8 +23,29 @@ namespace BRINENOR.GK3.Forms
         public FormulaAuditForm()
         {
             InitializeComponent();
+            // The list can change on other threads (a workspace loads on a worker thread); its
+            // changes come here on this form's thread.
             _formulae = new ControlBindingList(Program.FormulaManager.Formulae, this);
-            dgvFormulae.DataSource = _formulae;
+            _formulae.ListChanged += (sender, e) => RefreshRows();
+            RefreshRows();
+        }
+
+        private void RefreshRows()
+        {
+            dgvFormulae.Rows.Clear();
+            foreach (var pair in Program.FormulaManager.Formulae.ToList())
+                dgvFormulae.Rows[dgvFormulae.Rows.Add(pair.Name, pair.Formula)].Tag = pair;
+        }
+
+        /// <summary>An edited formula goes into the saved one.</summary>
+        private void dgvFormulae_CellEndEdit(object sender, DataGridViewCellEventArgs e)
+        {
+            DataGridViewRow row = dgvFormulae.Rows[e.RowIndex];
+            string formula = Convert.ToString(row.Cells[1].Value).Trim();
+            if (formula.Length > 0)
+                ((FormulaManager.FormulaPair)row.Tag).Formula = formula;
+            else
+                row.Cells[1].Value = ((FormulaManager.FormulaPair)row.Tag).Formula;
         }
 
         private void btnAdd_Click(object sender, EventArgs e)
@@ -48,7 +69,7 @@ namespace BRINENOR.GK3.Forms
         private void btnRemove_Click(object sender, EventArgs e)
         {
             foreach (var pair in dgvFormulae.SelectedRows.Cast<DataGridViewRow>()
-                .Select(row => (FormulaManager.FormulaPair)row.DataBoundItem).ToList())
+                .Select(row => (FormulaManager.FormulaPair)row.Tag).ToList())
                 Program.FormulaManager.Remove(pair.Name);
         }
 
@@ -65,34 +86,33 @@ namespace BRINENOR.GK3.Forms
             txtFormula = new TextBox();
             btnAdd = new Button();
             btnRemove = new Button();
-            var pnlEntry = new TableLayoutPanel();
+            var pnlEntry = new Panel();
             SuspendLayout();
             dgvFormulae.AllowUserToAddRows = false;
             dgvFormulae.AllowUserToDeleteRows = false;
-            dgvFormulae.AutoGenerateColumns = false;
             dgvFormulae.AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.Fill;
-            dgvFormulae.Columns.Add(new DataGridViewTextBoxColumn { DataPropertyName = "Name", HeaderText = "Name", ReadOnly = true, FillWeight = 30 });
-            dgvFormulae.Columns.Add(new DataGridViewTextBoxColumn { DataPropertyName = FormulaManager.FormulaPair.FormulaPropertyName, HeaderText = "Formula", FillWeight = 70 });
+            dgvFormulae.Columns.Add(new DataGridViewTextBoxColumn { HeaderText = "Name", ReadOnly = true, FillWeight = 30 });
+            dgvFormulae.Columns.Add(new DataGridViewTextBoxColumn { HeaderText = "Formula", FillWeight = 70 });
+            dgvFormulae.CellEndEdit += dgvFormulae_CellEndEdit;
             dgvFormulae.Dock = DockStyle.Fill;
             dgvFormulae.RowHeadersVisible = false;
             dgvFormulae.SelectionMode = DataGridViewSelectionMode.FullRowSelect;
-            pnlEntry.ColumnCount = 4;
-            pnlEntry.ColumnStyles.Add(new ColumnStyle(SizeType.Percent, 30F));
-            pnlEntry.ColumnStyles.Add(new ColumnStyle(SizeType.Percent, 70F));
-            pnlEntry.ColumnStyles.Add(new ColumnStyle(SizeType.AutoSize));
-            pnlEntry.ColumnStyles.Add(new ColumnStyle(SizeType.AutoSize));
             pnlEntry.Dock = DockStyle.Bottom;
-            pnlEntry.Height = 32;
-            txtName.Dock = DockStyle.Fill;
-            txtFormula.Dock = DockStyle.Fill;
+            pnlEntry.Size = new Size(560, 32);
+            txtName.Location = new Point(4, 6);
+            txtName.Size = new Size(150, 20);
+            txtFormula.Location = new Point(158, 6);
+            txtFormula.Size = new Size(236, 20);
+            txtFormula.Anchor = AnchorStyles.Left | AnchorStyles.Right | AnchorStyles.Top;
             btnAdd.Text = "Add";
+            btnAdd.Location = new Point(400, 4);
+            btnAdd.Anchor = AnchorStyles.Right | AnchorStyles.Top;
             btnAdd.Click += btnAdd_Click;
             btnRemove.Text = "Remove";
+            btnRemove.Location = new Point(480, 4);
+            btnRemove.Anchor = AnchorStyles.Right | AnchorStyles.Top;
             btnRemove.Click += btnRemove_Click;
-            pnlEntry.Controls.Add(txtName, 0, 0);
-            pnlEntry.Controls.Add(txtFormula, 1, 0);
-            pnlEntry.Controls.Add(btnAdd, 2, 0);
-            pnlEntry.Controls.Add(btnRemove, 3, 0);
+            pnlEntry.Controls.AddRange(new Control[] { txtName, txtFormula, btnAdd, btnRemove });
             AcceptButton = btnAdd;
             ClientSize = new Size(560, 320);
             Controls.Add(dgvFormulae);
