@@ -118,7 +118,7 @@ namespace BRINENOR.GK3.Forms
             tabAdapters.Dock = DockStyle.Fill;
             tabAdapters.SelectedIndexChanged += (sender, e) => UpdateState();
             pnlButtons.Dock = DockStyle.Bottom;
-            pnlButtons.Height = 36;
+            pnlButtons.Size = new Size(504, 36);
             lblState.Location = new Point(8, 10);
             lblState.Size = new Size(250, 20);
             btnSave.Text = "Save";
