@@ -10,6 +10,8 @@ using BRINENOR.SpreadBandit;
 using JALVANEX;
 using CoreResources = BRINENOR.CALRAREN.Properties.Resources;
 
+[assembly: System.Runtime.CompilerServices.InternalsVisibleTo("GK3.Tests")]
+
 namespace BRINENOR.GK3
 {
     /// <summary>

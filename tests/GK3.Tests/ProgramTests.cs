@@ -1,0 +1,159 @@
+using System;
+using System.IO;
+using System.Linq;
+using System.Net;
+using System.Net.Sockets;
+using System.Reflection;
+using System.Windows.Forms;
+using BRINENOR.GK3;
+using BRINENOR.GK3.Forms;
+using JALVANEX;
+using Xunit;
+using GK3Form = BRINENOR.GK3.Forms.Form;
+
+namespace GK3.Tests
+{
+    /// <summary>
+    /// Part 005's start and its window manager. The program runs in an application domain of its
+    /// own, with the program's own configuration file, so its static state (the core, the session)
+    /// is its own; the account stand-in serves it from this domain on a free loopback port.
+    /// </summary>
+    public class ProgramTests : IDisposable
+    {
+        private readonly string dataFolder = Path.Combine(Path.GetTempPath(), "account-" + Guid.NewGuid().ToString("N"));
+        private readonly AccountServer.AccountServer server;
+        private readonly string address;
+
+        public ProgramTests()
+        {
+            var bin = AppDomain.CurrentDomain.BaseDirectory;
+            Directory.CreateDirectory(dataFolder);
+            Directory.CreateDirectory(Path.Combine(bin, "Adapters"));
+            File.Copy(Path.Combine(bin, "data", "users.json"), Path.Combine(dataFolder, "users.json"));
+            var freePort = new TcpListener(IPAddress.Loopback, 0);
+            freePort.Start();
+            address = "http://127.0.0.1:" + ((IPEndPoint)freePort.LocalEndpoint).Port + "/api/";
+            freePort.Stop();
+            server = new AccountServer.AccountServer(address, dataFolder);
+        }
+
+        public void Dispose()
+        {
+            server.Dispose();
+            Directory.Delete(dataFolder, true);
+        }
+
+        private ProgramRunner.Result Run(params string[] args)
+        {
+            var bin = AppDomain.CurrentDomain.BaseDirectory;
+            var setup = new AppDomainSetup { ApplicationBase = bin, ConfigurationFile = Path.Combine(bin, "BRINENOR.GK3.exe.config") };
+            var domain = AppDomain.CreateDomain("GK3", null, setup);
+            try
+            {
+                var runner = (ProgramRunner)domain.CreateInstanceAndUnwrap(typeof(ProgramRunner).Assembly.FullName, typeof(ProgramRunner).FullName);
+                return runner.Run(address, args);
+            }
+            finally
+            {
+                AppDomain.Unload(domain);
+            }
+        }
+
+        [Fact]
+        public void StartShowsTheLauncherLoggedInAndEndsWhenItCloses()
+        {
+            var result = Run("trader", "trader-pass");
+            Assert.True(result.LauncherShown);
+            Assert.Equal("trader", result.User);
+            Assert.Equal(0, result.ExitCode);
+        }
+
+        [Fact]
+        public void FailedLoginEndsTheProgramWithItsMessage()
+        {
+            var result = Run("trader", "analyst-pass");
+            Assert.False(result.LauncherShown);
+            Assert.Contains("Wrong user name or password.", result.Message);
+            Assert.Equal(1, result.ExitCode);
+        }
+
+        [Fact]
+        public void WindowManagerKeepsTheWindowsFrontToBack()
+        {
+            var windowManager = new WindowManager();
+            using (var back = new ActivatedForm { Text = "back" })
+            using (var front = new ActivatedForm { Text = "front" })
+            {
+                windowManager.Add(back);
+                windowManager.Add(front);
+                Assert.Equal(new System.Windows.Forms.Form[] { front, back }, windowManager.ZOrderList);
+                back.Show();
+                front.Show();
+                back.RaiseActivated();
+                Assert.Equal(new System.Windows.Forms.Form[] { back, front }, windowManager.ZOrderList);
+                Assert.Same(windowManager.ZOrderList.First(), back.ZOrderNode.List.First.Value);
+
+                back.Close();
+                Assert.Equal(new System.Windows.Forms.Form[] { front }, windowManager.ZOrderList);
+            }
+        }
+    }
+
+    /// <summary>
+    /// A window that the test activates as the windowing system would, by raising Activated.
+    /// </summary>
+    class ActivatedForm : GK3Form
+    {
+        public void RaiseActivated()
+        {
+            OnActivated(EventArgs.Empty);
+        }
+    }
+
+    /// <summary>
+    /// Runs the program in its domain and plays the user: it closes the launcher once it shows, or
+    /// reads and closes the message box that a failed start shows.
+    /// </summary>
+    public class ProgramRunner : MarshalByRefObject
+    {
+        [Serializable]
+        public class Result
+        {
+            public int ExitCode;
+            public bool LauncherShown;
+            public string User;
+            public string Message;
+        }
+
+        public Result Run(string address, string[] args)
+        {
+            UserSession.ServiceAddress = new Uri(address);
+            var result = new Result();
+            using (var timer = new Timer { Interval = 200 })
+            {
+                timer.Tick += (sender, e) =>
+                {
+                    foreach (System.Windows.Forms.Form form in Application.OpenForms.Cast<System.Windows.Forms.Form>().ToList())
+                    {
+                        if (form is MainForm && form.Visible)
+                        {
+                            timer.Stop();
+                            result.LauncherShown = true;
+                            result.User = Program.UserSession.Username;
+                            form.Close();
+                        }
+                        else if (form.GetType().Name == "MessageBoxForm")
+                        {
+                            timer.Stop();
+                            result.Message = (string)form.GetType().GetField("msgbox_text", BindingFlags.NonPublic | BindingFlags.Instance).GetValue(form);
+                            form.DialogResult = DialogResult.OK;
+                        }
+                    }
+                };
+                timer.Start();
+                result.ExitCode = Program.Main(args);
+            }
+            return result;
+        }
+    }
+}
