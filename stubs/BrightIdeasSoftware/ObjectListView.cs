@@ -67,19 +67,24 @@ namespace BrightIdeasSoftware
 		}
 	}
 
-	/// <summary>The columns of a list. The list's shown columns and its full set of columns are both of this type.</summary>
+	/// <summary>
+	/// The columns of a list: the shown ones, which are the list view's own columns, or the full set
+	/// of the list's columns, shown or not.
+	/// </summary>
 	public class OLVColumnCollection : ListView.ColumnHeaderCollection, IEnumerable<OLVColumn>
 	{
+		private readonly ListView.ColumnHeaderCollection _shown;
 		private readonly List<OLVColumn> _all;
 
-		internal OLVColumnCollection(ListView owner, bool allColumns) : base(owner)
+		internal OLVColumnCollection(ListView owner, ListView.ColumnHeaderCollection shown) : base(owner)
 		{
-			if (allColumns) _all = new List<OLVColumn>();
+			_shown = shown;
+			if (shown == null) _all = new List<OLVColumn>();
 		}
 
 		public override int Add(ColumnHeader value)
 		{
-			if (_all == null) return base.Add(value);
+			if (_all == null) return _shown.Add(value);
 			_all.Add((OLVColumn)value);
 			return _all.Count - 1;
 		}
@@ -96,17 +101,22 @@ namespace BrightIdeasSoftware
 
 		public new int Count
 		{
-			get { return _all != null ? _all.Count : base.Count; }
+			get { return _all != null ? _all.Count : _shown.Count; }
+		}
+
+		public new ColumnHeader this[int index]
+		{
+			get { return _all != null ? _all[index] : _shown[index]; }
 		}
 
 		IEnumerator<OLVColumn> IEnumerable<OLVColumn>.GetEnumerator()
 		{
-			return _all != null ? _all.GetEnumerator() : this.OfType<OLVColumn>().GetEnumerator();
+			return _all != null ? _all.GetEnumerator() : _shown.OfType<OLVColumn>().GetEnumerator();
 		}
 
 		public new IEnumerator GetEnumerator()
 		{
-			return _all != null ? _all.GetEnumerator() : base.GetEnumerator();
+			return _all != null ? _all.GetEnumerator() : _shown.GetEnumerator();
 		}
 
 		IEnumerator IEnumerable.GetEnumerator()
@@ -146,8 +156,8 @@ namespace BrightIdeasSoftware
 
 		public ObjectListView()
 		{
-			_columns = new OLVColumnCollection(this, false);
-			_allColumns = new OLVColumnCollection(this, true);
+			_columns = new OLVColumnCollection(this, base.Columns);
+			_allColumns = new OLVColumnCollection(this, null);
 			View = View.Details;
 			_emptyListLabel = new Label
 			{
