@@ -10,4 +10,6 @@ Public Enum APIServerType
 	Simulator = 2
 	Test = 3
 	Mirror = 4
+	SIM = Simulator
+	GF2 = Unknown
 End Enum

@@ -9,4 +9,5 @@ Public Enum APISystem
 	API = 1
 	APIPlus = 2
 	FIX42 = 3
+	apiMaster = API
 End Enum

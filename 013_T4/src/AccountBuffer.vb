@@ -8,4 +8,6 @@ Public Enum AccountBuffer
 	NoSubscription	'0
 	Buffered		   '1
 	All			   '2
+	None = NoSubscription
+	Month1 = Buffered
 End Enum

@@ -59,4 +59,6 @@ Public Enum AccountCode
 	AgentA7
 	AgentA8
 	AgentA9
+	Unknown = Undefined
+	accOmnibus = [Default]
 End Enum

@@ -14,4 +14,5 @@ Public Enum AccountStatus
 	Disabled = 5            ' portfolio disabled (users can no longer log in, all outstanding holds cancelled)
 	OutsideActiveTime = 6   ' portfolio "resting" until start time is reached (status set during DateTimeActive)
 	NotAccessible = 7       ' portfolio is inaccessible
+	NotConnected = NotAccessible
 End Enum

@@ -22,4 +22,9 @@ Public Enum ActivationType
  Queue = 11 'Join the queue instead of buy best bid
  TriggeredQueue = 12 'triggered until should enter the BBO
  PitFilledQueue = 13 'for when we buy the best bid and the order is pit filled
+ None = Immediate
+ actNone = Immediate
+ Unknown = Undefined
+ Available = Hold
+ LinkedAvailable = Triggered
 End Enum

@@ -7,4 +7,5 @@ Imports System.Reflection
 Public Enum BandwidthType
 	Normal = 0 ' standard API 
 	Reduced = 1 ' API+
+	High = Normal
 End Enum

@@ -11,4 +11,6 @@ Public Enum BillingFee
 	Firm106HJ = 3
 	Lessee106FEmployee = 4
 	CBOEMember = 5
+	Unknown = Undefined
+	bilDefault = Undefined
 End Enum

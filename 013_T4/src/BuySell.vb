@@ -8,4 +8,5 @@ Imports System.Reflection
   Undefined = 0
   Buy = 1
   Sell = -1
+  Unknown = Undefined
  End Enum

@@ -11,4 +11,6 @@ Public Enum CTI
 	Proprietary = 2
 	BrokerMember = 3
 	BrokerCustomer = 4
+	Unknown = Undefined
+	ctiCustomer = BrokerCustomer
 End Enum

@@ -8,4 +8,6 @@ Public Enum ChartDataFormat
 	CSV = 0
 	T4C = 1
 	T4Bin = 2
+	FormatBin = T4Bin
+	Binary = T4Bin
 End Enum 'ChartDataFormat

@@ -9,4 +9,5 @@ Public Enum ChartDataRequestApplication
 	[API]
 	Spreader
 	OptionSheet
+	T4CHART = Chart
 End Enum 'ChartDataRequestApplication

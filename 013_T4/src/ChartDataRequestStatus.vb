@@ -9,4 +9,11 @@ Public Enum ChartDataRequestStatus
  Processinng
  Complete
  Failed
+ None = Pending
+ Idle = Pending
+ NotStarted = Pending
+ Processing = Processinng
+ Success = Complete
+ CompletedSuccess = Complete
+ Failure = Failed
 End Enum 'ChartDataRequestStatus

@@ -12,4 +12,5 @@ Hour
 Day
 TPO
 TickChange
+    ActiveMarket = 7
 End Enum 'ChartDataType

@@ -9,4 +9,6 @@ Public Enum ChartRequestStatus
  Failed
  ExceedsLimits
  NoPermission
+ DataLimitExceeded = ExceedsLimits
+ Failure = Failed
 End Enum

@@ -12,4 +12,5 @@ Public Enum OpenClose
     Undefined = -1
     Open
     Close
+    Unknown = Undefined
 End Enum

@@ -17,4 +17,13 @@ Public Enum ContractType
 	Synthetic = 7
 	BinaryOption = 8
 	UDS = 9
+	Unset = Any
+	OptionChain = [Option]
+	[Call] = OptionCall
+	Put = OptionPut
+	CallOption = OptionCall
+	MarginFX = OptionCall
+	ProRata = OptionCall
+	Spread = Synthetic
+	PKG = UDS
 End Enum 'ContractType

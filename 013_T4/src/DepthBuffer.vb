@@ -15,4 +15,13 @@ Public Enum DepthBuffer
 	All
 	FastTrade
 	TradeOnly ' used when only sales are consumed by depths that know them and blind sales are handled in a back-office only way
+	None = NoSubscription
+	NoDepth = NoSubscription
+	Optimal = Smart
+	Recent = SlowSmart
+	Traded = FastTrade
+	LocalTraded = SlowTrade
+	LocalAll = SmartTrade
+	NegotiatedTrades = TradeOnly
+	IncludeInvisible = [All]
 End Enum

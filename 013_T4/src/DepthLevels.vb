@@ -9,4 +9,7 @@ Public Enum DepthLevels
  BestOnly = 1
  Normal = 10
  [All] = Byte.MaxValue
+ OneLevel = BestOnly
+ NineLevel = Normal
+ Auto = Normal
 End Enum

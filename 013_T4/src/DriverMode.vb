@@ -13,4 +13,15 @@ Public Enum DriverMode
 	WebSite
 	All					 'used for NumDriverCalls == -1, all drivers are used
 	[ExecuteAndQuotePro] = 11    'BrokerAPI & DealerAPI with Orders-Only Heartbeats
+	StandardAccount = ExecuteAndQuote
+	API = ExecuteAndQuote
+	T4TradingLive = ExecuteAndQuote
+	ExecOnly = ExecuteOnly
+	SLAVE = ExecuteOnly
+	FX_ONLY = QuoteOnly
+	ChartDataClient = ChartData
+	HEARTBEAT_TEST = Heartbeat
+	FX_Prices = ExecuteAndQuotePro
+	BCClear = WebTrader
+	T4Price = WebSite
 End Enum

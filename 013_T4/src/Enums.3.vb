@@ -6,6 +6,8 @@ Public Enum PrimaryUserType As Integer
     Secondary
     SecondaryApplied
     SecondaryNotApplied
+    primPrimaryUser = Primary
+    primAlternateUser = Secondary
 End Enum
 
 Public Enum SyntheticCalculation As Integer
@@ -91,6 +93,8 @@ Public Enum Origin As Integer
     PostingManualAndActAuthorisation
     Principal
     MarketMaker
+    Unknown = Undefined
+    orgDerivative = Customer
 End Enum
 
 <System.Reflection.Obfuscation(Feature:="renaming", Exclude:=true)>

@@ -11,6 +11,9 @@ Public Enum PerformanceCtrType As Integer
     Count
     Rate
     RateMinute
+    NumberOfItems32 = Count
+    RateOfCountsPerSecond32 = Rate
+    CounterDeltaPerSample = RateMinute
 End Enum
 
 Public Enum ResourceStringFormatType As Integer
@@ -19,4 +22,8 @@ Public Enum ResourceStringFormatType As Integer
     Colon
     Parentheses
     PreserveAmpersand
+    FWLabel = Colon
+    FWEllipsis = Ellipsis
+    Inline = None
+    Command1 = None
 End Enum

@@ -22,6 +22,23 @@ Public Enum LoginResult As Integer
     PasswordChangeFailed = 16
     PasswordAlreadyUsed
     LockedOut
+    luUnknownError = Unknown
+    luSuccess = Success
+    ResultOK = Success
+    InvalidUser = Failed
+    Failure = Failed
+    ConnectionProblem = UnexpectedDisconnect
+    NotConnected = UnexpectedDisconnect
+    NoResponseFromServer = APIMessageBacklog
+    NewVersionRequired = IncorrectVersion
+    Client_Out_Of_Date_No_Login = IncorrectVersion
+    ResultPasswordExpired = PasswordExpired
+    Current_Password_Expired = PasswordExpired
+    ResultPasswordChangeFailed = PasswordChangeFailed
+    SetPassword_Failed_Complexity_Check = PasswordChangeFailed
+    ResultPasswordReused = PasswordAlreadyUsed
+    SetPassword_Already_Used = PasswordAlreadyUsed
+    User_LockOut = LockedOut
 End Enum
 
 Public Enum LoginState As Integer

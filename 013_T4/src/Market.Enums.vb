@@ -15,6 +15,22 @@ Public Enum MarketMode As Integer
     [Rejected] 'possible simulated?
     Unavailable 'possible simulated
     NoPermission 'user not permissioned: down or delayed data when should be live
+    None = Undefined
+    Null = Undefined
+    Traded = Open
+    Settlement = PreClosed
+    NegotiatedTrades = RestrictedOpen
+    Restricted = RestrictedOpen
+    Lockout = PreClosed
+    Pause = Suspended
+    Outage = Halted
+    Offline = Failed
+    Random = PreCross
+    AuctionOrder = Cross
+    Reference = Expired
+    Timeout = [Rejected]
+    NotAvailable = NoPermission
+    ServerDown = 15
 End Enum
 
 <System.Reflection.Obfuscation(Feature:="renaming", Exclude:=true)>

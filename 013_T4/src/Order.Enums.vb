@@ -21,6 +21,12 @@ Public Enum PriceType As Integer
     SyntheticStopLimit
     RFQ
     Flatten
+    prtMarket = Market
+    prtLimit = Limit
+    prtStopMarket = StopMarket
+    prtStopLimit = StopLimit
+    [Stop] = StopMarket
+    prtStop = Limit
 End Enum
 
 <System.Reflection.Obfuscation(Feature:="renaming", Exclude:=true)>
@@ -32,6 +38,9 @@ Public Enum TimeType As Integer
     CompleteVolume
     MarketOnOpen
     MarketOnClose
+    Day = Normal
+    GTC = GoodTillCancelled
+    GoodTillCanceled = GoodTillCancelled
 End Enum
 
 <System.Reflection.Obfuscation(Feature:="renaming", Exclude:=true)>
@@ -42,6 +51,16 @@ Public Enum ResponsePending As Integer
     Pull
     Status
     NoChange
+    rpndNone = None
+    Idle = None
+    rpndSubmit = Submission
+    _InsertMarketOrder = Submission
+    rpndRevise = Revision
+    _ReviseOrder = Revision
+    rpndPull = Pull
+    _DeleteOrder = Pull
+    rpndStatus = Status
+    rpndChecked = NoChange
 End Enum
 
 <System.Reflection.Obfuscation(Feature:="renaming", Exclude:=true)>
@@ -52,6 +71,18 @@ Public Enum OrderStatus As Integer
     Rejected
     Held
     NoChange
+    stsInactive = None
+    Unsubmitted = None
+    Pending = None
+    Received = None
+    stsWorking = Working
+    Open = Working
+    stsWaiting = Held
+    Suspended = Held
+    stsFinished = Finished
+    Closed = Finished
+    Dead = Rejected
+    Filled = 6
 End Enum
 
 ''' <summary>
@@ -81,6 +112,7 @@ Public Enum OrderType As Integer
     NoStrategyLegFills = 2 ^ 15
     NoDayOrders = 2 ^ 16
     RFQ = 2 ^ 17
+    IM = ImpliedMatching
 End Enum
 
 <System.Reflection.Obfuscation(Feature:="renaming", Exclude:=true)>
@@ -131,6 +163,10 @@ Public Enum OrderLink As Integer
     ClientSynthetic
     Spark2
     Chain2
+    Unknown = None
+    OneCancelsOther = OCO
+    IfThen = Chain2
+    lnkOrdersLinkedByT4 = None
 End Enum
 
 <System.Reflection.Obfuscation(Feature:="renaming", Exclude:=true)>
@@ -171,6 +207,21 @@ Public Enum OrderChange As Integer
     AddPitTradeSuccess
     AddPitTradeFailed
     AddPitTradeRejected
+    chgFailedRevision = RevisionFailed
+    chgFailedPull = PullFailed
+    NewArrival = SubmissionSent
+    NewActive = SubmissionSuccess
+    NewRiskReject = SubmissionRiskRejected
+    NewFail = SubmissionFailed
+    NewReject = SubmissionRejected
+    RevisionAct = RevisionSuccess
+    RevisionRisk = RevisionRiskFailed
+    RevisionFail = RevisionFailed
+    RevisionReject = RevisionRejected
+    Pull = PullSuccess
+    PullFail = PullFailed
+    PullReject = PullRejected
+    TradeUpdate = Trade
 End Enum
 
 Public Enum RevisionType As Integer

@@ -94,4 +94,8 @@ Public Enum StrategyType As Integer
     <Description("BalancedStrip")> [BalancedStrip]
     <Description("UnbalancedStrip")> [UnbalancedStrip]
     <Description("InterContractStrip")> [InterContractStrip]
+    Outright = None
+    Benchmark = None
+    Unset = [Any]
+    stgSpread = CalendarSpread
 End Enum
