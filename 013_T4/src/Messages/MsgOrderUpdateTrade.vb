@@ -1,0 +1,72 @@
+Imports System.IO
+
+Namespace Messages
+    ''' <summary>
+    ''' A fill of an order.
+    ''' </summary>
+    Public Class MsgOrderUpdateTrade : Inherits MsgOrderUpdateBase
+        Public Volume As Integer
+        Public Ticks As Integer
+        Public ResidualVolume As Integer
+        Public WorkingVolume As Integer
+        Public TotalFillVolume As Integer
+        Public Status As OrderStatus
+        Public StatusDetail As String = ""
+        Public Change As OrderChange
+        Public ResponsePending As ResponsePending
+        Public ExchangeTradeID As String = ""
+        Public ContraTrader As String = ""
+        Public ContraBroker As String = ""
+        Public ExchangeSvr As String = ""
+        Public AccountSvr As String = ""
+        Public UserSvr As String = ""
+        Public Time As Date
+        Public ExchangeTime As Date
+        Public TradeDate As Date
+        Public Sub New()
+            MyBase.New(MessageType.OrderTrade, MessageCategory.OrderData)
+        End Sub
+        Protected Overrides Sub WriteFields(ByVal poWriter As BinaryWriter)
+            MyBase.WriteFields(poWriter)
+            poWriter.Write(Volume)
+            poWriter.Write(Ticks)
+            poWriter.Write(ResidualVolume)
+            poWriter.Write(WorkingVolume)
+            poWriter.Write(TotalFillVolume)
+            poWriter.Write(CInt(Status))
+            poWriter.Write(If(StatusDetail, ""))
+            poWriter.Write(CInt(Change))
+            poWriter.Write(CInt(ResponsePending))
+            poWriter.Write(If(ExchangeTradeID, ""))
+            poWriter.Write(If(ContraTrader, ""))
+            poWriter.Write(If(ContraBroker, ""))
+            poWriter.Write(If(ExchangeSvr, ""))
+            poWriter.Write(If(AccountSvr, ""))
+            poWriter.Write(If(UserSvr, ""))
+            poWriter.Write(Time.Ticks)
+            poWriter.Write(ExchangeTime.Ticks)
+            poWriter.Write(TradeDate.Ticks)
+        End Sub
+        Protected Overrides Sub ReadFields(ByVal poReader As BinaryReader)
+            MyBase.ReadFields(poReader)
+            Volume = poReader.ReadInt32
+            Ticks = poReader.ReadInt32
+            ResidualVolume = poReader.ReadInt32
+            WorkingVolume = poReader.ReadInt32
+            TotalFillVolume = poReader.ReadInt32
+            Status = CType(poReader.ReadInt32, OrderStatus)
+            StatusDetail = poReader.ReadString
+            Change = CType(poReader.ReadInt32, OrderChange)
+            ResponsePending = CType(poReader.ReadInt32, ResponsePending)
+            ExchangeTradeID = poReader.ReadString
+            ContraTrader = poReader.ReadString
+            ContraBroker = poReader.ReadString
+            ExchangeSvr = poReader.ReadString
+            AccountSvr = poReader.ReadString
+            UserSvr = poReader.ReadString
+            Time = New Date(poReader.ReadInt64)
+            ExchangeTime = New Date(poReader.ReadInt64)
+            TradeDate = New Date(poReader.ReadInt64)
+        End Sub
+    End Class
+End Namespace
