@@ -509,7 +509,7 @@ Namespace T4.Connections
 
         Protected Function ProcessMessage(ByVal piMsgType As Short, ByVal piMsgVer As Short, ByVal pbData() As Byte) As Boolean
             Try
-                Dim loMessage As Message = Message.GetMessageFromMessageType(piMsgType, piMsgVer, pbData)
+                Dim loMessage As Message = T4.Messages.Message.GetMessageFromMessageType(piMsgType, piMsgVer, pbData)
 
                 If loMessage IsNot Nothing Then
                     ProcessMessage = True

@@ -457,7 +457,7 @@ Namespace T4.Connections
     Protected Function ProcessMessage(ByVal piMsgType As Short, ByVal piMsgVer As Short, ByVal pbData() As Byte) As Boolean
       Try
         'Find appropriate message for this message type
-        Dim loMessage As Message = Message.GetMessageFromMessageType(piMsgType, piMsgVer, pbData)
+        Dim loMessage As Message = T4.Messages.Message.GetMessageFromMessageType(piMsgType, piMsgVer, pbData)
         If Not loMessage Is Nothing Then
           ProcessMessage = True
           Me.ReceiveMessage(loMessage, pbData)

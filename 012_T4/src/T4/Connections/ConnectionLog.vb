@@ -3,7 +3,6 @@ Imports T4.Messages
 Imports System.Text
 Imports T4.Connections.ConnectionSvrConfiguration
 Imports System.Configuration
-Imports System.Windows.Forms
 
 Namespace T4.Connections
     Partial Public Class ConnectionLog
@@ -101,7 +100,7 @@ Namespace T4.Connections
                 ' with "Feed" gives "C:\App\Trace\Feed\".
                 If InStr(psLogPath, ":\") = 0 Then
                     ' Where is the data file
-                    Dim lsAppPath As String = Application.StartupPath
+                    Dim lsAppPath As String = System.Windows.Forms.Application.StartupPath
                     If Right(lsAppPath, 1) = "\" Then lsAppPath = Left(lsAppPath, Len(lsAppPath) - 1)
                     If UCase(Right(lsAppPath, 3)) = "BIN" Then lsAppPath = Left(lsAppPath, Len(lsAppPath) - 3)
                     If Right(lsAppPath, 1) = "\" Then lsAppPath = Left(lsAppPath, Len(lsAppPath) - 1)

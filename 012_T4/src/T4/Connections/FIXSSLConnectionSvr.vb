@@ -61,10 +61,10 @@ Namespace T4.Connections
 
 
             ' Look for certificate 
-            If Strings.Right(Application.StartupPath, 1) <> "\" Then
-               lsCertificateFile = Application.StartupPath & "\" & lsCertificateFile
+            If Strings.Right(System.Windows.Forms.Application.StartupPath, 1) <> "\" Then
+               lsCertificateFile = System.Windows.Forms.Application.StartupPath & "\" & lsCertificateFile
             Else
-               lsCertificateFile = Application.StartupPath & lsCertificateFile
+               lsCertificateFile = System.Windows.Forms.Application.StartupPath & lsCertificateFile
             End If
 
             ' A missing file still lets listening start. Clients are then accepted, but
