@@ -55,6 +55,15 @@ Public Class APIConfiguration
             mbDynamicConnection = False
         End Try
 
+        ProcessConnectionFile(poNode)
+
+    End Sub
+
+    ''' <summary>
+    ''' Reads the server lists and NewVersion of a T4API element: the section itself, and then the
+    ''' connections file that the server names.
+    ''' </summary>
+    Friend Sub ProcessConnectionFile(ByVal poNode As XmlNode)
         ' SingleTagSectionHandler returns the element's attributes as a dictionary. Child
         ' elements and text of NewVersion are not kept.
         Dim oSTH As IConfigurationSectionHandler = New SingleTagSectionHandler
@@ -78,7 +87,6 @@ Public Class APIConfiguration
                 End Select
             End If
         Next
-
     End Sub
 
     ReadOnly Property ConnectionFile() As String

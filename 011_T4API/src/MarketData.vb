@@ -456,7 +456,7 @@ Public Class MarketData
         oMessage.SessionEndTime = pdtSessEndTime
         oMessage.RequestingApplication = ChartDataRequestApplication.T4CHART
 
-        InfoTrace("MarketData.RequestChartDataBatch(), RequestID: {0}, ExchangeID: {1}, ContractID: {2}, MarketID: {3}, DataType: {4}, StartDate: {5:MM/dd/yyyy}, EndDate: {6:MM/dd/yyyy}, Session: {7:HH:mm} to {8:HH:mm}", oMessage.RequestID, psExchangeID, psContractID, psMarketID, penDataType, pdtStartDate, pdtEndDate, pdtSessStartTime, pdtSessEndTime)
+        Tracing.InfoTrace("MarketData.RequestChartDataBatch(), RequestID: {0}, ExchangeID: {1}, ContractID: {2}, MarketID: {3}, DataType: {4}, StartDate: {5:MM/dd/yyyy}, EndDate: {6:MM/dd/yyyy}, Session: {7:HH:mm} to {8:HH:mm}", oMessage.RequestID, psExchangeID, psContractID, psMarketID, penDataType, pdtStartDate, pdtEndDate, pdtSessStartTime, pdtSessEndTime)
 
         ' This uses the chart manager, which is Nothing after Dispose, so chart requests must
         ' not be made once disposed.
@@ -480,7 +480,7 @@ Public Class MarketData
             Dim oMsg As MsgChartDataBatch
             oMsg = CType(poMessage, MsgChartDataBatch)
 
-            InfoTrace("MarketData.moChartManager_ProcessChartData(), RequestID: {0}, Status: {1}", oMsg.RequestID, oMsg.Status)
+            Tracing.InfoTrace("MarketData.moChartManager_ProcessChartData(), RequestID: {0}, Status: {1}", oMsg.RequestID, oMsg.Status)
 
             RaiseEvent ChartDataBatchResponse(oMsg)
 
@@ -488,7 +488,7 @@ Public Class MarketData
             Dim oMsg As MsgChartContractData
             oMsg = CType(poMessage, MsgChartContractData)
 
-            InfoTrace("MarketData.moChartManager_ProcessChartData(), RequestID: {0}, Status: {1}", oMsg.RequestID, oMsg.Status)
+            Tracing.InfoTrace("MarketData.moChartManager_ProcessChartData(), RequestID: {0}, Status: {1}", oMsg.RequestID, oMsg.Status)
 
             RaiseEvent ContractDataResponse(oMsg)
         End If
@@ -507,7 +507,7 @@ Public Class MarketData
         oMessage.ContractID = psContractID
         oMessage.TradeDate = pdtTradeDate
 
-        InfoTrace("MarketData.RequestMarketTradeVolumeData(), ExchangeID: {0}, ContractID: {1}, TradeDate: {2:MM/dd/yyyy}, RequestID: {3}", psExchangeID, psContractID, pdtTradeDate, oMessage.RequestID)
+        Tracing.InfoTrace("MarketData.RequestMarketTradeVolumeData(), ExchangeID: {0}, ContractID: {1}, TradeDate: {2:MM/dd/yyyy}, RequestID: {3}", psExchangeID, psContractID, pdtTradeDate, oMessage.RequestID)
 
         If Me.ChartManager.RequestChartData(oMessage) Then
             Return oMessage.RequestID

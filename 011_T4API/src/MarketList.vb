@@ -197,7 +197,7 @@ Public Class MarketList
 
     End Function
 
-    Friend Function GetFirstMarket(ByVal penStrategyType As StrategyType, ByVal psMarketDetails As String, ByVal pbReturnSomething As Boolean) As Market
+    Friend Function GetFirstMarket(ByVal penStrategyType As StrategyType, Optional ByVal psMarketDetails As String = "", Optional ByVal pbReturnSomething As Boolean = True) As Market
 
         Dim poMarkets = GetSortedList()
 

@@ -1540,7 +1540,7 @@ Public Class Order
             End Get
         End Property
 
-        Public ReadOnly Property ActivationType() As Messages.ActivationType
+        Public ReadOnly Property ActivationType() As T4.ActivationType
             Get
                 Return moHistory.ActivationType
             End Get
@@ -1969,7 +1969,7 @@ Public Class Order
         End Get
     End Property
 
-    Public ReadOnly Property ActivationType() As Messages.ActivationType
+    Public ReadOnly Property ActivationType() As T4.ActivationType
         Get
             Return moUpdateMessage.ActivationType
         End Get

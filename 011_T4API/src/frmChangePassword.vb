@@ -84,8 +84,8 @@ Friend Class frmChangePassword
     Private Sub InitDialog()
 
         ' Runs on every Display call, after the constructor has set the same texts.
-        Me.Text = API.ResourceManager.GetResourceString("Change Password")
-        fraPrompt.Text = API.ResourceManager.GetResourceString("Please enter a new password")
+        Me.Text = ResourceManager.GetResourceString("Change Password")
+        fraPrompt.Text = ResourceManager.GetResourceString("Please enter a new password")
 
     End Sub
 

@@ -8,4 +8,5 @@ Imports System.Reflection
 Public Enum ChartDataResponseFlags
  Empty = 0
  NoCache = 1	 'Indicates that exact data was not returned (i.e, different intraday segmentation).  If this is set and ChartDataType < Day, no cache should be used because it's probably unadjusted for splits, etc.
+ NoDiskCache = NoCache
 End Enum

@@ -13,4 +13,5 @@ Public Enum OpenClose
     Open
     Close
     Unknown = Undefined
+    None = Undefined
 End Enum

@@ -128,6 +128,9 @@ Public Class ResourceManager
 	Public Shared Function GetResourceEnumString(ByVal pricetype As PriceType) As String
 		Return GetResourceString(pricetype.ToString)
 	End Function
+	Public Shared Function GetResourceEnumString(ByVal strategytype As StrategyType) As String
+		Return GetResourceString(strategytype.ToString)
+	End Function
 
 	Public Shared Function GetResourceString(ByVal resname As String, ByVal wildcards As Boolean, ByVal suppresswarning As Boolean) As String
 		Return GetResourceString(resname, wildcards, suppresswarning, Nothing)
