@@ -56,7 +56,7 @@ Public Class ZipUtil
 		Dim loStatus As zlibStatus = zlibStatus.OK
 
 		' note the use of procedures by reference here - that's why we're using ByRef destLen
-		loStatus = Uncompress(lbDest, liDestLen, pbSrc, pbSrc.Length)
+		loStatus = ZlibUncompress(lbDest, liDestLen, pbSrc)
 
 		' handle possible return values from Uncompress()
 		If (loStatus = zlibStatus.OK) Or (pbIgnoreDataErrors And (loStatus = zlibStatus.DataError)) Then
@@ -91,7 +91,7 @@ Public Class ZipUtil
 		Dim loStatus As zlibStatus
 
 		' note the use of procedures by reference here - that's why we're using ByRef liDestLen
-		loStatus = Compress(lbDest, liDestLen, pbSrc, pbSrc.Length)
+		loStatus = ZlibCompress(lbDest, liDestLen, pbSrc)
 
 		' handle possible return values from Compress()
 		If (loStatus = zlibStatus.OK) Then
