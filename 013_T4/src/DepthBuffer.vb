@@ -21,7 +21,7 @@ Public Enum DepthBuffer
 	Recent = SlowSmart
 	Traded = FastTrade
 	LocalTraded = SlowTrade
-	LocalAll = SmartTrade
+	LocalAll = FastSmart
 	NegotiatedTrades = TradeOnly
-	IncludeInvisible = [All]
+	IncludeInvisible = SlowSmart
 End Enum

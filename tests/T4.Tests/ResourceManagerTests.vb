@@ -9,6 +9,8 @@ Public Class ResourceManagerTests
         Assert.Equal("Connecting...", ResourceManager.GetResourceString("Connecting", ResourceStringFormatType.FWEllipsis))
         Assert.Equal("Held", ResourceManager.GetResourceEnumString(OrderStatus.Held))
         Assert.Equal("PreClosed", ResourceManager.GetResourceEnumString(MarketMode.PreClosed))
+        Assert.Equal("Calendar Spreads", ResourceManager.GetResourceEnumString(StrategyType.CalendarSpread))
+        Assert.Equal("CoveredBox", ResourceManager.GetResourceEnumString(StrategyType.CoveredBox))
     End Sub
 
 End Class
