@@ -6,8 +6,17 @@ Public Class PerformanceTimer
  Public Shared ReadOnly TicksPerSecond As Long
  Private Declare Function QueryPerformanceFrequency Lib "kernel32.dll" (ByRef frequency As Long) As Integer
  Private Declare Function QueryPerformanceCounter Lib "kernel32.dll" (ByRef tick As Long) As Integer
+ ''' <summary>
+ ''' True where kernel32 is missing (Mono); Stopwatch then reads the same high-resolution counter.
+ ''' </summary>
+ Private Shared ReadOnly mbManaged As Boolean
  Shared Sub New()
-  QueryPerformanceFrequency(TicksPerSecond)
+  Try
+   QueryPerformanceFrequency(TicksPerSecond)
+  Catch ex As Exception When TypeOf ex Is EntryPointNotFoundException OrElse TypeOf ex Is DllNotFoundException
+   mbManaged = True
+   TicksPerSecond = Stopwatch.Frequency
+  End Try
  End Sub
  Public Sub New()
   If TicksPerSecond = 0 Then Throw New InvalidOperationException("Computer does not support high resolution timing.")
@@ -52,10 +61,10 @@ Public Class PerformanceTimer
  End Property
 
  Public Sub Start()
-  QueryPerformanceCounter(_start)
+  If mbManaged Then _start = Stopwatch.GetTimestamp Else QueryPerformanceCounter(_start)
  End Sub
  Public Sub [Stop]()
-  QueryPerformanceCounter(_stop)
+  If mbManaged Then _stop = Stopwatch.GetTimestamp Else QueryPerformanceCounter(_stop)
   ' Clamped to at least one tick. Repeated Stop calls all measure from the same Start.
   _ElapsedTicks = Math.Max(_stop - _start, 1)
   ' Example: 25,000 ticks at 10,000,000 ticks per second gives 2.5 ms.
