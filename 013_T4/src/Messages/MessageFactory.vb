@@ -89,8 +89,6 @@ Namespace Messages
                     Return New MsgOrderRevision2
                 Case MessageType.OrderPull2
                     Return New MsgOrderPull2
-                Case MessageType.OrderStatusRequest
-                    Return New MsgOrderStatusRequest
                 Case MessageType.OrderTag
                     Return New MsgOrderTag
                 Case MessageType.ExchangeRequest
@@ -159,6 +157,8 @@ Namespace Messages
                     Return New MsgOrderRevision
                 Case MessageType.OrderPull
                     Return New MsgOrderPull
+                Case MessageType.OrderStatusRequest
+                    Return New MsgOrderStatusRequest
                 Case MessageType.MARKET_DEPTH
                     Return New MsgMarketDepth
                 Case MessageType.MARKET_TRADEVOLUME

@@ -4,16 +4,7 @@ Namespace Messages
     ''' <summary>
     ''' Pulls orders of one account and market.
     ''' </summary>
-    Public Class MsgOrderPull2 : Inherits Message
-        Public AccountID As String = ""
-        Public MarketID As String = ""
-        Public ExchangeID As String = ""
-        Public Time As Date
-        Public ExchangeLoginID As String = ""
-        Public ExchangeLocation As String = ""
-        Public PrimaryUser As PrimaryUserType
-        Public UserID As String = ""
-        Public UserName As String = ""
+    Public Class MsgOrderPull2 : Inherits MsgOrderRequestBase
         Public ReadOnly Orders As New List(Of Order)
         Public Sub New()
             MyBase.New(MessageType.OrderPull2, MessageCategory.OrderData)
@@ -30,30 +21,14 @@ Namespace Messages
             Return loOrder
         End Function
         Protected Overrides Sub WriteFields(ByVal poWriter As BinaryWriter)
-            poWriter.Write(If(AccountID, ""))
-            poWriter.Write(If(MarketID, ""))
-            poWriter.Write(If(ExchangeID, ""))
-            poWriter.Write(Time.Ticks)
-            poWriter.Write(If(ExchangeLoginID, ""))
-            poWriter.Write(If(ExchangeLocation, ""))
-            poWriter.Write(CInt(PrimaryUser))
-            poWriter.Write(If(UserID, ""))
-            poWriter.Write(If(UserName, ""))
+            MyBase.WriteFields(poWriter)
             poWriter.Write(Orders.Count)
             For Each loItem As Order In Orders
                 loItem.Write(poWriter)
             Next
         End Sub
         Protected Overrides Sub ReadFields(ByVal poReader As BinaryReader)
-            AccountID = poReader.ReadString
-            MarketID = poReader.ReadString
-            ExchangeID = poReader.ReadString
-            Time = New Date(poReader.ReadInt64)
-            ExchangeLoginID = poReader.ReadString
-            ExchangeLocation = poReader.ReadString
-            PrimaryUser = CType(poReader.ReadInt32, PrimaryUserType)
-            UserID = poReader.ReadString
-            UserName = poReader.ReadString
+            MyBase.ReadFields(poReader)
             Orders.Clear()
             For liIndex As Integer = 1 To poReader.ReadInt32
                 Dim loItem As New Order
@@ -62,7 +37,7 @@ Namespace Messages
             Next
         End Sub
         ''' <summary>
-        ''' One order to pull.
+        ''' One order to pull, or to ask the status of.
         ''' </summary>
         Public Class Order
             Public UniqueID As String = ""

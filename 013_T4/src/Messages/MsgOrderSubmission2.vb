@@ -4,16 +4,7 @@ Namespace Messages
     ''' <summary>
     ''' Submits new orders for one account and market. Linked orders share OrdersLinked.
     ''' </summary>
-    Public Class MsgOrderSubmission2 : Inherits Message
-        Public AccountID As String = ""
-        Public MarketID As String = ""
-        Public ExchangeID As String = ""
-        Public Time As Date
-        Public ExchangeLoginID As String = ""
-        Public ExchangeLocation As String = ""
-        Public PrimaryUser As PrimaryUserType
-        Public UserID As String = ""
-        Public UserName As String = ""
+    Public Class MsgOrderSubmission2 : Inherits MsgOrderRequestBase
         Public OrdersLinked As String = ""
         Public OrderLink As OrderLink
         Public AccountNumber As String = ""
@@ -41,15 +32,7 @@ Namespace Messages
             Return loOrder
         End Function
         Protected Overrides Sub WriteFields(ByVal poWriter As BinaryWriter)
-            poWriter.Write(If(AccountID, ""))
-            poWriter.Write(If(MarketID, ""))
-            poWriter.Write(If(ExchangeID, ""))
-            poWriter.Write(Time.Ticks)
-            poWriter.Write(If(ExchangeLoginID, ""))
-            poWriter.Write(If(ExchangeLocation, ""))
-            poWriter.Write(CInt(PrimaryUser))
-            poWriter.Write(If(UserID, ""))
-            poWriter.Write(If(UserName, ""))
+            MyBase.WriteFields(poWriter)
             poWriter.Write(If(OrdersLinked, ""))
             poWriter.Write(CInt(OrderLink))
             poWriter.Write(If(AccountNumber, ""))
@@ -67,15 +50,7 @@ Namespace Messages
             Next
         End Sub
         Protected Overrides Sub ReadFields(ByVal poReader As BinaryReader)
-            AccountID = poReader.ReadString
-            MarketID = poReader.ReadString
-            ExchangeID = poReader.ReadString
-            Time = New Date(poReader.ReadInt64)
-            ExchangeLoginID = poReader.ReadString
-            ExchangeLocation = poReader.ReadString
-            PrimaryUser = CType(poReader.ReadInt32, PrimaryUserType)
-            UserID = poReader.ReadString
-            UserName = poReader.ReadString
+            MyBase.ReadFields(poReader)
             OrdersLinked = poReader.ReadString
             OrderLink = CType(poReader.ReadInt32, OrderLink)
             AccountNumber = poReader.ReadString

@@ -36,6 +36,7 @@ Partial Public MustInherit Class Connection
 	''' </summary>
 	Public Enum BatchSetting
 		None = 0						' Sent individually, and passed on to the app individually
+		NO_BATCH = None
 		Any = 1							' Batched in any way - this includes COMPRESSED
 		AnyNoCompression = 3			' Batched in any way, but NOT COMPRESSED as passed to the app individually
 	End Enum
