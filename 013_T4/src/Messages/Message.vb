@@ -5,7 +5,7 @@ Imports System.Text
 Namespace Messages
     ''' <summary>
     ''' Base for messages with a binary and an XML form. The binary form is built on the first read
-    ''' of Bytes and cached until Unprepared is called. Derived classes write and read their fields
+    ''' of Bytes and cached, so fields changed after that are not sent. Derived classes write and read their fields
     ''' in WriteFields and ReadFields, always in the same order, with a BinaryWriter over UTF-8:
     ''' strings as length-prefixed UTF-8, enums as Int32, dates as Int64 ticks.
     ''' </summary>
@@ -65,11 +65,6 @@ Namespace Messages
                 miMessageVersion = piValue
             End Set
         End Property
-        Public ReadOnly Property Prepared() As Boolean
-            Get
-                Return mbPrepared
-            End Get
-        End Property
         ''' <summary>
         ''' Milliseconds since the message was created.
         ''' </summary>
@@ -78,14 +73,6 @@ Namespace Messages
                 Return (Stopwatch.GetTimestamp - mlCreated) * 1000.0R / Stopwatch.Frequency
             End Get
         End Property
-        ''' <summary>
-        ''' Call this after changing fields, or Bytes keeps returning the array built earlier.
-        ''' </summary>
-        Public Sub Unprepared()
-            SyncLock SyncRoot
-                mbPrepared = False
-            End SyncLock
-        End Sub
         'Bytes.
         Public Property Bytes() As Byte()
             Get
@@ -208,9 +195,6 @@ Namespace Messages
                 Return Bytes.Length
             End Get
         End Property
-        Shared Function GetMessageFromMessageType(ByVal penMsgType As MessageType, ByVal piMsgVer As Short) As Message
-            Return Message.GetMessageFromMessageType(CShort(penMsgType), piMsgVer)
-        End Function
         ''' <summary>
         ''' Maps a wire type code to a message read from pbData. Unknown codes give Nothing, which
         ''' callers must handle; bytes that do not hold the type's fields throw.

@@ -42,12 +42,6 @@ Namespace Messages
         Public Function GetEnumerator() As System.Collections.IEnumerator
             Return moCol.GetEnumerator
         End Function
-        Public Sub Remove(ByVal index As Integer)
-            moCol.RemoveAt(index)
-        End Sub
-        Public Sub Clear()
-            moCol.Clear()
-        End Sub
         '------------------------------------------------------------------------------------------------------
         ' Layout: Int16 count, then for each message an Int16 type, Int16 version, Int32 length and
         ' the bytes.

@@ -2,8 +2,7 @@ Imports System.IO
 
 Namespace Messages
     ''' <summary>
-    ''' One market with its price format. ExpiryDate is yyyyMM00-style, year times 10000 plus
-    ''' month times 100.
+    ''' One market with its price format. ExpiryDate is a yyyyMMdd number.
     ''' </summary>
     Public Class MsgMarketDetails : Inherits Message
         Public MarketID As String = ""
@@ -40,13 +39,6 @@ Namespace Messages
         ''' The legs of a strategy market.
         ''' </summary>
         Public Class LegList : Inherits List(Of LegItem)
-            Public Overloads Function Add(ByVal psMarketID As String, ByVal piVolume As Integer) As LegItem
-                Dim loLeg As New LegItem
-                loLeg.MarketID = psMarketID
-                loLeg.Volume = piVolume
-                Add(loLeg)
-                Return loLeg
-            End Function
         End Class
         Protected Overrides Sub WriteFields(ByVal poWriter As BinaryWriter)
             poWriter.Write(If(MarketID, ""))
