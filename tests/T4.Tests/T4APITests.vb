@@ -21,7 +21,7 @@ Public Class T4APITests
     Private Const Flags As BindingFlags = BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public
 
     Private moListener As ConnectionSvr
-    Private moServer As Connection
+    Private ReadOnly moServers As New List(Of Connection)
     Private ReadOnly moConnected As New ManualResetEvent(False)
     Private ReadOnly moReceived As New List(Of Message)
     Private ReadOnly moGotMessage As New AutoResetEvent(False)
@@ -50,8 +50,11 @@ Public Class T4APITests
     End Function
 
     Private Sub OnServerConnection(ByVal poServer As ConnectionSvr, ByVal poConnection As Connection)
-        moServer = poConnection
+        SyncLock moServers
+            moServers.Add(poConnection)
+        End SyncLock
         AddHandler poConnection.Message, Sub(poCon As Connection, poMessage As Message)
+                                             poMessage.TagData1 = poCon
                                              SyncLock moReceived
                                                  moReceived.Add(poMessage)
                                              End SyncLock
@@ -80,9 +83,21 @@ Public Class T4APITests
         Loop
     End Function
 
+    ''' <summary>
+    ''' Sends the server's messages on the connection that a request came on.
+    ''' </summary>
+    Private Shared Sub ReplyTo(ByVal poRequest As Message, ByVal ParamArray paMessages() As Message)
+        For Each loMessage As Message In paMessages
+            Assert.True(CType(poRequest.TagData1, Connection).SendMessage(loMessage))
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Sends the server's messages on the API's first connection.
+    ''' </summary>
     Private Sub Reply(ByVal ParamArray paMessages() As Message)
         For Each loMessage As Message In paMessages
-            Assert.True(moServer.SendMessage(loMessage))
+            Assert.True(moServers(0).SendMessage(loMessage))
         Next
     End Sub
 
@@ -211,5 +226,197 @@ Public Class T4APITests
         Assert.False(lbSuccess)
         Assert.Equal("", loHost.UserID)
     End Sub
+
+    ''' <summary>
+    ''' Loads the exchange list, the exchange's contracts and the contract's markets, answering
+    ''' each request the API sends; returns the market.
+    ''' </summary>
+    Private Function MarketLoaded(ByVal poHost As Host) As Market
+        Sent(Of MsgExchangeRequest)()
+        Dim loExchanges As New MsgExchangeDetailsMulti
+        loExchanges.Add(New MsgExchangeDetails2 With {.ExchangeID = "CME", .Description = "Chicago", .ContractType = ContractType.Future, .HasPermission = True})
+        loExchanges.Add(New MsgExchangeDetails2 With {.ExchangeID = "EUX", .Description = "Eurex", .ContractType = ContractType.Future, .HasPermission = True})
+        Reply(loExchanges)
+        WaitUntil(Function() poHost.MarketData.Exchanges.Complete, "the exchange list did not complete")
+
+        Dim loContracts As ContractList = poHost.MarketData.Exchanges("CME").Contracts
+        Dim loContractRequest As MsgContractRequest = Sent(Of MsgContractRequest)()
+        Assert.Equal("CME", loContractRequest.ExchangeID)
+        Dim loContractDetails As New MsgContractDetailsMulti With {.ExchangeID = "CME"}
+        loContractDetails.Add(New MsgContractDetails2 With {.ExchangeID = "CME", .ContractID = "ES", .Description = "E-mini S&P", .ContractType = ContractType.Future, .Currency = "USD"})
+        ReplyTo(loContractRequest, loContractDetails)
+        WaitUntil(Function() loContracts.Complete, "the contract list did not complete")
+
+        Dim loMarkets As MarketList = loContracts("ES").Markets
+        Dim loFilter As MsgMarketFilterRequest = Sent(Of MsgMarketFilterRequest)()
+        Assert.Equal("ES", loFilter.ContractID)
+        Dim loMarketDetails As New MsgMarketDetailsMulti With {.FilterID = loFilter.FilterID}
+        For Each lsMonth As String In {"H", "M"}
+            loMarketDetails.Add(New MsgMarketDetails With {.MarketID = "XCME_ES_" & lsMonth, .ExchangeID = "CME", .ContractID = "ES",
+                                .Description = "ES " & lsMonth, .ContractType = ContractType.Future, .StrategyType = StrategyType.None,
+                                .ExpiryDate = If(lsMonth = "H", 20250300, 20250600), .Numerator = 25, .Denominator = 100, .PriceCode = "", .TickValue = 12.5})
+        Next
+        ReplyTo(loFilter, loMarketDetails)
+        WaitUntil(Function() loMarkets.Complete, "the market list did not complete")
+        Return poHost.MarketData.Markets("XCME_ES_H")
+    End Function
+
+    ''' <summary>
+    ''' Hands the API the user's account list, subscribes to the account and completes it with
+    ''' its details, balance and one position in the market.
+    ''' </summary>
+    Private Function AccountLoaded(ByVal poHost As Host, ByVal poMarket As Market) As Account
+        Dim lbListed As Boolean = False
+        AddHandler poHost.Accounts.AccountListComplete, Sub(poAccounts As AccountList) lbListed = True
+        Dim loListRequest As MsgAccountList = Sent(Of MsgAccountList)()
+        Dim loList As New MsgAccountList2 With {.UserID = "U1"}
+        loList.Accounts.Add(New MsgAccountList2.Account With {.AccountID = "A1", .Account = "Trading one"})
+        ReplyTo(loListRequest, loList, New MsgAccountListComplete With {.UserID = "U1"})
+        WaitUntil(Function() lbListed, "AccountListComplete was not raised")
+        Dim loAccount As Account = poHost.Accounts("A1")
+
+        loAccount.Subscribe()
+        Dim loSubscribe As MsgAccountSubscribe = Sent(Of MsgAccountSubscribe)()
+        Assert.Equal("A1", loSubscribe.Accounts.Single().AccountID)
+        Dim loComplete As New MsgAccountComplete
+        loComplete.AccountIDs.Add("A1")
+        ReplyTo(loSubscribe,
+                New MsgAccountDetails With {.AccountID = "A1", .Account = "Trading one", .Enabled = True},
+                New MsgAccountUpdate2 With {.AccountID = "A1", .Status = AccountStatus.OK, .Balance = 10000, .RPL = 250},
+                New MsgAccountPosition2 With {.AccountID = "A1", .MarketID = poMarket.MarketID, .Buys = 3, .Sells = 1, .WorkingBuys = 2},
+                loComplete)
+        WaitUntil(Function() loAccount.Complete, "the account did not complete")
+        Return loAccount
+    End Function
+
+    <Fact>
+    Public Sub ExchangesContractsAndMarketsLoad()
+        Dim loHost As Host = LoggedIn()
+        Dim loMarket As Market = MarketLoaded(loHost)
+
+        Assert.Equal(2, loHost.MarketData.Exchanges.Count)
+        Assert.Equal("Eurex", loHost.MarketData.Exchanges("EUX").Description)
+        Dim loContract As Contract = loHost.MarketData.Exchanges("CME").Contracts("ES")
+        Assert.Equal("E-mini S&P", loContract.Description)
+        Assert.Equal(2, loContract.Markets.Count)
+        Assert.Equal("ES H", loMarket.Description)
+        Assert.Same(loContract, loMarket.Contract)
+        Assert.Equal(5000.25, loMarket.ConvertTicks(500025), 6)
+        Assert.Equal(500025, loMarket.ConvertPrice(5000.25))
+    End Sub
+
+    <Fact>
+    Public Sub AccountListAndPositions()
+        Dim loHost As Host = LoggedIn()
+        Dim loMarket As Market = MarketLoaded(loHost)
+        Dim loAccount As Account = AccountLoaded(loHost, loMarket)
+
+        Assert.Equal(1, loHost.Accounts.Count)
+        Assert.Equal(10000.0, loAccount.Balance)
+        Dim loPosition As Position = loAccount.Positions(loMarket)
+        Assert.Equal(2, loPosition.Net)
+        Assert.Equal(2, loPosition.WorkingBuys)
+        ' An open position wants prices to value it, so the API subscribes to the market's depth.
+        Assert.Equal(loMarket.MarketID, Sent(Of MsgMarketDepthSubscribe)().MarketID)
+    End Sub
+
+    <Fact>
+    Public Sub DepthSnapshotAndUpdates()
+        Dim loHost As Host = LoggedIn()
+        Dim loMarket As Market = MarketLoaded(loHost)
+        Dim liUpdates As Integer = 0
+        AddHandler loMarket.MarketDepthUpdate, Sub(poMarket As Market) Interlocked.Increment(liUpdates)
+
+        loMarket.DepthSubscribe(DepthBuffer.Smart, DepthLevels.Normal)
+        Dim loSubscribe As MsgMarketDepthSubscribe = Sent(Of MsgMarketDepthSubscribe)()
+        Assert.Equal(("XCME_ES_H", "CME", "ES"), (loSubscribe.MarketID, loSubscribe.ExchangeID, loSubscribe.ContractID))
+        Assert.Equal(DepthBuffer.Smart, loSubscribe.DepthBuffer)
+        Assert.Equal(DepthLevels.Normal, loSubscribe.DepthLevels)
+
+        Dim loDepth As New MsgMarketDepth With {.MarketID = "XCME_ES_H", .Mode = MarketMode.Open, .TotalTradedVolume = 100, .LastTradeTicks = 500000, .LastTradeVolume = 4}
+        loDepth.UpdateDepthItem(BuySell.Buy, 499975, 7, 499975, 1, False)
+        loDepth.UpdateDepthItem(BuySell.Buy, 500000, 5, 500000, 1, False)
+        loDepth.UpdateDepthItem(BuySell.Sell, 500025, 3, 500025, 1, False)
+        ReplyTo(loSubscribe, loDepth)
+        WaitUntil(Function() liUpdates = 1, "the snapshot raised no depth update")
+        Assert.Equal(2, loMarket.LastDepth.Bids.Count)
+        Assert.Equal(500000, loMarket.LastDepth.Bids(0).Ticks)
+        Assert.Equal(500025, loMarket.LastDepth.Offers(0).Ticks)
+        Assert.Equal(3, loMarket.LastDepth.Offers(0).Volume)
+
+        ' The best bid is taken out and a better offer comes in.
+        Dim loBids As New MsgMarketDepthUpdate With {.MarketID = "XCME_ES_H", .BuySell = BuySell.Buy, .Sequence = 2}
+        loBids.Items.Add(New MsgMarketDepthUpdate.DepthItem With {.Ticks = 500000, .Volume = 0})
+        Dim loOffers As New MsgMarketDepthUpdate With {.MarketID = "XCME_ES_H", .BuySell = BuySell.Sell, .Sequence = 3}
+        loOffers.Items.Add(New MsgMarketDepthUpdate.DepthItem With {.Ticks = 500000, .Volume = 9})
+        ReplyTo(loSubscribe, loBids, loOffers)
+        WaitUntil(Function() liUpdates = 3, "the updates raised no depth update")
+        Assert.Equal(1, loMarket.LastDepth.Bids.Count)
+        Assert.Equal(499975, loMarket.LastDepth.Bids(0).Ticks)
+        Assert.Equal(2, loMarket.LastDepth.Offers.Count)
+        Assert.Equal(500000, loMarket.LastDepth.Offers(0).Ticks)
+        Assert.Equal(9, loMarket.LastDepth.Offers(0).Volume)
+    End Sub
+
+    <Fact>
+    Public Sub OrderSubmittedRevisedPulledAndFilled()
+        Dim loHost As Host = LoggedIn()
+        Dim loMarket As Market = MarketLoaded(loHost)
+        Dim loAccount As Account = AccountLoaded(loHost, loMarket)
+        Dim loFills As New List(Of Order.Trade)
+        AddHandler loHost.Accounts.OrderFill, Sub(poAccount As Account, poPosition As Position, poOrder As Order, poTrade As Order.Trade)
+                                                  SyncLock loFills
+                                                      loFills.Add(poTrade)
+                                                  End SyncLock
+                                              End Sub
+
+        Dim loOrder As Order = loAccount.Positions(loMarket).SubmitNewOrder(BuySell.Buy, PriceType.Limit, TimeType.Normal, 5, 5000.0R)
+        Dim loSubmission As MsgOrderSubmission2 = Sent(Of MsgOrderSubmission2)()
+        Assert.Equal(("A1", "XCME_ES_H", "CME"), (loSubmission.AccountID, loSubmission.MarketID, loSubmission.ExchangeID))
+        Dim loSubmitted As MsgOrderSubmission2.Order = loSubmission.Orders.Single()
+        Assert.Equal(loOrder.UniqueID, loSubmitted.UniqueID)
+        Assert.Equal((BuySell.Buy, PriceType.Limit, 5, 500000), (loSubmitted.BuySell, loSubmitted.PriceType, loSubmitted.Volume, loSubmitted.LimitTicks))
+        Assert.Equal(ResponsePending.Submission, loOrder.ResponsePending)
+
+        Dim loWorking As New MsgOrderUpdate With {.UniqueID = loOrder.UniqueID, .AccountID = "A1", .MarketID = "XCME_ES_H", .ExchangeID = "CME",
+                                                  .BuySell = BuySell.Buy, .PriceType = PriceType.Limit, .TimeType = TimeType.Normal,
+                                                  .Status = OrderStatus.Working, .ResponsePending = ResponsePending.None, .Change = OrderChange.SubmissionSuccess,
+                                                  .CurrentVolume = 5, .NewVolume = 5, .WorkingVolume = 5, .CurrentLimitTicks = 500000, .NewLimitTicks = 500000}
+        ReplyTo(loSubmission, Updates(loWorking))
+        WaitUntil(Function() loOrder.IsWorking, "the order did not start working")
+
+        Assert.True(loOrder.ReviseTicks(5, 499975))
+        Dim loRevised As MsgOrderRevision2.Order = Sent(Of MsgOrderRevision2)().Orders.Single()
+        Assert.Equal((loOrder.UniqueID, 5, 499975), (loRevised.UniqueID, loRevised.Volume, loRevised.LimitTicks))
+        Assert.Equal(ResponsePending.Revision, loOrder.ResponsePending)
+        Assert.False(loOrder.ReviseTicks(4, 499975), "a second revision went out while the first was pending")
+        ReplyTo(loSubmission, Updates(Status(loOrder, OrderChange.RevisionSuccess, OrderStatus.Working, 5, 499975)))
+        WaitUntil(Function() loOrder.CurrentLimitTicks = 499975, "the revision was not applied")
+        Assert.Equal(ResponsePending.None, loOrder.ResponsePending)
+
+        ReplyTo(loSubmission, Updates(New MsgOrderUpdateTrade With {.UniqueID = loOrder.UniqueID, .Change = OrderChange.Trade, .Status = OrderStatus.Working,
+                                                                    .Volume = 2, .Ticks = 499975, .WorkingVolume = 3, .TotalFillVolume = 2}))
+        WaitUntil(Function() loFills.Count = 1, "OrderFill was not raised")
+        Assert.Equal((2, 499975), (loFills(0).Volume, loFills(0).Ticks))
+        Assert.Equal((2, 3), (loOrder.TotalFillVolume, loOrder.WorkingVolume))
+
+        Assert.True(loOrder.Pull())
+        Assert.Equal(loOrder.UniqueID, Sent(Of MsgOrderPull2)().Orders.Single().UniqueID)
+        ReplyTo(loSubmission, Updates(Status(loOrder, OrderChange.PullSuccess, OrderStatus.Finished, 0, 499975)))
+        WaitUntil(Function() loOrder.Status = OrderStatus.Finished, "the pull was not applied")
+        Assert.Equal(0, loOrder.WorkingVolume)
+    End Sub
+
+    Private Shared Function Updates(ByVal poUpdate As MsgOrderUpdateBase) As MsgOrderUpdateMulti
+        Dim loUpdates As New MsgOrderUpdateMulti With {.AccountID = "A1", .MarketID = "XCME_ES_H"}
+        loUpdates.Add(poUpdate)
+        Return loUpdates
+    End Function
+
+    Private Shared Function Status(ByVal poOrder As Order, ByVal penChange As OrderChange, ByVal penStatus As OrderStatus, ByVal piWorking As Integer, ByVal piLimitTicks As Integer) As MsgOrderUpdateStatus
+        Return New MsgOrderUpdateStatus With {.UniqueID = poOrder.UniqueID, .Change = penChange, .Status = penStatus, .ResponsePending = ResponsePending.None,
+                                              .PriceType = PriceType.Limit, .CurrentVolume = 5, .NewVolume = 5, .WorkingVolume = piWorking,
+                                              .CurrentLimitTicks = piLimitTicks, .NewLimitTicks = piLimitTicks}
+    End Function
 
 End Class
