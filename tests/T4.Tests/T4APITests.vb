@@ -129,7 +129,7 @@ Public Class T4APITests
         SetField(loHost, "msAppName", "Tests")
         SetField(loHost, "msSpecificServer", "")
         Dim loConfig As New XmlDocument
-        loConfig.LoadXml(String.Format("<T4API URL='http://localhost'><Connections><Local Type='SocketConnection' HostAddress='127.0.0.1:{0}' Description='Local' Timer='1000'/></Connections></T4API>", liPort))
+        loConfig.LoadXml(String.Format("<T4API URL='http://localhost'><Connections><Local Type='SocketConnection' HostAddress='127.0.0.1:{0}' Description='Local' Timer='1000'/></Connections><ChartDataConnections><Chart Type='SocketConnection' HostAddress='127.0.0.1:{0}' Description='Chart' Timer='1000'/></ChartDataConnections></T4API>", liPort))
         SetField(loHost, "moConfig", New APIConfigurationSectionHandler().Create(Nothing, Nothing, loConfig.DocumentElement))
         SetField(loHost, "moPerformance", Make("Performance"))
         SetField(loHost, "moMarketData", Make("MarketData", loHost))
@@ -405,6 +405,52 @@ Public Class T4APITests
         ReplyTo(loSubmission, Updates(Status(loOrder, OrderChange.PullSuccess, OrderStatus.Finished, 0, 499975)))
         WaitUntil(Function() loOrder.Status = OrderStatus.Finished, "the pull was not applied")
         Assert.Equal(0, loOrder.WorkingVolume)
+    End Sub
+
+    <Fact>
+    Public Sub ChartDataBatchIsReadIntoBars()
+        Dim loHost As Host = LoggedIn()
+        Dim loMarket As Market = MarketLoaded(loHost)
+        ' Days already in the chart cache are not asked for again, so the cache starts empty.
+        Dim lsCache As String = CStr(GetType(Host).Assembly.GetType("T4.API.ChartDataCacheManager").GetMethod("GetConfiguredDiskCache").Invoke(Nothing, Nothing))
+        If IO.File.Exists(lsCache) Then IO.File.Delete(lsCache)
+        Dim ldTradeDate As Date = Date.Today.AddDays(-3)
+        Dim loDone As New ManualResetEvent(False)
+
+        Dim loRequest As IChartDataRequest = loMarket.BeginRequestChartData(ldTradeDate, ldTradeDate, ChartDataType.Minute, Sub(poRequest As IChartDataRequest) loDone.Set())
+
+        ' Chart data has a connection of its own, which logs in as the main one did.
+        Dim loChartLogin As MsgLogin = Sent(Of MsgLogin)()
+        ReplyTo(loChartLogin, LoginResponse(loChartLogin, LoginResult.Success))
+        Dim loAsk As MsgChartDataBatchRequest = Sent(Of MsgChartDataBatchRequest)()
+        Assert.Equal(("CME", "ES", "XCME_ES_H", ChartDataType.Minute), (loAsk.ExchangeID, loAsk.ContractID, loAsk.MarketID, loAsk.DataType))
+        Assert.Equal((ldTradeDate, ldTradeDate), (loAsk.TradeDateStart, loAsk.TradeDateEnd))
+
+        Dim loStream As New IO.MemoryStream
+        Dim loWriter As ChartDataWriter = ChartDataWriter.CreateChartDataWriter(loStream, ldTradeDate, "XCME_ES_H", ChartDataFormat.T4Bin, ChartDataType.Minute)
+        Dim ldOpen As Date = ldTradeDate.AddHours(9)
+        loWriter.SaveTradeBar(ldOpen.Ticks, ldOpen.AddMinutes(1).Ticks, 500000, 500050, 499975, 500025, 12, 5, 7, 4, 2, 2, 25, 100, "", 12.5)
+        loWriter.SaveTradeBar(ldOpen.AddMinutes(1).Ticks, ldOpen.AddMinutes(2).Ticks, 500025, 500075, 500025, 500075, 8, 3, 5, 3, 1, 2, 25, 100, "", 12.5)
+        loWriter.Dispose()
+        Dim loBatch As New MsgChartDataBatch With {.RequestID = loAsk.RequestID, .Status = ChartRequestStatus.Success, .ExchangeID = "CME", .ContractID = "ES",
+                                                   .MarketID = "XCME_ES_H", .DataType = ChartDataType.Minute, .TradeDateStart = ldTradeDate, .TradeDateEnd = ldTradeDate}
+        loBatch.BatchData.Add(New MsgChartDataBatch.MarketData With {.MarketID = "XCME_ES_H", .TradeDate = ldTradeDate, .TTV = 20, .DataFormat = ChartDataFormat.Binary, .BinData = loStream.ToArray()})
+        ReplyTo(loAsk, loBatch)
+        Assert.True(loDone.WaitOne(10000), "the chart data request did not complete")
+
+        Assert.Equal(ChartDataRequestStatus.Complete, loRequest.Status)
+        Dim loData As MarketChartData = loRequest.Data
+        Dim loBars As New List(Of (Integer, Integer, Integer, Integer, Integer))
+        Dim loTimes As New List(Of Date)
+        While loData.Read()
+            If loData.Change = ChartDataChange.TradeBar Then
+                loBars.Add((loData.OpenTicks, loData.HighTicks, loData.LowTicks, loData.CloseTicks, loData.BarVolume))
+                loTimes.Add(loData.BarStartTime)
+            End If
+        End While
+        Assert.Equal({(500000, 500050, 499975, 500025, 12), (500025, 500075, 500025, 500075, 8)}, loBars)
+        Assert.Equal(TimeSpan.FromMinutes(1), loTimes(1) - loTimes(0))
+        Assert.Equal(ldTradeDate, loTimes(0).Date)
     End Sub
 
     Private Shared Function Updates(ByVal poUpdate As MsgOrderUpdateBase) As MsgOrderUpdateMulti
