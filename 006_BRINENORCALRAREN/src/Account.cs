@@ -69,11 +69,11 @@ namespace BRINENOR.CALRAREN {
 		}
 
 		public override int GetHashCode() {
-			return HashCodeHelper.GetHashCodeShallow(_data);
+			return _data.GetHashCodeShallow();
 		}
 
 		public override bool Equals(object obj) {
-			return EquatableHelper.AreEqual(this, obj);
+			return this.AreEqual(obj);
 		}
 
 		/// <summary>

@@ -50,7 +50,7 @@ namespace BRINENOR.CALRAREN
             }
             public override bool Equals(object obj)
             {
-                return EquatableHelper.AreEqual(this, obj);
+                return this.AreEqual(obj);
             }
             public bool Equals(Facet other)
             {
@@ -117,7 +117,7 @@ namespace BRINENOR.CALRAREN
             );
         }
         public override bool Equals(object obj) {
-            return EquatableHelper.AreEqual(this, obj);
+            return this.AreEqual(obj);
         }
         /// <summary>
         /// Two identifiers are equal only when the sources match and the facets match pair by pair

@@ -42,7 +42,7 @@ namespace BRINENOR.CALRAREN {
 
 
         /*==========[ EQUALS ]==========*/
-        public override bool Equals(object obj) { return EquatableHelper.AreEqual(this, obj); }
+        public override bool Equals(object obj) { return this.AreEqual(obj); }
         public override int GetHashCode() { return HashCodeHelper.GetHashCodeShallow(_value, _type); }
 
 

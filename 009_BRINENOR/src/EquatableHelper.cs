@@ -8,7 +8,7 @@ namespace BRINENOR
         /// The body of Equals(object) for an IEquatable type: equal when the other is of the same type
         /// and Equals(T) says so; two nulls are equal.
         /// </summary>
-        public static bool AreEqual<T>(T value, object other) where T : IEquatable<T>
+        public static bool AreEqual<T>(this T value, object other) where T : IEquatable<T>
         {
             if (value == null) return other == null;
             return other is T && value.Equals((T)other);

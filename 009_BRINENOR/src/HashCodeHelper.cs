@@ -19,6 +19,14 @@ namespace BRINENOR
         }
 
         /// <summary>
+        /// The one-value form of GetHashCodeShallow, callable on the value.
+        /// </summary>
+        public static int GetHashCodeShallow(this object value)
+        {
+            return GetHashCodeShallowMany(new[] { value });
+        }
+
+        /// <summary>
         /// Combines the values' own hash codes without looking into them; null counts as 0.
         /// </summary>
         public static int GetHashCodeShallow(params object[] values)
