@@ -21,8 +21,9 @@ namespace BRINENOR.SpreadBandit
 		private sealed class SpreadOrder
 		{
 			public Order Order;
-			/// <summary>Spread lots to execute in all.</summary>
+			/// <summary>Spread lots to execute in all, and their price.</summary>
 			public uint Quantity;
+			public double Limit;
 			/// <summary>Spread lots executed by quote fills.</summary>
 			public double Executed;
 			/// <summary>Lots of the leg filled by its quotes or sent as hedges.</summary>
@@ -38,6 +39,7 @@ namespace BRINENOR.SpreadBandit
 			{
 				Order = order;
 				Quantity = order.BaseQuantity;
+				Limit = order.LimitPrice.Decimal.Value;
 				Committed = new uint[legs];
 				Filled = new uint[legs];
 				FilledValue = new double[legs];
@@ -59,7 +61,33 @@ namespace BRINENOR.SpreadBandit
 
 		private Dictionary<Order, SpreadOrder> _spreadOrders;
 		private Dictionary<Order, LegOrder> _legOrders;
+		private List<Action> _outbox;
 		private DiscoveryState _discoveryState;
+
+		/// <summary>
+		/// The engine's calls to the legs and to the spread's orders wait here while it holds its
+		/// lock, and run once the lock is let go: an adapter that answers on its own thread cannot
+		/// then wait on a thread that waits on the lock.
+		/// </summary>
+		private void Post(Action action)
+		{
+			_outbox.Add( action );
+		}
+
+		private void Flush()
+		{
+			for( ; ; ) {
+				Action[] actions;
+				lock( _mutex ) {
+					if( _outbox.Count == 0 )
+						return;
+					actions = _outbox.ToArray();
+					_outbox.Clear();
+				}
+				foreach( var action in actions )
+					action();
+			}
+		}
 
 		private int Lot(int leg)
 		{
@@ -221,6 +249,7 @@ namespace BRINENOR.SpreadBandit
 					Quote( spreadOrder );
 				}
 			}
+			Flush();
 		}
 
 		#region Orders on the spread
@@ -247,6 +276,7 @@ namespace BRINENOR.SpreadBandit
 			SpreadLog.InfoFormat( "{0}: {1} {2} at {3} taken", ShortDescription, order.Side, order.BaseQuantity, order.LimitPrice );
 			lock( _mutex )
 				Quote( spreadOrder );
+			Flush();
 			return true;
 		}
 
@@ -260,11 +290,14 @@ namespace BRINENOR.SpreadBandit
 				SpreadOrder spreadOrder;
 				if( _disposed || !_spreadOrders.TryGetValue( order, out spreadOrder ) || spreadOrder.Cancelling )
 					return false;
+				var oldBase = spreadOrder.Quantity;
 				spreadOrder.Quantity = spreadOrder.Done + quantity;
-				order.DoUpdated( spreadOrder.Quantity, order.BaseQuantity, quantity, order.WorkingQuantity, price, order.LimitPrice, order.StopPrice, order.StopPrice );
+				spreadOrder.Limit = price.Decimal.Value;
+				Post( () => order.DoUpdated( spreadOrder.Done + quantity, oldBase, quantity, order.WorkingQuantity, price, order.LimitPrice, order.StopPrice, order.StopPrice ) );
 				Quote( spreadOrder );
-				return true;
 			}
+			Flush();
+			return true;
 		}
 
 		/// <summary>
@@ -277,10 +310,10 @@ namespace BRINENOR.SpreadBandit
 				SpreadOrder spreadOrder;
 				if( _disposed || !_spreadOrders.TryGetValue( order, out spreadOrder ) || spreadOrder.Cancelling )
 					return false;
-				spreadOrder.Cancelling = true;
 				CancelQuotes( spreadOrder );
-				return true;
 			}
+			Flush();
+			return true;
 		}
 
 		private void CancelQuotes(SpreadOrder spreadOrder)
@@ -300,7 +333,7 @@ namespace BRINENOR.SpreadBandit
 			if( legOrder.Cancelling )
 				return;
 			legOrder.Cancelling = true;
-			order.Instrument.CancelOrder( order );
+			Post( () => order.Instrument.CancelOrder( order ) );
 		}
 
 		private void EndCancel(SpreadOrder spreadOrder)
@@ -309,7 +342,7 @@ namespace BRINENOR.SpreadBandit
 				return;
 			var order = spreadOrder.Order;
 			if( spreadOrder.Done < spreadOrder.Quantity )
-				order.DoDeleted();
+				Post( order.DoDeleted );
 			SpreadLog.InfoFormat( "{0}: order {1} cancelled, {2} of {3} filled", ShortDescription, order.OrderID, spreadOrder.Done, spreadOrder.Quantity );
 		}
 
@@ -346,7 +379,7 @@ namespace BRINENOR.SpreadBandit
 					rest += _legs[j].PriceMultiplier * HedgePrice( j, LegSide( j, side ), (uint)Math.Ceiling( lots * Lot( j ) ) );
 			}
 			var multiplier = _legs[leg].PriceMultiplier;
-			var value = (spreadOrder.Order.LimitPrice.Decimal.Value - rest) / multiplier;
+			var value = (spreadOrder.Limit - rest) / multiplier;
 			if( double.IsNaN( value ) )
 				return Price.Empty;
 			var down = (side == Side.Buy) == (multiplier > 0);
@@ -373,7 +406,7 @@ namespace BRINENOR.SpreadBandit
 					if( !price.IsValid )
 						CancelLegOrder( quote );
 					else if( price != quote.LimitPrice || quantity != quote.WorkingQuantity )
-						leg.Instrument.ReplaceOrder( quote, quantity, price );
+						Post( () => leg.Instrument.ReplaceOrder( quote, quantity, price ) );
 				} else if( price.IsValid ) {
 					quote = new Order( leg.Instrument, leg.Account, LegSide( i, spreadOrder.Order.Side ), OrderType.Limit, quantity,
 					                   OrderSource.Spreader, ShortDescription, price );
@@ -427,8 +460,17 @@ namespace BRINENOR.SpreadBandit
 				forwarder.subscribeTo( evt );
 			SpreadLog.InfoFormat( "{0}: {1} {2} {3} at {4} on {5}", ShortDescription, legOrder.IsQuote ? "quote" : "hedge", order.Side,
 			                      order.BaseQuantity, order.LimitPrice, order.Instrument.ShortDescription );
-			if( !order.Instrument.NewOrder( order ) )
+			Post( () => {
+				if( order.Instrument.NewOrder( order ) )
+					return;
+				// A quote that cannot be sent ends the spread order; a hedge leaves the spread legged.
 				SpreadLog.ErrorFormat( "{0}: {1} was not sent", ShortDescription, order );
+				lock( _mutex ) {
+					Release( order, legOrder );
+					if( legOrder.IsQuote )
+						CancelQuotes( legOrder.Parent );
+				}
+			} );
 		}
 
 		private MInstrumentGC LegEvents(int leg)
@@ -462,6 +504,7 @@ namespace BRINENOR.SpreadBandit
 				}
 				ReportFills( spreadOrder );
 			}
+			Flush();
 		}
 
 		/// <summary>
@@ -482,7 +525,8 @@ namespace BRINENOR.SpreadBandit
 			spreadOrder.Done = done;
 			var order = spreadOrder.Order;
 			var fill = new FillData( order, order.OrderID + "-" + done, DateTime.Now, quantity, MakePrice( value ) );
-			order.ProcessFill( fill, spreadOrder.Cancelling ? 0 : spreadOrder.Quantity - done );
+			var working = spreadOrder.Cancelling ? 0 : spreadOrder.Quantity - done;
+			Post( () => order.ProcessFill( fill, working ) );
 			SpreadLog.InfoFormat( "{0}: order {1} filled {2} at {3}", ShortDescription, order.OrderID, quantity, fill.Price );
 			if( done >= spreadOrder.Quantity )
 				_spreadOrders.Remove( order );
@@ -495,6 +539,7 @@ namespace BRINENOR.SpreadBandit
 				if( !_disposed && _legOrders.TryGetValue( order, out legOrder ) )
 					Finish( order, legOrder );
 			}
+			Flush();
 		}
 
 		/// <summary>
@@ -506,18 +551,26 @@ namespace BRINENOR.SpreadBandit
 			var status = order.SimpleStatus;
 			if( (status != SimpleOrderStatus.Finished && status != SimpleOrderStatus.Rejected) || legOrder.Filled < order.FillQuantity )
 				return;
+			Release( order, legOrder );
+			if( legOrder.IsQuote )
+				EndCancel( legOrder.Parent );
+			else if( legOrder.Filled < order.BaseQuantity ) {
+				SpreadLog.ErrorFormat( "{0}: hedge {1} ended with {2} of {3} filled; the spread is legged", ShortDescription, order,
+				                       legOrder.Filled, order.BaseQuantity );
+			}
+		}
+
+		/// <summary>
+		/// Forgets a leg order and stops its events; a quote's leg is free to quote again.
+		/// </summary>
+		private void Release(Order order, LegOrder legOrder)
+		{
 			_legOrders.Remove( order );
 			var wrappers = LegEvents( legOrder.Leg )._orderWrappers;
 			wrappers[order].Dispose();
 			wrappers.Remove( order );
-			var spreadOrder = legOrder.Parent;
-			if( legOrder.IsQuote ) {
-				spreadOrder.Quotes[legOrder.Leg] = null;
-				EndCancel( spreadOrder );
-			} else if( legOrder.Filled < order.BaseQuantity ) {
-				SpreadLog.ErrorFormat( "{0}: hedge {1} ended with {2} of {3} filled; the spread is legged", ShortDescription, order,
-				                       legOrder.Filled, order.BaseQuantity );
-			}
+			if( legOrder.IsQuote )
+				legOrder.Parent.Quotes[legOrder.Leg] = null;
 		}
 
 		internal void OnLegOrderSubmitted(Order order)

@@ -81,6 +81,7 @@ namespace BRINENOR.SpreadBandit
 			_orders = new ConcurrentDictionary<OrderID, Order>();
 			_spreadOrders = new Dictionary<Order, SpreadOrder>();
 			_legOrders = new Dictionary<Order, LegOrder>();
+			_outbox = new List<Action>();
 			_priceModel = new IdentityPriceModel();
 			_instrumentMultiplier = 1;
 			_depth = new DepthLists();
@@ -418,6 +419,7 @@ namespace BRINENOR.SpreadBandit
 				foreach( var spreadOrder in _spreadOrders.Values.ToList() )
 					CancelQuotes( spreadOrder );
 			}
+			Flush();
 			Raise( Detaching );
 			Raise( Closing );
 			lock( _mutex ) {

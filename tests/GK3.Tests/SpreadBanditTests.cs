@@ -142,6 +142,11 @@ namespace GK3.Tests
             Assert.Equal("100.00", quote.LimitPrice.String);
             Assert.Equal(OrderSource.Spreader, quote.Source);
             Assert.Empty(_b.Orders);
+
+            // B's bid moves up: the quote is asked to follow
+            quote.DoSubmitted();
+            SetBook(_b, new[] { 98.25, 4 }, new[] { 98.50, 6 });
+            Assert.True(quote.IsPending);
         }
 
         [Fact]
