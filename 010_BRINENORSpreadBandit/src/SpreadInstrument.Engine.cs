@@ -34,6 +34,7 @@ namespace BRINENOR.SpreadBandit
 			public uint Done;
 			public Order[] Quotes;
 			public bool Cancelling;
+			public bool Deleted;
 
 			public SpreadOrder(Order order, int legs)
 			{
@@ -57,6 +58,7 @@ namespace BRINENOR.SpreadBandit
 			public bool IsQuote;
 			public uint Filled;
 			public bool Cancelling;
+			public bool Deleted;
 		}
 
 		private Dictionary<Order, SpreadOrder> _spreadOrders;
@@ -291,9 +293,9 @@ namespace BRINENOR.SpreadBandit
 				if( _disposed || !_spreadOrders.TryGetValue( order, out spreadOrder ) || spreadOrder.Cancelling )
 					return false;
 				var oldBase = spreadOrder.Quantity;
-				spreadOrder.Quantity = spreadOrder.Done + quantity;
+				var newBase = spreadOrder.Quantity = spreadOrder.Done + quantity;
 				spreadOrder.Limit = price.Decimal.Value;
-				Post( () => order.DoUpdated( spreadOrder.Done + quantity, oldBase, quantity, order.WorkingQuantity, price, order.LimitPrice, order.StopPrice, order.StopPrice ) );
+				Post( () => order.DoUpdated( newBase, oldBase, quantity, order.WorkingQuantity, price, order.LimitPrice, order.StopPrice, order.StopPrice ) );
 				Quote( spreadOrder );
 			}
 			Flush();
@@ -336,14 +338,21 @@ namespace BRINENOR.SpreadBandit
 			Post( () => order.Instrument.CancelOrder( order ) );
 		}
 
+		/// <summary>
+		/// Deletes a cancelled order once its quotes are gone. What its quotes executed is still
+		/// hedged and reported; the rest is given up.
+		/// </summary>
 		private void EndCancel(SpreadOrder spreadOrder)
 		{
-			if( !spreadOrder.Cancelling || spreadOrder.Quotes.Any( quote => quote != null ) || !_spreadOrders.Remove( spreadOrder.Order ) )
+			if( !spreadOrder.Cancelling || spreadOrder.Deleted || spreadOrder.Quotes.Any( quote => quote != null ) )
 				return;
+			spreadOrder.Deleted = true;
+			spreadOrder.Quantity = (uint)Math.Floor( spreadOrder.Executed + 1e-9 );
 			var order = spreadOrder.Order;
-			if( spreadOrder.Done < spreadOrder.Quantity )
-				Post( order.DoDeleted );
-			SpreadLog.InfoFormat( "{0}: order {1} cancelled, {2} of {3} filled", ShortDescription, order.OrderID, spreadOrder.Done, spreadOrder.Quantity );
+			if( spreadOrder.Done >= spreadOrder.Quantity )
+				_spreadOrders.Remove( order );
+			Post( order.DoDeleted );
+			SpreadLog.InfoFormat( "{0}: order {1} cancelled with {2} lots executed", ShortDescription, order.OrderID, spreadOrder.Quantity );
 		}
 
 		#endregion
