@@ -59,7 +59,7 @@ namespace GK3.Tests
 
         public sealed class TestInstrument : AdapterInstrumentBase<TestInstrument>
         {
-            private int _nextNativeID;
+            private static int s_nextNativeID;
 
             public TestInstrument(CoreTestAdapter adapter, IInstrumentAdapter instrument)
                 : base(adapter)
@@ -92,7 +92,8 @@ namespace GK3.Tests
             {
                 if (!order.IsValid())
                     return false;
-                order.SetNew(DateTime.Now, "N" + ++_nextNativeID);
+                // native IDs are unique across instruments, as the core's order set tells orders apart by them
+                order.SetNew(DateTime.Now, "N" + System.Threading.Interlocked.Increment(ref s_nextNativeID));
                 return true;
             }
 
