@@ -293,7 +293,7 @@ namespace BRINENOR.SpreadBandit
 
 		public Price Change
 		{
-			get { return _last.Managed.IsValid && _settle.Managed.IsValid ? MakePrice( _last.Native.Ref->Value - _settle.Native.Ref->Value ) : Price.Empty; }
+			get { return _last.Native.HasValue && _settle.Native.HasValue ? MakePrice( _last.Native.Ref->Value - _settle.Native.Ref->Value ) : Price.Empty; }
 		}
 
 		public Price High { get { return Price.Empty; } }
@@ -361,6 +361,9 @@ namespace BRINENOR.SpreadBandit
 			get { return _legs.Min( leg => leg.Instrument.DiscoveryState ); }
 		}
 
+		/// <summary>
+		/// Open while every leg is open; else the status of the first leg that is not.
+		/// </summary>
 		public InstrumentStatus Status
 		{
 			get { return _legs.Select( leg => leg.Instrument.Status ).Where( status => status != InstrumentStatus.Open ).DefaultIfEmpty( InstrumentStatus.Open ).First(); }
