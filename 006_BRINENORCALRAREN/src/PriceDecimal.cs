@@ -1,8 +1,6 @@
 using System;
 using System.Diagnostics;
 
-using BRINENOR.Common;
-
 namespace BRINENOR.CALRAREN {
     [Serializable]
     [DebuggerDisplay("{Value}, Type={Type, nq}")]
