@@ -54,16 +54,16 @@ namespace BRINENOR.GK3.Adapters.XTAPI_Adapter
         /// <summary>
         /// Contains failed attempts to get a Future (XTAPIAdapterInstrument).
         /// </summary>
-        public readonly Dictionary<InstrumentIdentifier, WeakReference<XTAPIAdapterInstrument>> AttemptedFutures = new Dictionary<InstrumentIdentifier, WeakReference<XTAPIAdapterInstrument>>();
+        public readonly Dictionary<InstrumentIdentifier, BRINENOR.WeakReference<XTAPIAdapterInstrument>> AttemptedFutures = new Dictionary<InstrumentIdentifier, BRINENOR.WeakReference<XTAPIAdapterInstrument>>();
         /// <summary>
         /// Contains successful attempts to get a Future (XTAPIAdapterInstrument).
         /// </summary>
-        public readonly Dictionary<InstrumentIdentifier, WeakReference<XTAPIAdapterInstrument>> FuturesSubscribed = new Dictionary<InstrumentIdentifier, WeakReference<XTAPIAdapterInstrument>>();
+        public readonly Dictionary<InstrumentIdentifier, BRINENOR.WeakReference<XTAPIAdapterInstrument>> FuturesSubscribed = new Dictionary<InstrumentIdentifier, BRINENOR.WeakReference<XTAPIAdapterInstrument>>();
         /// <summary>
         /// Contains Options (XTAPIAdapterInstrument) still waiting for their underlying Future.
         /// The InstrumentIdentifier represents a Future and maps it to a list of Options to pass a reply if the underlying Future was not found.
         /// </summary>
-        public readonly Dictionary<InstrumentIdentifier, List<WeakReference<XTAPIAdapterInstrument>>> OptionsNeedingFuture = new Dictionary<InstrumentIdentifier, List<WeakReference<XTAPIAdapterInstrument>>>();
+        public readonly Dictionary<InstrumentIdentifier, List<BRINENOR.WeakReference<XTAPIAdapterInstrument>>> OptionsNeedingFuture = new Dictionary<InstrumentIdentifier, List<BRINENOR.WeakReference<XTAPIAdapterInstrument>>>();
 
         private readonly HashSet<string> _aliasedInstruments = new HashSet<string>();
         private readonly Dictionary<string, Queue<TTFillObj>> _fillDataProcessed = new Dictionary<string, Queue<TTFillObj>>();
@@ -72,6 +72,69 @@ namespace BRINENOR.GK3.Adapters.XTAPI_Adapter
         private bool _inFillBlock;
 
         private TTDropHandler _ttDropHandler;
+
+        public XTAPI(AdapterInfo info, XTAPIConfig config)
+            : base(info)
+        {
+            // One gateway serves every adapter instance of the process; the static handler keeps
+            // the account list for instances launched later.
+            if (Gate == null)
+            {
+                Gate = new TTGate();
+                Gate.OnStatusUpdate += Gate_OnStatusUpdate;
+            }
+            Gate.OnStatusUpdate += _ttGate_OnStatusUpdate;
+
+            InstrumentNotifyOrders = new TTInstrNotify();
+            InstrumentNotifyOrders.OnNotifyFound += InstrumentNotifyOrders_OnNotifyFound;
+            InstrumentNotifyOrders.OnNotifyNotFound += InstrumentNotify_OnNotifyNotFound;
+
+            InstrumentNotifyTopOfBook = new TTInstrNotify { UpdateFilter = XTAPIAdapterInstrument.UpdateFilter, EnablePriceUpdates = 1 };
+            InstrumentNotifyTopOfBook.OnNotifyUpdate += InstrumentNotifyTopOfBook_OnNotifyUpdate;
+            InstrumentNotifyTopOfBook.OnNotifyNotFound += InstrumentNotify_OnNotifyNotFound;
+
+            InstrumentNotifyDepth = new TTInstrNotify { EnableDepthUpdates = 1 };
+            InstrumentNotifyDepth.OnNotifyDepthData += InstrumentNotifyDepth_OnNotifyDepthData;
+            InstrumentNotifyDepth.OnNotifyNotFound += InstrumentNotify_OnNotifyNotFound;
+
+            OrderSet = new TTOrderSet
+            {
+                EnableOrderFillData = 1,
+                EnableOrderUpdateData = 1,
+                OrderStatusNotifyMode = enumOrderStatusNotifyMode.ORD_NOTIFY_NORMAL,
+                EnableOrderSend = 1
+            };
+            OrderSet.OnOrderActionRejected += _ttOrderSet_OnOrderActionRejected;
+            OrderSet.OnOrderDeleted += _ttOrderSet_OnOrderDeleted;
+            OrderSet.OnOrderFillData += _ttOrderSet_OnOrderFillData;
+            OrderSet.OnOrderFilled += _ttOrderSet_OnOrderFilled;
+            OrderSet.OnOrderFillBlockEnd += _ttOrderSet_OnOrderFillBlockEnd;
+            OrderSet.OnOrderFillBlockStart += _ttOrderSet_OnOrderFillBlockStart;
+            OrderSet.OnOrderRejected += _ttOrderSet_OnOrderRejected;
+            OrderSet.OnOrderSetUpdate += _ttOrderSet_OnOrderSetUpdate;
+            OrderSet.OnOrderSubmitted += _ttOrderSet_OnOrderSubmitted;
+            OrderSet.OnOrderUpdated += _ttOrderSet_OnOrderUpdated;
+            OrderSet.Open(1);
+
+            if (config.InstrumentDrop)
+            {
+                DropForm = new XTAPIDropForm();
+                DropForm.Show();
+                _ttDropHandler = new TTDropHandler();
+                _ttDropHandler.RegisterDropWindow((int)DropForm.Handle);
+                _ttDropHandler.OnNotifyDrop += _ttDropHandler_OnNotifyDrop;
+            }
+
+            // A gateway that is already running has sent its customer list before.
+            if (statAccountList.Count != 0)
+            {
+                Accounts = statAccountList.ToArray();
+                if (!Accounts.Contains(DefaultAccount))
+                    DefaultAccount = statDefaultAccount;
+            }
+
+            Connected = true;
+        }
 
         static private void Gate_OnStatusUpdate(int mask, string text)
         {
@@ -117,7 +180,8 @@ namespace BRINENOR.GK3.Adapters.XTAPI_Adapter
             // throws.
             SynchroneInvokeHelper.SendOrExecute(this, delegate
             {
-                if (Core.IsClosed)
+                OnClosing(new EventArgs<AdapterInfo>(Info));
+                if (!Core.IsActive)
                 {
                     if (DropForm != null)
                         DropForm.Close();
@@ -164,6 +228,8 @@ namespace BRINENOR.GK3.Adapters.XTAPI_Adapter
                         XTAPI.Gate.Shutdown();
                     }
                 }
+                // Ends the adapter: the core stops its thread once it is closed.
+                Connected = false;
             });
         }
 
@@ -250,7 +316,7 @@ namespace BRINENOR.GK3.Adapters.XTAPI_Adapter
 
                 // The Pop order below must match this field list exactly; the suffixes select the
                 // string or numeric form of each price.
-                Popper<object> values = ttOrder.GetValues(
+                Popper<dynamic> values = ttOrder.GetValues(
                     "Qty, Wrk, Price$, Price#, Stop$, Stop#, OrdStatus&"
                     );
 
@@ -357,7 +423,7 @@ namespace BRINENOR.GK3.Adapters.XTAPI_Adapter
                         // The field order in the GetValues string below must match the order of
                         // the Pop calls that follow.
                         _GetOrAddOrderData values = new _GetOrAddOrderData(myAdapterInstrument, OrderSet, orderKey);
-                        Popper<object> rawData = values.ttOrder.GetValues(
+                        Popper<dynamic> rawData = values.ttOrder.GetValues(
                             "Acct, AcctType, FFT1, FFT2, FFT3, GiveUp, IsBuy, OrderType, IsStop, IsGTC, IsGTD, Expiry, Date, Time"
                             );
                         string xtAcct = rawData.Pop();
@@ -491,7 +557,7 @@ namespace BRINENOR.GK3.Adapters.XTAPI_Adapter
                 throw new InvalidOperationException(); // This should not happen, but it does :|
 
             string xtOrderKey = null;
-            Popper<object> myFillData = xtFillObj.GetValues("IsSOD, SiteOrderKey, FillKey, DateExec, TimeExec, Qty, Price$, Price#");
+            Popper<dynamic> myFillData = xtFillObj.GetValues("IsSOD, SiteOrderKey, FillKey, DateExec, TimeExec, Qty, Price$, Price#");
             int xtIsSOD = (int)myFillData.Pop();
             bool xtIsSOD2 = xtIsSOD != 0;
 
@@ -705,7 +771,7 @@ namespace BRINENOR.GK3.Adapters.XTAPI_Adapter
             if (!Instruments.TryGetValue(identifier, out adapterInstrument))
             {
                 _logger.ErrorFormat("Encountered instrument which didn't map: {0}", identifier);
-                WeakReference<XTAPIAdapterInstrument> future;
+                BRINENOR.WeakReference<XTAPIAdapterInstrument> future;
                 if (AttemptedFutures.TryGetValue(identifier, out future))
                     future.Target?.OnUnderlyingNotFound();
             }
@@ -895,7 +961,7 @@ namespace BRINENOR.GK3.Adapters.XTAPI_Adapter
             if (InvokeRequired)
                 throw new InvalidOperationException();
 
-            Popper<object> values = rejectedOrderObj.GetValues("SiteOrderKey, Msg");
+            Popper<dynamic> values = rejectedOrderObj.GetValues("SiteOrderKey, Msg");
             string siteOrderKey = values.Pop();
             string rejectReason = values.Pop();
 
@@ -960,10 +1026,10 @@ namespace BRINENOR.GK3.Adapters.XTAPI_Adapter
                 return;
             }
 
-            Popper<object> values = newOrderObj.GetValues(
+            Popper<dynamic> values = newOrderObj.GetValues(
                 "Qty, Price$, Price#, Stop$, Stop#"
                 );
-            Popper<object> previousValues = oldOrderObj.GetValues(
+            Popper<dynamic> previousValues = oldOrderObj.GetValues(
                 "Qty, Price$, Price#, Stop$, Stop#"
                 );
 

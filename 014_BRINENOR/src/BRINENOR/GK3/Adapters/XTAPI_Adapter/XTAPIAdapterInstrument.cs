@@ -63,8 +63,7 @@ namespace BRINENOR.GK3.Adapters.XTAPI_Adapter
             instrument.AdapterInstrument = this;
             var identifier = Instrument.Identifier;
 
-            // The instrument object is created from its COM class id.
-            var instrObj = (TTInstrObj)Activator.CreateInstance(Marshal.GetTypeFromCLSID(new Guid("98B8AE25-466F-11D6-A27B-00B0D0F3CCA6")));
+            var instrObj = new TTInstrObj();
             instrObj.Exchange = identifier[0].Identifier;
             instrObj.ProdType = identifier[1].Identifier;
             instrObj.Product = identifier[2].Identifier;
@@ -86,6 +85,13 @@ namespace BRINENOR.GK3.Adapters.XTAPI_Adapter
             // completes immediately.
             if (!doNotOpen) { Attach(); }
             else OnFound();
+        }
+
+        /// <summary>
+        /// The gateway sends prices as they change and has no frequency to choose.
+        /// </summary>
+        public override void SetSubscription(SubscriptionFrequency frequency)
+        {
         }
 
         public override bool NewOrder(Order order)

@@ -5,7 +5,6 @@ using System.Linq;
 using System.Security;
 using System.Windows;
 using BRINENOR.CALRAREN;
-using BRINENOR.CALRAREN.Orders;
 using XTAPI;
 
 namespace BRINENOR.GK3.Adapters.XTAPI_Adapter
@@ -30,46 +29,46 @@ namespace BRINENOR.GK3.Adapters.XTAPI_Adapter
 	[SuppressUnmanagedCodeSecurity]
 	internal static class TTExtensions
 	{
-		public static Popper<object> GetValues(this TTInstrObj @this, string keys)
+		public static Popper<dynamic> GetValues(this TTInstrObj @this, string keys)
 		{
 			if (@this == null) throw new NullReferenceException();
 			object obj = @this[keys];
 			// A single value is wrapped in a one-element array so callers always get a Popper. A
 			// string is not an IEnumerable<object>, so it is wrapped rather than split into
 			// characters.
-			return new Popper<object>(obj as IEnumerable<object> ?? new [] { obj });
+			return new Popper<dynamic>(obj as IEnumerable<object> ?? new [] { obj });
 		}
 
-		public static Popper<object> GetValues(this TTOrderObj @this, string keys)
+		public static Popper<dynamic> GetValues(this TTOrderObj @this, string keys)
 		{
 			if (@this == null) throw new NullReferenceException();
 			object obj = @this[keys];
-			return new Popper<object>(obj as IEnumerable<object> ?? new[] { obj });
+			return new Popper<dynamic>(obj as IEnumerable<object> ?? new[] { obj });
 		}
 
-		public static Popper<object> GetValues(this TTFillObj @this, string keys)
+		public static Popper<dynamic> GetValues(this TTFillObj @this, string keys)
 		{
 			if (@this == null) throw new NullReferenceException();
 			object obj = @this[keys];
-			return new Popper<object>(obj as IEnumerable<object> ?? new[] { obj });
+			return new Popper<dynamic>(obj as IEnumerable<object> ?? new[] { obj });
 		}
 
 		/// <summary>
 		/// Returns the first value only, whether the key yields one value or a list.
 		/// </summary>
-		public static object GetValue(this TTInstrObj @this, string key)
+		public static dynamic GetValue(this TTInstrObj @this, string key)
 		{
 			if (@this == null) throw new NullReferenceException();
 			return GetValues(@this, key).Pop();
 		}
 
-		public static object GetValue(this TTOrderObj @this, string key)
+		public static dynamic GetValue(this TTOrderObj @this, string key)
 		{
 			if (@this == null) throw new NullReferenceException();
 			return GetValues(@this, key).Pop();
 		}
 
-		public static object GetValue(this TTFillObj @this, string key)
+		public static dynamic GetValue(this TTFillObj @this, string key)
 		{
 			if (@this == null) throw new NullReferenceException();
 			return GetValues(@this, key).Pop();
@@ -102,7 +101,7 @@ namespace BRINENOR.GK3.Adapters.XTAPI_Adapter
 		/// <summary>
 		///		Retrieve identifier
 		/// </summary>
-		public static InstrumentIdentifier GetIdentifier(string exchange, string prodType, string product, string contract)
+		public static InstrumentIdentifier GetIdentifier(this string exchange, string prodType, string product, string contract)
 		{
 			// Same naming rule as the instance overload. The two must stay in step or identifiers
 			// built from strings will not match those read from instruments.
@@ -121,7 +120,7 @@ namespace BRINENOR.GK3.Adapters.XTAPI_Adapter
 		/// <summary>
 		///		Create XTAPI instrument object from identifier
 		/// </summary>
-		public static TTInstrObj CreateInstrObj(InstrumentIdentifier identifier)
+		public static TTInstrObj CreateInstrObj(this InstrumentIdentifier identifier)
 		{
 			TTInstrObj instrument = new TTInstrObj();
 			// Expects an identifier with at least four facets in the order GetIdentifier writes
