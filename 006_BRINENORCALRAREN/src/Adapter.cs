@@ -69,9 +69,8 @@ namespace BRINENOR.CALRAREN
             if (!AdapterLauncherType.GetInterfaces().Contains (adapterLauncherInterfaceType))
                 throw new ArgumentException ("adapterLauncherType must implement '" + typeof (IAdapterLauncher).FullName + "'", "adapterLauncherType");
 
-            // This throws when a parameterless constructor exists, although the message asks for
-            // one.
-            if (AdapterLauncherType.GetConstructors (BindingFlags.Public | BindingFlags.NonPublic).Any (x => !x.GetParameters().Any()))
+            // The launcher is created through its parameterless constructor.
+            if (!AdapterLauncherType.GetConstructors (BindingFlags.Instance | BindingFlags.Public | BindingFlags.NonPublic).Any (x => !x.GetParameters().Any()))
                 throw new ArgumentException ("adapterLauncherType must have a default constructor", "adapterLauncherType");
         }
 

@@ -315,14 +315,15 @@ namespace BRINENOR
         
         /// <summary>
         /// Detection relies on the runtime class name of the Type object, because reflection-only
-        /// types are represented by a distinct internal Type subclass.
+        /// types are represented by a distinct internal Type subclass. Mono has no such subclass,
+        /// so there the type's assembly tells.
         /// </summary>
         public static bool IsReflectionOnly(this Type @this)
         {
             if (@this == null)
                 throw new NullReferenceException();
 
-            return (@this.GetType().FullName == "System.ReflectionOnlyType");
+            return (@this.GetType().FullName == "System.ReflectionOnlyType") || @this.Assembly.ReflectionOnly;
         }
 
         public static Type AsReflectionOnly(this Type @this)
