@@ -198,7 +198,7 @@ namespace BRINENOR.CALRAREN
 
             var runtime = _runtime;
             if (runtime != null)
-                runtime.Dispatcher.Invoke (bla, instrumentAdapter);
+                DispatcherHelper.Invoke (runtime.Dispatcher, bla, instrumentAdapter);
             else
                 bla (instrumentAdapter);
 
@@ -298,7 +298,7 @@ namespace BRINENOR.CALRAREN
 
             var runtimee = _runtime;
             if (runtimee != null)
-                return (IInstrument) runtimee.Dispatcher.Invoke (bla, identifier);
+                return (IInstrument) DispatcherHelper.Invoke (runtimee.Dispatcher, bla, identifier);
 
             return bla (identifier);
         }

@@ -771,7 +771,7 @@ namespace BRINENOR.CALRAREN
 
                 // Ends the Dispatcher.Run in Run, which then removes, disposes and clears the
                 // adapter.
-                System.Windows.Threading.Dispatcher.CurrentDispatcher.BeginInvokeShutdown(System.Windows.Threading.DispatcherPriority.Normal);
+                DispatcherHelper.BeginShutdown(System.Windows.Threading.Dispatcher.CurrentDispatcher);
             }
 
             public void Run()
@@ -935,7 +935,7 @@ namespace BRINENOR.CALRAREN
                     var disp = System.Windows.Threading.Dispatcher.CurrentDispatcher;
                     // Makes awaits and posted work from the adapter resume on this thread's
                     // dispatcher.
-                    SynchronizationContext.SetSynchronizationContext(new System.Windows.Threading.DispatcherSynchronizationContext(disp));
+                    SynchronizationContext.SetSynchronizationContext(DispatcherHelper.CreateContext(disp));
 
                     IAdapter adapter;
                     try

@@ -58,6 +58,7 @@ namespace GK3.Tests
         public void LaunchedAdapterOpensInstrumentWithPricesAndDepth()
         {
             Assert.True(_adapter.Connect());
+            WaitFor(() => _adapter.Accounts != null, "the customer list");
             Assert.Equal(new[] { "SIM", "HOUSE" }, _adapter.Accounts.Select(x => x.Identifier));
 
             var instrument = _adapter.OpenInstrument(Future("ES Dec30"));
