@@ -94,6 +94,10 @@ namespace XTAPI
         public static readonly Dictionary<string, SimOrder> Orders = new Dictionary<string, SimOrder>();
         public static readonly List<TTInstrNotify> Notifies = new List<TTInstrNotify>();
         public static readonly List<TTOrderSet> OrderSets = new List<TTOrderSet>();
+        /// <summary>
+        /// The exchange's answers to new orders, given on the next step.
+        /// </summary>
+        public static readonly List<Action> Answers = new List<Action>();
         public static readonly TimeSpan Interval = TimeSpan.FromMilliseconds(500);
         private static readonly Random Random = new Random();
         private static Timer _timer;
@@ -163,6 +167,8 @@ namespace XTAPI
         {
             lock (Sync)
             {
+                Answers.ForEach(answer => answer());
+                Answers.Clear();
                 foreach (var s in Instruments.Where(x => x.Opened))
                 {
                     s.Bid = Math.Max(1, s.Bid + Random.Next(-1, 2));
@@ -190,7 +196,7 @@ namespace XTAPI
         /// price touches it, a market order at once, a limit order when the other side's best price
         /// crosses its limit. A fill takes at most the quantity shown at the best price.
         /// </summary>
-        public static void Match(SimInstrument s)
+        private static void Match(SimInstrument s)
         {
             foreach (var o in Orders.Values.Where(x => x.Instrument == s && x.IsWorking).ToList())
             {

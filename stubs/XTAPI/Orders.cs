@@ -196,7 +196,8 @@ namespace XTAPI
 
         /// <summary>
         /// Sends a new order and returns 1. A profile without a known customer or a found
-        /// instrument throws; an order the exchange refuses is reported by OnOrderRejected.
+        /// instrument throws. The exchange answers on the gateway's next step: OnOrderSubmitted, or
+        /// OnOrderRejected for an order it refuses.
         /// </summary>
         public int this[TTOrderProfile profile]
         {
@@ -228,13 +229,12 @@ namespace XTAPI
                         order.Status = TTOrdStatus.Rejected;
                         order.Msg = reject;
                         var rejected = order.Snapshot();
-                        Gateway.Raise(set => set.Post(() => set.OnOrderRejected?.Invoke(rejected)));
+                        Gateway.Answers.Add(() => Gateway.Raise(set => set.Post(() => set.OnOrderRejected?.Invoke(rejected))));
                         return 1;
                     }
                     var added = order.Snapshot();
                     int wrk = order.Wrk;
-                    Gateway.Raise(set => set.Track(added) && set.Post(() => set.OnOrderSubmitted?.Invoke(added, added, order.Key, enumOrderAction.ORD_ACTION_ADD, wrk, order.OrderType, "")));
-                    Gateway.Match(instrument);
+                    Gateway.Answers.Add(() => Gateway.Raise(set => set.Track(added) && set.Post(() => set.OnOrderSubmitted?.Invoke(added, added, order.Key, enumOrderAction.ORD_ACTION_ADD, wrk, order.OrderType, ""))));
                     return 1;
                 }
             }
@@ -274,7 +274,6 @@ namespace XTAPI
                 var now = order.Snapshot();
                 int wrk = order.Wrk;
                 Gateway.Raise(set => set.Post(() => set.OnOrderUpdated?.Invoke(now, old, order.Key, enumOrderNotifyState.ORD_STATE_WORKING, enumOrderAction.ORD_ACTION_CHANGE, wrk, order.OrderType, "")));
-                Gateway.Match(order.Instrument);
             }
         }
 

@@ -70,6 +70,68 @@ namespace GK3.Tests
             Assert.Equal(0.25, instrument.GetPrice(instrument.DirectBid, 1).Decimal.Value - instrument.DirectBid.Decimal.Value, 6);
         }
 
+        private IInstrument OpenWithPrices(string contract)
+        {
+            Assert.True(_adapter.Connect());
+            var instrument = _adapter.OpenInstrument(Future(contract));
+            WaitFor(() => instrument.DirectBid.IsValid && _adapter.Accounts != null, "prices and accounts");
+            return instrument;
+        }
+
+        [Fact]
+        public void OrderIsPlacedChangedAndCancelled()
+        {
+            var instrument = OpenWithPrices("ES Dec30");
+            var far = instrument.GetPrice(instrument.DirectAsk, 40);
+            var order = new Order(instrument, new Account("SIM"), Side.Sell, OrderType.Limit, 2, OrderSource.Manual, "test", far);
+
+            Assert.True(instrument.NewOrder(order));
+            WaitFor(() => order.SimpleStatus == SimpleOrderStatus.Working, "the order working");
+            Assert.Equal(2u, order.WorkingQuantity);
+
+            var farther = instrument.GetPrice(far, 4);
+            Assert.True(order.Replace(3, farther));
+            WaitFor(() => order.BaseQuantity == 3, "the order changed");
+            Assert.Equal(farther.Decimal.Value, order.LimitPrice.Decimal.Value);
+
+            Assert.True(order.Cancel());
+            WaitFor(() => order.SimpleStatus == SimpleOrderStatus.Finished, "the order cancelled");
+            Assert.Equal(OrderStatus.Cancelled, order.Status);
+            Assert.False(order.Cancel());
+        }
+
+        [Fact]
+        public void CrossingLimitOrderIsFilledIntoThePosition()
+        {
+            var instrument = OpenWithPrices("ES Dec30");
+            var positions = Core.PositionManager.Attach(instrument);
+            var order = new Order(instrument, new Account("HOUSE"), Side.Buy, OrderType.Limit, 1, OrderSource.Manual, "test", instrument.GetPrice(instrument.DirectAsk, 10));
+
+            Assert.True(instrument.NewOrder(order));
+            WaitFor(() => order.FillQuantity == 1, "the fill");
+
+            Assert.Equal(SimpleOrderStatus.Finished, order.SimpleStatus);
+            WaitFor(() => positions[new Account("HOUSE")].NetPosition == 1, "the position");
+        }
+
+        [Fact]
+        public void OrderOffTheTickIsRejected()
+        {
+            var instrument = OpenWithPrices("ES Dec30");
+            var order = new Order(instrument, new Account("SIM"), Side.Buy, OrderType.Limit, 1, OrderSource.Manual, "test", Price.Create(instrument, "4000.10", 4000.10));
+
+            Assert.True(instrument.NewOrder(order));
+            WaitFor(() => order.SimpleStatus == SimpleOrderStatus.Rejected, "the rejection");
+        }
+
+        [Fact]
+        public void UnknownInstrumentIsReportedNotFound()
+        {
+            Assert.True(_adapter.Connect());
+            var instrument = _adapter.OpenInstrument(Future("ES Jan99"));
+            WaitFor(() => instrument.DiscoveryState == DiscoveryState.NotFound, "not found");
+        }
+
         private sealed class OneLog : ILogManager
         {
             private readonly ILog _log;
