@@ -174,14 +174,14 @@ namespace BRINENOR.GK3.Adapters.XTAPI_Adapter
                 return;
             }
 
-            // Runs on the owning thread. While the core is closing, handlers are detached but the
-            // gateway is left running. Once the core is closed, the gateway's status handlers are
-            // removed and Shutdown is called in a finally block so it runs even if unsubscribing
-            // throws.
+            // Runs on the owning thread. While the core runs, handlers are detached but the gateway
+            // is left running for a later launch. Once the core is closed, the gateway's status
+            // handlers are removed and Shutdown is called in a finally block so it runs even if
+            // unsubscribing throws.
             SynchroneInvokeHelper.SendOrExecute(this, delegate
             {
                 OnClosing(new EventArgs<AdapterInfo>(Info));
-                if (!Core.IsActive)
+                if (Core.IsActive)
                 {
                     if (DropForm != null)
                         DropForm.Close();
