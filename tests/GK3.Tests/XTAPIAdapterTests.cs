@@ -1,13 +1,9 @@
 using System;
 using System.Linq;
-using System.Reflection;
-using System.Text;
 using System.Threading;
 using BRINENOR.CALRAREN;
 using BRINENOR.CALRAREN.Enumeration;
-using JALVANEX;
 using Xunit;
-using Xunit.Abstractions;
 
 namespace GK3.Tests
 {
@@ -18,15 +14,11 @@ namespace GK3.Tests
     [Collection("Core")]
     public class XTAPIAdapterTests : IDisposable
     {
-        private readonly ITestOutputHelper _output;
-        private readonly InMemoryLog _log = new InMemoryLog(Encoding.UTF8);
-        private readonly IDisposable _core;
         private readonly AdapterInfo _adapter;
 
-        public XTAPIAdapterTests(ITestOutputHelper output)
+        public XTAPIAdapterTests()
         {
-            _output = output;
-            _core = Core.Start(new UserSession("trader", "secret", new byte[128]), new OneLog(_log));
+            CoreTestAdapter.StartCore();
             _adapter = Core.AdapterManager.Adapters["XTAPI"];
             _adapter.OfflineConfigFields.Single(x => x.Name == "InstrumentDrop").Value = false;
         }
@@ -34,8 +26,6 @@ namespace GK3.Tests
         public void Dispose()
         {
             _adapter.Disconnect();
-            _core.Dispose();
-            _output.WriteLine(_log.Contents);
         }
 
         private static InstrumentIdentifier Future(string contract)
@@ -104,14 +94,15 @@ namespace GK3.Tests
         public void CrossingLimitOrderIsFilledIntoThePosition()
         {
             var instrument = OpenWithPrices("ES Dec30");
-            var positions = Core.PositionManager.Attach(instrument);
+            var position = Core.PositionManager.Attach(instrument)[new Account("HOUSE")];
+            var before = position.NetPosition;
             var order = new Order(instrument, new Account("HOUSE"), Side.Buy, OrderType.Limit, 1, OrderSource.Manual, "test", instrument.GetPrice(instrument.DirectAsk, 10));
 
             Assert.True(instrument.NewOrder(order));
             WaitFor(() => order.FillQuantity == 1, "the fill");
 
             Assert.Equal(SimpleOrderStatus.Finished, order.SimpleStatus);
-            WaitFor(() => positions[new Account("HOUSE")].NetPosition == 1, "the position");
+            WaitFor(() => position.NetPosition == before + 1, "the position");
         }
 
         [Fact]
@@ -130,16 +121,6 @@ namespace GK3.Tests
             Assert.True(_adapter.Connect());
             var instrument = _adapter.OpenInstrument(Future("ES Jan99"));
             WaitFor(() => instrument.DiscoveryState == DiscoveryState.NotFound, "not found");
-        }
-
-        private sealed class OneLog : ILogManager
-        {
-            private readonly ILog _log;
-            public OneLog(ILog log) { _log = log; }
-            public ILog GetLogger(Assembly repositoryAssembly, string name) { return _log; }
-            public ILog GetLogger(Assembly repositoryAssembly, Type type) { return _log; }
-            public ILog GetLogger(string repository, string name) { return _log; }
-            public ILog GetLogger(string repository, Type type) { return _log; }
         }
     }
 }
