@@ -1,0 +1,126 @@
+using System;
+using System.Linq;
+using System.Threading;
+using BRINENOR.CALRAREN;
+using BRINENOR.CALRAREN.Enumeration;
+using Xunit;
+
+namespace GK3.Tests
+{
+    /// <summary>
+    /// The XTAPI adapter (part 014) as the program runs it: found in Adapters/XTAPI by the core's
+    /// AdapterManager, launched on its own thread, trading through the gateway stand-in.
+    /// </summary>
+    [Collection("Core")]
+    public class XTAPIAdapterTests : IDisposable
+    {
+        private readonly AdapterInfo _adapter;
+
+        public XTAPIAdapterTests()
+        {
+            CoreTestAdapter.StartCore();
+            _adapter = Core.AdapterManager.Adapters["XTAPI"];
+            _adapter.OfflineConfigFields.Single(x => x.Name == "InstrumentDrop").Value = false;
+        }
+
+        public void Dispose()
+        {
+            _adapter.Disconnect();
+        }
+
+        private static InstrumentIdentifier Future(string contract)
+        {
+            return new InstrumentIdentifier("XTAPI", new[]
+            {
+                new InstrumentIdentifier.Facet("CME"), new InstrumentIdentifier.Facet("FUTURE", "Future"),
+                new InstrumentIdentifier.Facet("ES"), new InstrumentIdentifier.Facet(contract)
+            });
+        }
+
+        private static void WaitFor(Func<bool> condition, string what)
+        {
+            for (var end = DateTime.Now.AddSeconds(10); !condition(); Thread.Sleep(50))
+                if (DateTime.Now > end)
+                    throw new TimeoutException("Waited in vain for " + what);
+        }
+
+        [Fact]
+        public void LaunchedAdapterOpensInstrumentWithPricesAndDepth()
+        {
+            Assert.True(_adapter.Connect());
+            WaitFor(() => _adapter.Accounts != null, "the customer list");
+            Assert.Equal(new[] { "SIM", "HOUSE" }, _adapter.Accounts.Select(x => x.Identifier));
+
+            var instrument = _adapter.OpenInstrument(Future("ES Dec30"));
+            WaitFor(() => instrument.DirectBid.IsValid && instrument.Depth != null, "prices and depth");
+
+            Assert.Equal(InstrumentType.Future, instrument.Type);
+            Assert.Equal("ES Dec30", instrument.ShortDescription);
+            Assert.True(instrument.DirectAsk.Decimal.Value > instrument.DirectBid.Decimal.Value);
+            Assert.Equal(0.25, instrument.GetPrice(instrument.DirectBid, 1).Decimal.Value - instrument.DirectBid.Decimal.Value, 6);
+        }
+
+        private IInstrument OpenWithPrices(string contract)
+        {
+            Assert.True(_adapter.Connect());
+            var instrument = _adapter.OpenInstrument(Future(contract));
+            WaitFor(() => instrument.DirectBid.IsValid && _adapter.Accounts != null, "prices and accounts");
+            return instrument;
+        }
+
+        [Fact]
+        public void OrderIsPlacedChangedAndCancelled()
+        {
+            var instrument = OpenWithPrices("ES Dec30");
+            var far = instrument.GetPrice(instrument.DirectAsk, 40);
+            var order = new Order(instrument, new Account("SIM"), Side.Sell, OrderType.Limit, 2, OrderSource.Manual, "test", far);
+
+            Assert.True(instrument.NewOrder(order));
+            WaitFor(() => order.SimpleStatus == SimpleOrderStatus.Working, "the order working");
+            Assert.Equal(2u, order.WorkingQuantity);
+
+            var farther = instrument.GetPrice(far, 4);
+            Assert.True(order.Replace(3, farther));
+            WaitFor(() => order.BaseQuantity == 3, "the order changed");
+            Assert.Equal(farther.Decimal.Value, order.LimitPrice.Decimal.Value);
+
+            Assert.True(order.Cancel());
+            WaitFor(() => order.SimpleStatus == SimpleOrderStatus.Finished, "the order cancelled");
+            Assert.Equal(OrderStatus.Cancelled, order.Status);
+            Assert.False(order.Cancel());
+        }
+
+        [Fact]
+        public void CrossingLimitOrderIsFilledIntoThePosition()
+        {
+            var instrument = OpenWithPrices("ES Dec30");
+            var position = Core.PositionManager.Attach(instrument)[new Account("HOUSE")];
+            var before = position.NetPosition;
+            var order = new Order(instrument, new Account("HOUSE"), Side.Buy, OrderType.Limit, 1, OrderSource.Manual, "test", instrument.GetPrice(instrument.DirectAsk, 10));
+
+            Assert.True(instrument.NewOrder(order));
+            WaitFor(() => order.FillQuantity == 1, "the fill");
+
+            Assert.Equal(SimpleOrderStatus.Finished, order.SimpleStatus);
+            WaitFor(() => position.NetPosition == before + 1, "the position");
+        }
+
+        [Fact]
+        public void OrderOffTheTickIsRejected()
+        {
+            var instrument = OpenWithPrices("ES Dec30");
+            var order = new Order(instrument, new Account("SIM"), Side.Buy, OrderType.Limit, 1, OrderSource.Manual, "test", Price.Create(instrument, "4000.10", 4000.10));
+
+            Assert.True(instrument.NewOrder(order));
+            WaitFor(() => order.SimpleStatus == SimpleOrderStatus.Rejected, "the rejection");
+        }
+
+        [Fact]
+        public void UnknownInstrumentIsReportedNotFound()
+        {
+            Assert.True(_adapter.Connect());
+            var instrument = _adapter.OpenInstrument(Future("ES Jan99"));
+            WaitFor(() => instrument.DiscoveryState == DiscoveryState.NotFound, "not found");
+        }
+    }
+}
