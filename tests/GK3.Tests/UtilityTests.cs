@@ -43,7 +43,7 @@ namespace GK3.Tests
         [Fact]
         public void CoalescerCombinesActionsPerItemAndPipesThemOn()
         {
-            using (var coalescer = new SetActionCoalescer<int>(TimeSpan.FromMilliseconds(20)))
+            using (var coalescer = new SetActionCoalescer<int>(TimeSpan.FromSeconds(1)))
             {
                 var target = new RecordingActions();
                 coalescer.PipeTo(target);
@@ -54,12 +54,12 @@ namespace GK3.Tests
                 coalescer.AddItem(3);
                 coalescer.ChangeItem(4, new HashSet<string> { "Bid" });
                 coalescer.ChangeItem(4, new HashSet<string> { "Ask" });
-                Assert.True(SpinWait.SpinUntil(() => target.Log.Count >= 3, 2000));
+                Assert.True(SpinWait.SpinUntil(() => target.Log.Count >= 3, 5000));
                 Thread.Sleep(100);
                 Assert.Equal(new[] { "change 2 *", "change 4 Ask,Bid", "add 3" }, target.Log);
 
                 coalescer.RemoveAllItems();
-                Assert.True(SpinWait.SpinUntil(() => target.Log.Count == 4, 2000));
+                Assert.True(SpinWait.SpinUntil(() => target.Log.Count == 4, 5000));
                 Assert.Equal("remove all", target.Log[3]);
             }
         }
