@@ -81,6 +81,7 @@ namespace BRINENOR.SpreadBandit
 			_orders = new ConcurrentDictionary<OrderID, Order>();
 			_spreadOrders = new Dictionary<Order, SpreadOrder>();
 			_legOrders = new Dictionary<Order, LegOrder>();
+			_outbox = new List<Action>();
 			_priceModel = new IdentityPriceModel();
 			_instrumentMultiplier = 1;
 			_depth = new DepthLists();
@@ -292,7 +293,7 @@ namespace BRINENOR.SpreadBandit
 
 		public Price Change
 		{
-			get { return _last.Managed.IsValid && _settle.Managed.IsValid ? MakePrice( _last.Native.Ref->Value - _settle.Native.Ref->Value ) : Price.Empty; }
+			get { return _last.Native.HasValue && _settle.Native.HasValue ? MakePrice( _last.Native.Ref->Value - _settle.Native.Ref->Value ) : Price.Empty; }
 		}
 
 		public Price High { get { return Price.Empty; } }
@@ -360,6 +361,9 @@ namespace BRINENOR.SpreadBandit
 			get { return _legs.Min( leg => leg.Instrument.DiscoveryState ); }
 		}
 
+		/// <summary>
+		/// Open while every leg is open; else the status of the first leg that is not.
+		/// </summary>
 		public InstrumentStatus Status
 		{
 			get { return _legs.Select( leg => leg.Instrument.Status ).Where( status => status != InstrumentStatus.Open ).DefaultIfEmpty( InstrumentStatus.Open ).First(); }
@@ -418,6 +422,7 @@ namespace BRINENOR.SpreadBandit
 				foreach( var spreadOrder in _spreadOrders.Values.ToList() )
 					CancelQuotes( spreadOrder );
 			}
+			Flush();
 			Raise( Detaching );
 			Raise( Closing );
 			lock( _mutex ) {

@@ -12,4 +12,6 @@ Public Enum OpenClose
     Undefined = -1
     Open
     Close
+    Unknown = Undefined
+    None = Undefined
 End Enum
