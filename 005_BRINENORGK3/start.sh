@@ -10,4 +10,4 @@ mono stubs/AccountServer/bin/Debug/net48/AccountServer.exe &
 server=$!
 trap 'kill $server' EXIT
 sleep 2
-mono 005_BRINENORGK3/src/bin/Debug/net48/BRINENOR.GK3.exe "${1:-trader}" "${2:-trader-pass}" ${3:+"$3"}
+mono bin/Debug/BRINENOR.GK3.exe "${1:-trader}" "${2:-trader-pass}" ${3:+"$3"}

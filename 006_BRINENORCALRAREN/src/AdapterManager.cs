@@ -808,7 +808,7 @@ namespace BRINENOR.CALRAREN
                 {
                     // Blocks this adapter thread on its dispatcher until adapter_Closed requests
                     // shutdown; only then do the cleanup steps below run.
-                    System.Windows.Threading.Dispatcher.Run();
+                    BRINENOR.DispatcherHelper.Run();
                 }
                 finally
                 {

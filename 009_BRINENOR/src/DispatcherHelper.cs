@@ -5,12 +5,26 @@ using System.Windows.Threading;
 namespace BRINENOR
 {
     /// <summary>
-    /// Dispatcher calls that Mono's WindowsBase lacks. There DispatcherSynchronizationContext is
-    /// not implemented and Invoke does not return, so the same is done through
-    /// BeginInvoke(DispatcherPriority, Delegate, object), which works everywhere.
+    /// Dispatcher calls that Mono's WindowsBase lacks or gets wrong. There
+    /// DispatcherSynchronizationContext is not implemented, Invoke does not return, Run shares one
+    /// frame among all threads (so a second dispatcher thread fails), and InvokeShutdown from
+    /// another thread does not wake the loop. The same is done through PushFrame and
+    /// BeginInvoke(DispatcherPriority, Delegate, object), which work everywhere.
     /// </summary>
     public static class DispatcherHelper
     {
+        /// <summary>Runs the current thread's dispatcher until it shuts down, as Dispatcher.Run does.</summary>
+        public static void Run()
+        {
+            Dispatcher.PushFrame(new DispatcherFrame());
+        }
+
+        /// <summary>Shuts the dispatcher down from any thread.</summary>
+        public static void Shutdown(Dispatcher dispatcher)
+        {
+            dispatcher.BeginInvoke(DispatcherPriority.Send, new Action(dispatcher.InvokeShutdown));
+        }
+
         /// <summary>A synchronization context that runs posted and sent work on the dispatcher's thread.</summary>
         public static SynchronizationContext CreateContext(Dispatcher dispatcher)
         {

@@ -55,7 +55,7 @@ namespace BRINENOR
             private void Dispose(Boolean disposing)
             {
                 if (_dispatcher == null) return;
-                _dispatcher.InvokeShutdown();
+                DispatcherHelper.Shutdown(_dispatcher);
                 _dispatcher = null;
             }
         }
@@ -100,7 +100,7 @@ namespace BRINENOR
                 }
                 // Runs the message loop until shutdown, outside the lock so the creating thread
                 // can wake up.
-                Dispatcher.Run();
+                DispatcherHelper.Run();
             }
         }
     }
