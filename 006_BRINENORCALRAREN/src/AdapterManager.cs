@@ -771,7 +771,7 @@ namespace BRINENOR.CALRAREN
 
                 // Ends the Dispatcher.Run in Run, which then removes, disposes and clears the
                 // adapter.
-                DispatcherHelper.BeginShutdown(System.Windows.Threading.Dispatcher.CurrentDispatcher);
+                DispatcherHelper.Shutdown(System.Windows.Threading.Dispatcher.CurrentDispatcher);
             }
 
             public void Run()
@@ -808,7 +808,7 @@ namespace BRINENOR.CALRAREN
                 {
                     // Blocks this adapter thread on its dispatcher until adapter_Closed requests
                     // shutdown; only then do the cleanup steps below run.
-                    BRINENOR.DispatcherHelper.Run();
+                    DispatcherHelper.Run();
                 }
                 finally
                 {

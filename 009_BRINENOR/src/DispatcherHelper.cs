@@ -54,6 +54,24 @@ namespace BRINENOR
             if (error != null) System.Runtime.ExceptionServices.ExceptionDispatchInfo.Capture(error).Throw();
         }
 
+        /// <summary>
+        /// Calls the method on the dispatcher's thread and returns its result, as Dispatcher.Invoke
+        /// does; an exception of the method is thrown as it is.
+        /// </summary>
+        public static object Invoke(Dispatcher dispatcher, Delegate method, params object[] args)
+        {
+            object result = null;
+            Send(dispatcher, () =>
+            {
+                try { result = method.DynamicInvoke(args); }
+                catch (System.Reflection.TargetInvocationException x) when (x.InnerException != null)
+                {
+                    System.Runtime.ExceptionServices.ExceptionDispatchInfo.Capture(x.InnerException).Throw();
+                }
+            });
+            return result;
+        }
+
         private sealed class PostingContext : SynchronizationContext
         {
             private readonly Dispatcher _dispatcher;
