@@ -30,7 +30,7 @@ namespace BRINENOR.CALRAREN
       {
         Configuration = null;
       }
-      Instruments = ai.GetInstruments().ToArray();
+      Instruments = ai.GetInstruments().ToArray<IInstrument>();
       UnderlyingMap = GetUnderlyingMap(Instruments);
       Launched = ai.Runtime != null;
       DefaultAccount = ai.DefaultAccount;

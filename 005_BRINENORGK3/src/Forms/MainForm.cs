@@ -817,7 +817,7 @@ namespace BRINENOR.GK3.Forms
         {
             WorkspaceData workspace = new WorkspaceData();
             DataContractSerializer serializer = CreateDataContractSerializer;
-            switch (_workspaceCentralForm.WorkspaceSource)
+            switch (_workspaceCentralForm?.WorkspaceSource ?? WorkspaceSource.Local) // a workspace opened at start came from a file
             {
                 case WorkspaceSource.Local:
                     string fileName = saveWorkspaceDialog.FileName;
