@@ -62,7 +62,10 @@ namespace BRINENOR.GK3 {
 				}
 
 				if ( assembly != null ) {
-					Type type = assembly.GetType(fullTypeName, false);
+					// Where the serializer names a type itself, without asking TryResolveType, a
+					// nested type is written Outer.Inner.
+					Type type = assembly.GetType(fullTypeName, false)
+						?? assembly.GetType(typeNamespace.Substring(DataContractNamespace.Length) + Type.Delimiter + typeName.Replace(Type.Delimiter, '+'), false);
 					if ( type != null )
 						return type;
 				}

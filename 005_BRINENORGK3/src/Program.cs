@@ -116,6 +116,9 @@ namespace BRINENOR.GK3
                         if (s_spreadBanditCore != null) s_spreadBanditCore.Dispose();
                         s_spreadBanditCore = null;
                     }
+                    // A launched adapter's thread would keep the program from ending.
+                    foreach (AdapterInfo adapter in Core.AdapterManager.Adapters.Values)
+                        adapter.Dispose();
                     MainThread = null;
                     SoundManager = null;
                     StrategyManager = null;

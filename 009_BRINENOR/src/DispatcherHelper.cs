@@ -35,6 +35,9 @@ namespace BRINENOR
         /// <summary>Runs the action on the dispatcher's thread and waits until it is done.</summary>
         public static void Send(Dispatcher dispatcher, Action action)
         {
+            // A dispatcher that has shut down runs nothing more, as with Dispatcher.Invoke.
+            if (dispatcher.HasShutdownFinished)
+                return;
             if (dispatcher.CheckAccess())
             {
                 action();

@@ -19,6 +19,7 @@ namespace QuartzTypeLib
 		readonly ManualResetEvent _done = new ManualResetEvent(false);
 		SoundPlayer _player;
 		int _eventCode;
+		int _length;
 
 		/// <summary>Loads the file, failing as the media player does when it is missing or not a sound it can play.</summary>
 		public void RenderFile(string fileName)
@@ -35,6 +36,11 @@ namespace QuartzTypeLib
 				throw new COMException(e.Message, VFW_E_UNSUPPORTED_AUDIO);
 			}
 			_player = player;
+			// The sound's length in milliseconds, from the byte rate in the WAV header, and a little more.
+			var header = new byte[32];
+			using (var file = File.OpenRead(fileName)) file.Read(header, 0, header.Length);
+			int byteRate = BitConverter.ToInt32(header, 28);
+			_length = byteRate > 0 ? (int)(new FileInfo(fileName).Length * 1000 / byteRate) + 200 : 0;
 		}
 
 		/// <summary>Plays on a thread of its own; WaitForCompletion returns when it has played or been stopped.</summary>
@@ -55,6 +61,14 @@ namespace QuartzTypeLib
 				Finish(code);
 			}) { IsBackground = true, Name = "Sound" };
 			thread.Start();
+			// Mono's player never ends a play where there is no sound device, so a play is ended
+			// once the sound has had its length.
+			ThreadPool.RegisterWaitForSingleObject(_done, (state, timedOut) =>
+			{
+				if (!timedOut) return;
+				_player.Stop();
+				Finish(EC_COMPLETE);
+			}, null, _length, true);
 		}
 
 		public void Stop()

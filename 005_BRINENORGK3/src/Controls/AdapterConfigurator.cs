@@ -350,9 +350,10 @@ namespace BRINENOR.GK3.Controls
                 default:
                     if (ctType == typeof(IPAddress))
                     {
-                        // The stored value is read as a string. If it is null or does not parse,
-                        // ipAddr stays null and the control starts blank.
-                        IPAddress.TryParse((string)fieldValue, out IPAddress ipAddr);
+                        // The stored value is read as text: the default is a string, a committed
+                        // value an IPAddress. If it is null or does not parse, ipAddr stays null
+                        // and the control starts blank.
+                        IPAddress.TryParse(Convert.ToString(fieldValue), out IPAddress ipAddr);
                         IPv4Control ipControl = new IPv4Control { IPAddress = ipAddr };
                         meta = new ConfigMeta
                         {
