@@ -286,7 +286,7 @@ namespace BRINENOR.GK3.Controls
             switch (typeCode)
             {
                 case TypeCode.Boolean:
-                    var checkBox = new CheckBox { Text = field.Text, Checked = (bool)fieldValue };
+                    var checkBox = new CheckBox { Text = field.Text, Checked = (bool)fieldValue, AutoSize = true };
                     meta = new ConfigMeta
                     {
                         ConfigField = field,
