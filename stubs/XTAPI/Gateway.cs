@@ -29,7 +29,11 @@ namespace XTAPI
         public decimal ToTicks(object value)
         {
             if (value is int) return (int)value;
-            var price = value is string ? decimal.Parse((string)value, CultureInfo.InvariantCulture) : Convert.ToDecimal(value, CultureInfo.InvariantCulture);
+            decimal price;
+            if (!(value is string))
+                price = Convert.ToDecimal(value, CultureInfo.InvariantCulture);
+            else if (!decimal.TryParse((string)value, NumberStyles.Number, CultureInfo.InvariantCulture, out price))
+                throw new System.Runtime.InteropServices.COMException("Not a price: " + value); // as the gateway's own objects fail
             return price / Tick;
         }
 

@@ -192,6 +192,42 @@ namespace BRINENOR.GK3.Controls
 			base.OnResize(e);
 		}
 
+		/// <summary>
+		/// Mono's grid sorts on a click of any button, never asks for a cell's context menu, and
+		/// draws no text that a row is too low to hold. There a right click asks for the menu
+		/// (CellContextMenuStripNeeded) and shows it, and rows take the height of the cell font.
+		/// </summary>
+		static readonly bool s_mono = Type.GetType("Mono.Runtime") != null;
+
+		protected override void OnColumnHeaderMouseClick(DataGridViewCellMouseEventArgs e)
+		{
+			if (!s_mono || e.Button == MouseButtons.Left)
+				base.OnColumnHeaderMouseClick(e);
+		}
+
+		protected override void OnMouseUp(MouseEventArgs e)
+		{
+			base.OnMouseUp(e);
+			HitTestInfo hit = HitTest(e.X, e.Y);
+			if (!s_mono || e.Button != MouseButtons.Right || hit.ColumnIndex < 0)
+				return;
+			var args = new DataGridViewCellContextMenuStripNeededEventArgs(hit.ColumnIndex, hit.RowIndex);
+			OnCellContextMenuStripNeeded(args);
+			if (args.ContextMenuStrip != null)
+				args.ContextMenuStrip.Show(this, e.Location);
+		}
+
+		protected override void OnDefaultCellStyleChanged(EventArgs e)
+		{
+			base.OnDefaultCellStyleChanged(e);
+			if (!s_mono || DefaultCellStyle.Font == null)
+				return;
+			RowTemplate.Height = DefaultCellStyle.Font.Height + 9;
+			foreach (DataGridViewRow row in Rows)
+				row.Height = RowTemplate.Height;
+			Invalidate();
+		}
+
 		void EventApplyAndReset(object sender, EventArgs e)
 		{
 			ApplyThrottleAndReset();

@@ -376,7 +376,7 @@ namespace BRINENOR.GK3.Controls
       cmbOrderType.DataSource =
         Enum.GetValues(typeof(OrderType)).Cast<object>().Where(x => (int)(OrderType)x > 0).ToArray();
       cmbTIF.DataSource =
-        Enum.GetValues(typeof(TimeInForce)).Cast<object>().Where(x => (int)(TimeInForce)x > 0).ToArray();
+        Enum.GetValues(typeof(TimeInForce)).Cast<object>().Where(x => (int)(TimeInForce)x > 0).Distinct().ToArray();
       cmbPriceModel.DataSource = Enum.GetValues(typeof(GreekModel));
       // Each enum needs at least one positive member, otherwise index 0 is out of range.
       cmbOrderType.SelectedIndex = 0;
@@ -444,16 +444,22 @@ namespace BRINENOR.GK3.Controls
           SelectedInstrument.NewOrder(new Order(SelectedInstrument, cmbAccount.SelectedAccount, side, orderType, _quantity, OrderSource.Manual, null, Price, default(Price), default(DateTime), timeInForce, 0));
           break;
         }
+        case OrderType.Market:
+        {
+          // A market order carries no price, yet the price box must still hold a valid price
+          // because of the check above.
+          SelectedInstrument.NewOrder(new Order(SelectedInstrument, cmbAccount.SelectedAccount, side, orderType, _quantity, OrderSource.Manual, null, default(Price), default(Price), default(DateTime), timeInForce, 0));
+          break;
+        }
         case OrderType.Stop:
         {
-          // A stop order carries no price from this panel, yet the price box must still hold a
-          // valid price because of the check above.
-          SelectedInstrument.NewOrder(new Order(SelectedInstrument, cmbAccount.SelectedAccount, side, orderType, _quantity, OrderSource.Manual, null, default(Price), default(Price), default(DateTime), timeInForce, 0));
+          SelectedInstrument.NewOrder(new Order(SelectedInstrument, cmbAccount.SelectedAccount, side, orderType, _quantity, OrderSource.Manual, null, default(Price), Price, default(DateTime), timeInForce, 0));
           break;
         }
         case OrderType.StopLimit:
         {
-          SelectedInstrument.NewOrder(new Order(SelectedInstrument, cmbAccount.SelectedAccount, side, orderType, _quantity, OrderSource.Manual, null, default(Price), Price, default(DateTime), timeInForce, 0));
+          // The price is both the stop and the limit.
+          SelectedInstrument.NewOrder(new Order(SelectedInstrument, cmbAccount.SelectedAccount, side, orderType, _quantity, OrderSource.Manual, null, Price, Price, default(DateTime), timeInForce, 0));
           break;
         }
         case OrderType.StopOrBetter:

@@ -42,7 +42,7 @@ namespace BRINENOR.GK3.Controls
         private readonly Timer _timer;
         private readonly float _smallFontSize;
         private bool _bidAsk, _fifo, _bold, _large;
-        private DataGridView dgvPNL;
+        private DataGridViewThrottledPaint dgvPNL;
 
         public PNLPanel()
         {
@@ -263,7 +263,7 @@ namespace BRINENOR.GK3.Controls
 
         private void InitializeComponent()
         {
-            dgvPNL = new DataGridView();
+            dgvPNL = new DataGridViewThrottledPaint();
             SuspendLayout();
             dgvPNL.AllowUserToAddRows = false;
             dgvPNL.AllowUserToDeleteRows = false;
@@ -280,7 +280,7 @@ namespace BRINENOR.GK3.Controls
                 Tuple.Create("Instrument", "Instrument", 180, ""), Tuple.Create("Account", "Account", 100, ""),
                 Tuple.Create("Position", "Position", 70, ""), Tuple.Create("Bought", "Bought", 70, ""), Tuple.Create("Sold", "Sold", 70, ""),
                 Tuple.Create("AverageBuy", "Avg Buy", 80, "N4"), Tuple.Create("AverageSell", "Avg Sell", 80, "N4"), Tuple.Create("Mark", "Mark", 80, "N4"),
-                Tuple.Create("Realized", "Realized P&L", 100, "N2"), Tuple.Create("Open", "Open P&L", 100, "N2"), Tuple.Create("Total", "Total P&L", 100, "N2")
+                Tuple.Create("Realized", "Realized", 100, "N2"), Tuple.Create("Open", "Open", 100, "N2"), Tuple.Create("Total", "Total", 100, "N2")
             })
             {
                 var gridColumn = new DataGridViewTextBoxColumn { DataPropertyName = column.Item1, HeaderText = column.Item2, Name = column.Item1, Width = column.Item3 };

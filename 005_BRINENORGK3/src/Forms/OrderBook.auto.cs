@@ -56,6 +56,7 @@ namespace BRINENOR.GK3.Forms
         private System.Windows.Forms.ToolStripMenuItem showFillBookToolStripMenuItem;
         private System.Windows.Forms.ToolStripMenuItem showPNLPanelToolStripMenuItem;
         private System.Windows.Forms.ToolStripMenuItem showOnlyTodaysFillsToolStripMenuItem;
+        private System.Windows.Forms.ToolStripMenuItem showPositionManagerToolStripMenuItem;
         /// <summary>
         /// ShowOnlyToday filters on ChangeTime, the property this column binds.
         /// </summary>
@@ -147,6 +148,7 @@ namespace BRINENOR.GK3.Forms
             this.showOrdersToolStripMenuItem = new System.Windows.Forms.ToolStripMenuItem();
             this.showFillBookToolStripMenuItem = new System.Windows.Forms.ToolStripMenuItem();
             this.showPNLPanelToolStripMenuItem = new System.Windows.Forms.ToolStripMenuItem();
+            this.showPositionManagerToolStripMenuItem = new System.Windows.Forms.ToolStripMenuItem();
             System.Windows.Forms.ToolStripMenuItem pLToolStripMenuItem = new System.Windows.Forms.ToolStripMenuItem();
             this.bidAskSettleToolStripMenuItem = new System.Windows.Forms.ToolStripMenuItem();
             this.fIFOLIFOToolStripMenuItem = new System.Windows.Forms.ToolStripMenuItem();
@@ -543,6 +545,7 @@ namespace BRINENOR.GK3.Forms
             this.showOnlyTodaysFillsToolStripMenuItem.Name = "showOnlyTodaysFillsToolStripMenuItem";
             this.showOnlyTodaysFillsToolStripMenuItem.Size = new System.Drawing.Size(198, 22);
             this.showOnlyTodaysFillsToolStripMenuItem.Text = "Show Only Today\'s Fills";
+            this.showOnlyTodaysFillsToolStripMenuItem.CheckedChanged += new System.EventHandler(this.showOnlyTodaysFillsToolStripMenuItem_CheckedChanged);
             // 
             // viewToolStripMenuItem
             // 
@@ -550,7 +553,8 @@ namespace BRINENOR.GK3.Forms
             this.showOrderModifiersToolStripMenuItem,
             this.showOrdersToolStripMenuItem,
             this.showFillBookToolStripMenuItem,
-            this.showPNLPanelToolStripMenuItem});
+            this.showPNLPanelToolStripMenuItem,
+            this.showPositionManagerToolStripMenuItem});
             this.viewToolStripMenuItem.Name = "viewToolStripMenuItem";
             this.viewToolStripMenuItem.Size = new System.Drawing.Size(44, 20);
             this.viewToolStripMenuItem.Text = "View";
@@ -590,6 +594,13 @@ namespace BRINENOR.GK3.Forms
             this.showPNLPanelToolStripMenuItem.Size = new System.Drawing.Size(189, 22);
             this.showPNLPanelToolStripMenuItem.Text = "Show P&&L Panel";
             this.showPNLPanelToolStripMenuItem.CheckedChanged += new System.EventHandler(this.RejiggerPanels);
+            // 
+            // showPositionManagerToolStripMenuItem
+            // 
+            this.showPositionManagerToolStripMenuItem.Name = "showPositionManagerToolStripMenuItem";
+            this.showPositionManagerToolStripMenuItem.Size = new System.Drawing.Size(189, 22);
+            this.showPositionManagerToolStripMenuItem.Text = "Show Position Manager";
+            this.showPositionManagerToolStripMenuItem.Click += new System.EventHandler(this.showPositionManagerToolStripMenuItem_Click);
             // 
             // pLToolStripMenuItem
             // 

@@ -51,6 +51,7 @@ namespace BRINENOR.GK3.Forms
                 error = exception.Message;
             }
             lstPositions.Items.Clear();
+            lstPositions_SelectedIndexChanged(lstPositions, EventArgs.Empty); // Mono's list raises none on Clear
             if (positions == null)
             {
                 MessageBox.Show(this, "Could not read the saved positions: " + error, Text);
