@@ -195,7 +195,8 @@ namespace BRINENOR.GK3.Controls
 		/// <summary>
 		/// Mono's grid sorts on a click of any button, never asks for a cell's context menu, and
 		/// draws no text that a row is too low to hold. There a right click asks for the menu
-		/// (CellContextMenuStripNeeded) and shows it, and rows take the height of the cell font.
+		/// (CellContextMenuStripNeeded) and shows it, and the rows take the height of the cell
+		/// font when it has changed.
 		/// </summary>
 		static readonly bool s_mono = Type.GetType("Mono.Runtime") != null;
 
@@ -217,15 +218,19 @@ namespace BRINENOR.GK3.Controls
 				args.ContextMenuStrip.Show(this, e.Location);
 		}
 
-		protected override void OnDefaultCellStyleChanged(EventArgs e)
+		System.Drawing.Font _rowFont;
+
+		protected override void OnPaint(PaintEventArgs e)
 		{
-			base.OnDefaultCellStyleChanged(e);
-			if (!s_mono || DefaultCellStyle.Font == null)
-				return;
-			RowTemplate.Height = DefaultCellStyle.Font.Height + 9;
-			foreach (DataGridViewRow row in Rows)
-				row.Height = RowTemplate.Height;
-			Invalidate();
+			if (s_mono && DefaultCellStyle.Font != null && DefaultCellStyle.Font != _rowFont)
+			{
+				_rowFont = DefaultCellStyle.Font;
+				RowTemplate.Height = _rowFont.Height + 9;
+				foreach (DataGridViewRow row in Rows)
+					row.Height = RowTemplate.Height;
+				Invalidate();
+			}
+			base.OnPaint(e);
 		}
 
 		void EventApplyAndReset(object sender, EventArgs e)

@@ -357,7 +357,7 @@ namespace BRINENOR.GK3.Controls
                 var f = new Font(this.dgvFills.DefaultCellStyle.Font, (this._bold) ? FontStyle.Bold : FontStyle.Regular);
                 this.dgvFills.DefaultCellStyle.Font = f;
                 this.dgvFills.ColumnHeadersDefaultCellStyle.Font = f;
-
+                this.dgvFills.Invalidate(); // Mono's grid does not repaint for a new font by itself
             }
         }
 

@@ -107,6 +107,7 @@ namespace BRINENOR.GK3.Controls
             var font = new Font(dgvPNL.DefaultCellStyle.Font.FontFamily, size, _bold ? FontStyle.Bold : FontStyle.Regular);
             dgvPNL.DefaultCellStyle.Font = font;
             dgvPNL.ColumnHeadersDefaultCellStyle.Font = font;
+            dgvPNL.Invalidate();
         }
 
         /// <summary>Shows the P&L of the orders in the given list (as it is filtered).</summary>

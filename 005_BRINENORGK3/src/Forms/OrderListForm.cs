@@ -610,6 +610,7 @@ internal partial class OrderListForm : WorkspaceForm
             var font = new Font(dataGridView.DefaultCellStyle.Font, boldTextToolStripMenuItem.Checked ? FontStyle.Bold : FontStyle.Regular);
             dataGridView.DefaultCellStyle.Font = font;
             dataGridView.ColumnHeadersDefaultCellStyle.Font = font;
+            dataGridView.Invalidate(); // Mono's grid does not repaint for a new font by itself
         }
 
         private void bidAskSettleToolStripMenuItem_CheckedChanged(object sender, EventArgs e)
