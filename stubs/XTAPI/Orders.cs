@@ -51,6 +51,14 @@ namespace XTAPI
 
         public object CustomerDefaults { get { return Gateway.Customers.Cast<object>().ToArray(); } }
 
+        /// <summary>
+        /// The gateway's instruments, not opened: exchange, product type, product and contract.
+        /// </summary>
+        public object Instruments
+        {
+            get { lock (Gateway.Sync) return Gateway.Instruments.Select(x => new TTInstrObj { Exchange = x.Exchange, ProdType = x.ProdType, Product = x.Product, Contract = x.Contract }).ToArray(); }
+        }
+
         public TTOrderSetCollection OrderSetCollection { get { return new TTOrderSetCollection(); } }
 
         public void Shutdown() { _shutdown = true; }

@@ -235,7 +235,10 @@ namespace BRINENOR.GK3.Forms
 						}
 					}
 				}
-				width += dgvInstruments.Columns.GetLastColumn(DataGridViewElementStates.Visible, DataGridViewElementStates.None).DividerWidth + 20;
+				// Mono's GetLastColumn finds no visible column; the last visible one by display order
+				// stands in for it there.
+				width += (dgvInstruments.Columns.GetLastColumn(DataGridViewElementStates.Visible, DataGridViewElementStates.None)
+					?? dgvInstruments.Columns.Cast<DataGridViewColumn>().Where(x => x.Visible).OrderBy(x => x.DisplayIndex).Last()).DividerWidth + 20;
 
 				// The window only grows by the shortfall when the greek columns are shown. It is
 				// never shrunk when they are hidden.
@@ -410,6 +413,9 @@ namespace BRINENOR.GK3.Forms
 			{
 				AddInstrument(instrument);
 			}
+			// The model follows the Show Greeks box, which starts unchecked; Mono's model combo does
+			// not bind late enough to clear the designer's value as Windows does.
+			orderEntry1.GreekModel = null;
 			orderEntry1.GreekModelChanged += OrderEntry_GreekModelChanged;
 			orderEntry1.PriceDisplayModeChanged += OrderEntry_PriceDisplayModeChanged;
 		}

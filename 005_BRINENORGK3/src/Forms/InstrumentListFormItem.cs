@@ -130,10 +130,11 @@ namespace BRINENOR.GK3.Forms
             OnPropertyChanged(string.Empty);
         }
 
-        /// <summary>The greeks are worked out when read, so the grid is told to read them again.</summary>
+        /// <summary>Works the greeks out again from the current prices and tells the grid to read them.</summary>
         public void RaiseGreekPropertiesChanged()
         {
             if (InstrumentGreek == null) return;
+            InstrumentGreek.UpdateGreeks();
             foreach (string name in s_greekPropertyNames) OnPropertyChanged(name);
         }
 

@@ -233,9 +233,29 @@ namespace BRINENOR.GK3.Adapters.XTAPI_Adapter
             });
         }
 
+        private static readonly string[] FacetNames = { "Exchange", "Product Type", "Product", "Contract" };
+
+        /// <summary>
+        /// The gateway's instruments by the levels of their identifier (GetIdentifier): exchange,
+        /// product type, product and contract, which is the instrument.
+        /// </summary>
         public override InstrumentFacet GetInstrumentFacet(InstrumentIdentifier basis)
         {
-            return null;
+            int level = basis.Count;
+            return level < FacetNames.Length ? new InstrumentFacet(Info, FacetNames[level], FacetNames[level] + "s", basis, _facetProducer, level == FacetNames.Length - 1) : null;
+        }
+
+        private readonly GatewayFacetProducer _facetProducer = new GatewayFacetProducer();
+
+        private sealed class GatewayFacetProducer : InstrumentFacetProducer
+        {
+            public override InstrumentIdentifier.Facet[] GetAvailableItems(InstrumentFacet facet, IInstrumentFacetConsumer instrumentFacetConsumer)
+            {
+                var basis = facet.Basis;
+                return ((TTInstrObj[])Gate.Instruments).Select(x => x.GetIdentifier())
+                    .Where(x => Enumerable.Range(0, basis.Count).All(i => x[i] == basis[i]))
+                    .Select(x => x[basis.Count]).Distinct().ToArray();
+            }
         }
 
         public void _ttGate_OnStatusUpdate(int lHintMask, string sText)
