@@ -167,6 +167,31 @@ namespace BRINENOR.GK3.Controls
 			_userSelectionChanging = false;
 		}
 
+		/// <summary>
+		/// Mono's grid never asks for a cell's context menu; there a right click asks for it, as
+		/// Windows does, and shows it.
+		/// </summary>
+		protected override void OnMouseUp(MouseEventArgs e)
+		{
+			base.OnMouseUp(e);
+			var hit = HitTest(e.X, e.Y);
+			if (e.Button != MouseButtons.Right || Type.GetType("Mono.Runtime") == null || hit.ColumnIndex < 0)
+				return;
+			var args = new DataGridViewCellContextMenuStripNeededEventArgs(hit.ColumnIndex, hit.RowIndex);
+			OnCellContextMenuStripNeeded(args);
+			if (args.ContextMenuStrip != null)
+				args.ContextMenuStrip.Show(this, e.Location);
+		}
+
+		/// <summary>
+		/// Mono sorts on a click of any button; a right click only opens the column's menu.
+		/// </summary>
+		protected override void OnColumnHeaderMouseClick(DataGridViewCellMouseEventArgs e)
+		{
+			if (e.Button != MouseButtons.Right)
+				base.OnColumnHeaderMouseClick(e);
+		}
+
 		protected override void OnMouseMove(MouseEventArgs e)
 		{
 			_userSelectionChanging = true;

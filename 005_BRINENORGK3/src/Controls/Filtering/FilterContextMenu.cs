@@ -50,7 +50,8 @@ namespace BRINENOR.GK3.Controls.Filtering
             columnFreezingToolStripMenuItem.Checked = endColumn.Frozen;
 
             // Create a filter item which is specific for the type of the column
-            Type colValType = endColumn.ValueType;
+            // Mono's grid leaves a bound column's value type unset; it is the bound property's type.
+            Type colValType = endColumn.ValueType ?? TypeDescriptor.GetProperties(typeof(T))[endColumn.DataPropertyName].PropertyType;
             _createFilterItem = null;
             if (colValType.IsEnum)
             {

@@ -288,6 +288,9 @@ namespace BRINENOR.GK3.Controls.Filtering
             // Sets only the displayed text. No criterion exists until the user commits a selection
             // or SetCriterionToSelection is called.
             SelectedText = "All";
+            // Mono's tool strip combo box does not hand on its box's committed selection.
+            if ( Type.GetType( "Mono.Runtime" ) != null )
+                ComboBox.SelectionChangeCommitted += ( sender, e ) => OnSelectionChangeCommitted( e );
         }
 
         protected override void OnSelectionChangeCommitted( EventArgs e )
