@@ -274,9 +274,9 @@ namespace BRINENOR.GK3
                         if (e.ListChangedType == ListChangedType.ItemDeleted)
                         {
                                 // This runs before the removal, so the item is still at e.NewIndex
-                                // and can be taken out of the master list too.
+                                // and can be taken out of the master list too. The removal itself
+                                // is passed on once done, by FilteredList_ListChanged.
                                 _fullList.Remove(_filteredInList[e.NewIndex]);
-                                FireListChanged(e.ListChangedType, FlipIndex(e.NewIndex), e.PropertyDescriptor);
                         }
                 }
 
@@ -284,7 +284,9 @@ namespace BRINENOR.GK3
                 {
                         if (e.ListChangedType != ListChangedType.ItemChanged)
                         {
-                                FireListChanged(e.ListChangedType, FlipIndex(e.NewIndex), e.PropertyDescriptor);
+                                // A removed item's index counts back from the end of the list it
+                                // left, which held one item more.
+                                FireListChanged(e.ListChangedType, FlipIndex(e.ListChangedType == ListChangedType.ItemDeleted ? e.NewIndex - 1 : e.NewIndex), e.PropertyDescriptor);
                         }
                         else
                         {

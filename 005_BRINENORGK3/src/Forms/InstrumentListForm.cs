@@ -460,6 +460,12 @@ namespace BRINENOR.GK3.Forms
 			var font = new System.Drawing.Font(oldFont.FontFamily, newSize, oldFont.Style);
 			dgvInstruments.DefaultCellStyle.Font = font;
 			dgvInstruments.ColumnHeadersDefaultCellStyle.Font = font;
+			// Rows take the text's height, as Mono draws no text that does not fit its row.
+			dgvInstruments.RowTemplate.Height = font.Height + 9;
+			foreach (DataGridViewRow row in dgvInstruments.Rows)
+			{
+				row.Height = dgvInstruments.RowTemplate.Height;
+			}
 			ControlUpdateHelper.EndUpdate(dgvInstruments, true);
 		}
 

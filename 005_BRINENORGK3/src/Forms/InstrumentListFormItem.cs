@@ -13,7 +13,8 @@ namespace BRINENOR.GK3.Forms
     /// A row of the market grid: the values of one instrument, read live, and the working
     /// quantities of its orders. The instrument's changes reach the row on any thread; they are
     /// handed to the grid's thread, at most one update pending at a time. A changed bid or ask
-    /// flashes for a moment.
+    /// flashes for a moment. A change is told as one of Instrument, so that the list passes it on as
+    /// a change of this row (and filters it again) rather than resetting the whole grid.
     /// </summary>
     [SuppressUnmanagedCodeSecurity]
     internal sealed class InstrumentListFormItem : INotifyPropertyChanged, IDisposable
@@ -127,7 +128,7 @@ namespace BRINENOR.GK3.Forms
         public void ResetPosition()
         {
             UpdateWorkingQuantities();
-            OnPropertyChanged(string.Empty);
+            OnPropertyChanged(nameof(Instrument));
         }
 
         /// <summary>Works the greeks out again from the current prices and tells the grid to read them.</summary>
@@ -191,7 +192,7 @@ namespace BRINENOR.GK3.Forms
                 _flashTimer.Start();
             }
             UpdateWorkingQuantities();
-            OnPropertyChanged(string.Empty);
+            OnPropertyChanged(nameof(Instrument));
         }
 
         private void UpdateWorkingQuantities()
@@ -209,7 +210,7 @@ namespace BRINENOR.GK3.Forms
             _flashTimer.Stop();
             bool flashed = _bidFlash || _askFlash;
             _bidFlash = _askFlash = false;
-            if (flashed) OnPropertyChanged(string.Empty);
+            if (flashed) OnPropertyChanged(nameof(Instrument));
             IsNewItem = false;
         }
 
