@@ -24,6 +24,12 @@ namespace BRINENOR.GK3.Controls
 		/// </summary>
 		private const int DefaultThrottledPaintRedrawsPerInterval = 2;
 
+		/// <summary>
+		/// Mono's grid repaints every row when any one changes, and a row whose paint is held back
+		/// shows blank; there rows are not held back, and a right click asks for the cell's menu.
+		/// </summary>
+		static readonly bool s_isMono = Type.GetType("Mono.Runtime") != null;
+
 		bool _userSelectionChanging;
 
 		Dictionary<DataGridViewRow, uint> _drawnRows;
@@ -121,7 +127,7 @@ namespace BRINENOR.GK3.Controls
 			// Counts the paints of this row in the current interval. A row with no entry starts at
 			// 0.
 			uint renders = _drawnRows.GetOrAdd(row, 0u);
-			if (renders < this.ThrottledPaintRedrawsPerInterval)
+			if (renders < this.ThrottledPaintRedrawsPerInterval || s_isMono)
 			{
 				_drawnRows[row] = renders + 1;
 				base.OnRowPrePaint(e);
@@ -175,7 +181,7 @@ namespace BRINENOR.GK3.Controls
 		{
 			base.OnMouseUp(e);
 			var hit = HitTest(e.X, e.Y);
-			if (e.Button != MouseButtons.Right || Type.GetType("Mono.Runtime") == null || hit.ColumnIndex < 0)
+			if (e.Button != MouseButtons.Right || !s_isMono || hit.ColumnIndex < 0)
 				return;
 			var args = new DataGridViewCellContextMenuStripNeededEventArgs(hit.ColumnIndex, hit.RowIndex);
 			OnCellContextMenuStripNeeded(args);

@@ -93,7 +93,8 @@ namespace BRINENOR.GK3.Controls
                     Hook(_instrument);
                     _depth = _instrument.Depth;
                     cmbAccount.AccountProvider = _instrument.AccountProvider;
-                    foreach (TimeInForce timeInForce in _instrument.SupportedTimesInForce)
+                    // An adapter that tells no times in force (XTAPI) leaves the list null.
+                    foreach (TimeInForce timeInForce in _instrument.SupportedTimesInForce ?? Enumerable.Empty<TimeInForce>())
                         cmbTimeInForce.Items.Add(timeInForce);
                     if (cmbTimeInForce.Items.Count == 0) cmbTimeInForce.Items.Add(TimeInForce.GTC);
                     cmbTimeInForce.SelectedIndex = 0;
