@@ -24,6 +24,12 @@ namespace BRINENOR.GK3.Controls
 		/// </summary>
 		private const int DefaultThrottledPaintRedrawsPerInterval = 2;
 
+		/// <summary>
+		/// Mono's grid repaints every row when any one changes, and a row whose paint is held back
+		/// shows blank; there rows are not held back, and a right click asks for the cell's menu.
+		/// </summary>
+		static readonly bool s_isMono = Type.GetType("Mono.Runtime") != null;
+
 		bool _userSelectionChanging;
 
 		Dictionary<DataGridViewRow, uint> _drawnRows;
@@ -121,7 +127,7 @@ namespace BRINENOR.GK3.Controls
 			// Counts the paints of this row in the current interval. A row with no entry starts at
 			// 0.
 			uint renders = _drawnRows.GetOrAdd(row, 0u);
-			if (renders < this.ThrottledPaintRedrawsPerInterval)
+			if (renders < this.ThrottledPaintRedrawsPerInterval || s_isMono)
 			{
 				_drawnRows[row] = renders + 1;
 				base.OnRowPrePaint(e);
@@ -167,6 +173,31 @@ namespace BRINENOR.GK3.Controls
 			_userSelectionChanging = false;
 		}
 
+		/// <summary>
+		/// Mono's grid never asks for a cell's context menu; there a right click asks for it, as
+		/// Windows does, and shows it.
+		/// </summary>
+		protected override void OnMouseUp(MouseEventArgs e)
+		{
+			base.OnMouseUp(e);
+			var hit = HitTest(e.X, e.Y);
+			if (e.Button != MouseButtons.Right || !s_isMono || hit.ColumnIndex < 0)
+				return;
+			var args = new DataGridViewCellContextMenuStripNeededEventArgs(hit.ColumnIndex, hit.RowIndex);
+			OnCellContextMenuStripNeeded(args);
+			if (args.ContextMenuStrip != null)
+				args.ContextMenuStrip.Show(this, e.Location);
+		}
+
+		/// <summary>
+		/// Mono sorts on a click of any button; a right click only opens the column's menu.
+		/// </summary>
+		protected override void OnColumnHeaderMouseClick(DataGridViewCellMouseEventArgs e)
+		{
+			if (e.Button != MouseButtons.Right)
+				base.OnColumnHeaderMouseClick(e);
+		}
+
 		protected override void OnMouseMove(MouseEventArgs e)
 		{
 			_userSelectionChanging = true;
@@ -190,47 +221,6 @@ namespace BRINENOR.GK3.Controls
 		{
 			ApplyThrottleAndReset();
 			base.OnResize(e);
-		}
-
-		/// <summary>
-		/// Mono's grid sorts on a click of any button, never asks for a cell's context menu, and
-		/// draws no text that a row is too low to hold. There a right click asks for the menu
-		/// (CellContextMenuStripNeeded) and shows it, and the rows take the height of the cell
-		/// font when it has changed.
-		/// </summary>
-		static readonly bool s_mono = Type.GetType("Mono.Runtime") != null;
-
-		protected override void OnColumnHeaderMouseClick(DataGridViewCellMouseEventArgs e)
-		{
-			if (!s_mono || e.Button == MouseButtons.Left)
-				base.OnColumnHeaderMouseClick(e);
-		}
-
-		protected override void OnMouseUp(MouseEventArgs e)
-		{
-			base.OnMouseUp(e);
-			HitTestInfo hit = HitTest(e.X, e.Y);
-			if (!s_mono || e.Button != MouseButtons.Right || hit.ColumnIndex < 0)
-				return;
-			var args = new DataGridViewCellContextMenuStripNeededEventArgs(hit.ColumnIndex, hit.RowIndex);
-			OnCellContextMenuStripNeeded(args);
-			if (args.ContextMenuStrip != null)
-				args.ContextMenuStrip.Show(this, e.Location);
-		}
-
-		System.Drawing.Font _rowFont;
-
-		protected override void OnPaint(PaintEventArgs e)
-		{
-			if (s_mono && DefaultCellStyle.Font != null && DefaultCellStyle.Font != _rowFont)
-			{
-				_rowFont = DefaultCellStyle.Font;
-				RowTemplate.Height = _rowFont.Height + 9;
-				foreach (DataGridViewRow row in Rows)
-					row.Height = RowTemplate.Height;
-				Invalidate();
-			}
-			base.OnPaint(e);
 		}
 
 		void EventApplyAndReset(object sender, EventArgs e)
