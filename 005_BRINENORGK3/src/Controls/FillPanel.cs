@@ -384,6 +384,9 @@ namespace BRINENOR.GK3.Controls
                 f = new Font(f.FontFamily, fontSize, f.Style);
                 this.dgvFills.DefaultCellStyle.Font = f;
                 this.dgvFills.ColumnHeadersDefaultCellStyle.Font = f;
+                // Rows take the text's height, as Mono draws no text that does not fit its row.
+                this.dgvFills.RowTemplate.Height = f.Height + 9;
+                foreach (DataGridViewRow row in this.dgvFills.Rows) row.Height = this.dgvFills.RowTemplate.Height;
                 this.dgvFills.EndUpdate(true);
             }
         }

@@ -107,6 +107,8 @@ namespace BRINENOR.GK3.Controls
             var font = new Font(dgvPNL.DefaultCellStyle.Font.FontFamily, size, _bold ? FontStyle.Bold : FontStyle.Regular);
             dgvPNL.DefaultCellStyle.Font = font;
             dgvPNL.ColumnHeadersDefaultCellStyle.Font = font;
+            dgvPNL.RowTemplate.Height = font.Height + 9;
+            foreach (DataGridViewRow row in dgvPNL.Rows) row.Height = dgvPNL.RowTemplate.Height;
             dgvPNL.Invalidate();
         }
 

@@ -598,6 +598,9 @@ internal partial class OrderListForm : WorkspaceForm
                 var newFont = new Font(oldFont.FontFamily, font, oldFont.Style);
                 dataGridView.DefaultCellStyle.Font = newFont;
                 dataGridView.ColumnHeadersDefaultCellStyle.Font = newFont;
+                // Rows take the text's height, as Mono draws no text that does not fit its row.
+                dataGridView.RowTemplate.Height = newFont.Height + 9;
+                foreach (DataGridViewRow row in dataGridView.Rows) row.Height = dataGridView.RowTemplate.Height;
                 dataGridView.EndUpdate(true);
             }
         }
