@@ -11,7 +11,7 @@ using API = T4.API;
 namespace BRINENOR.GK3.Adapters.WELVANIX_Adapter
 {
     [SuppressUnmanagedCodeSecurity]
-    public static class T4Extensions
+    public static partial class T4Extensions
     {
         /// <summary>
         /// These helpers reach private T4 members by name, so renaming them in T4 breaks these

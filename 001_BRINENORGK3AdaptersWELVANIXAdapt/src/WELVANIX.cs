@@ -20,6 +20,10 @@ using T4.TraceListener;
 using System.Xml;
 using Order = T4.API.Order;
 using Account = T4.API.Account;
+using Position = T4.API.Position;
+using OrderType = BRINENOR.CALRAREN.Enumeration.OrderType;
+using OrderStatus = T4.OrderStatus;
+using OrderSource = BRINENOR.CALRAREN.Enumeration.OrderSource;
 
 namespace BRINENOR.GK3.Adapters.WELVANIX_Adapter
 {
@@ -198,7 +202,7 @@ namespace BRINENOR.GK3.Adapters.WELVANIX_Adapter
                 () =>
                 {
                     _cancelReplaceOrders.Add(order, queueOrder);
-                    order.Instrument.AdapterInstrument.CancelOrder(order);
+                    ((IInstrumentAdapter)order.Instrument).AdapterInstrument.CancelOrder(order);
                 });
         }
 
@@ -415,7 +419,7 @@ namespace BRINENOR.GK3.Adapters.WELVANIX_Adapter
                 {
                     _initialConnectionEvent = new AutoResetEvent(false);
                     Host = new Host(
-                        offlineConfig.ServerType,
+                        (APIServerType)offlineConfig.ServerType,
                         offlineConfig.ApplicationID,
                         offlineConfig.LicenseID,
                         offlineConfig.Firm,
@@ -535,6 +539,7 @@ namespace BRINENOR.GK3.Adapters.WELVANIX_Adapter
                 _accounts.AccountListComplete += Accounts_AccountListComplete;
                 _accounts.OrderFill += Accounts_OrderFill;
                 _accounts.OrderUpdate += Accounts_OrderUpdate;
+                Host.MarketData.MarketRFQ += MarketData_MarketRFQ;
 
                 // Connected is set before the event is signalled, because the constructor reads it
                 // right after waking.
@@ -1171,7 +1176,7 @@ namespace BRINENOR.GK3.Adapters.WELVANIX_Adapter
         private static void Order_TradeComplete(OrderUpdate ou)
         {
             var localOrder = ou.LocalOrder;
-            if (localOrder.Status == OrderStatus.PendingSubmission)
+            if (localOrder.Status == BRINENOR.CALRAREN.Enumeration.OrderStatus.PendingSubmission)
             {
                 // First successful trade yields a NewActive message, so if none was sent yet we send it here
                 localOrder.DoSubmitted();
@@ -1385,6 +1390,7 @@ namespace BRINENOR.GK3.Adapters.WELVANIX_Adapter
                 Host.LoginSuccess -= Host_LoginSuccess;
                 Host.LoginFailure -= Host_LoginFailure;
                 Host.Notification -= Host_Notification;
+                Host.MarketData.MarketRFQ -= MarketData_MarketRFQ;
 
                 // A failing Host.Dispose is swallowed so that the Host reference is still cleared
                 // and Connected still becomes false.

@@ -3,7 +3,6 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Runtime.InteropServices;
 using BRINENOR.CALRAREN;
-using BRINENOR.CALRAREN.Entitlement.IdHelper;
 using BRINENOR.CALRAREN.Enumeration;
 using T4;
 using T4.API;
@@ -16,6 +15,7 @@ using Price = BRINENOR.CALRAREN.Price;
 using Market = T4.API.Market;
 using Account = T4.API.Account;
 using OrderStatus = T4.OrderStatus;
+using OrderType = BRINENOR.CALRAREN.Enumeration.OrderType;
 using Properties = BRINENOR.CALRAREN.Properties;
 
 namespace BRINENOR.GK3.Adapters.WELVANIX_Adapter

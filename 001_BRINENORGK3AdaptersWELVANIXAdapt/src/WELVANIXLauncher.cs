@@ -1,7 +1,6 @@
 using BRINENOR.CALRAREN;
 using System.Security;
 using System.Windows;
-using T4TraceListener;
 
 namespace BRINENOR.GK3.Adapters.WELVANIX_Adapter
 {

@@ -1,7 +1,6 @@
 using System;
 
 using BRINENOR.CALRAREN;
-using BRINENOR.GK3.Windows;
 
 namespace BRINENOR.GK3.Adapters.WELVANIX_Adapter
 {

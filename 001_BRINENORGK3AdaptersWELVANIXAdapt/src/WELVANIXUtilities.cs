@@ -4,8 +4,6 @@ using T4;
 using BRINENOR.CALRAREN.Enumeration;
 using BRINENOR.CALRAREN;
 using System.Windows.Threading;
-using T4TraceListener;
-using BRINENOR.CALRAREN.ValueType;
 
 namespace BRINENOR.GK3.Adapters.WELVANIX_Adapter
 {
