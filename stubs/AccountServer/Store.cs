@@ -35,13 +35,14 @@ namespace AccountServer
     }
 
     /// <summary>
-    /// The broker adapter's login data. It has no application licence member, so the reply holds none.
+    /// The broker adapter's login data. The users file leaves the application licence empty: no licence value is made.
     /// </summary>
     [DataContract]
     public class AdapterLoginData
     {
         [DataMember] public string Server;
         [DataMember] public string AppName;
+        [DataMember] public string AppLicense;
         [DataMember] public string Firm;
         [DataMember] public string Username;
         [DataMember] public string Password;

@@ -12,8 +12,9 @@ namespace GK3.Tests
 {
     /// <summary>
     /// Part 008's UserSession against the account service stand-in (stubs/AccountServer), started in this
-    /// process on a free loopback port with a copy of its users file.
+    /// process on a free loopback port with a copy of its users file (one at a time: the adapter tests start one too).
     /// </summary>
+    [Collection("Core")]
     public class UserSessionTests : IClassFixture<UserSessionTests.AccountService>
     {
         public class AccountService : IDisposable
@@ -173,7 +174,7 @@ namespace GK3.Tests
             var login = session.ReadWELVANIXLoginData(out error);
             Assert.Equal("SIM", login.Server);
             Assert.Equal("trader", login.Username);
-            Assert.Null(login.AppLicense);
+            Assert.Equal("", login.AppLicense);
         }
     }
 }

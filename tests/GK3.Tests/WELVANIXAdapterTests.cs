@@ -1,0 +1,67 @@
+using System;
+using System.Linq;
+using System.Reflection;
+using System.Text;
+using System.Threading;
+using BRINENOR.CALRAREN;
+using Xunit;
+using Xunit.Abstractions;
+
+namespace GK3.Tests
+{
+    /// <summary>
+    /// The broker adapter (part 001) as the program runs it: found in Adapters/WELVANIX by the core,
+    /// launched with the adapter login data of the account stand-in, which hold no licence.
+    /// </summary>
+    [Collection("Core")]
+    public class WELVANIXAdapterTests : IClassFixture<UserSessionTests.AccountService>, IDisposable
+    {
+        private readonly ITestOutputHelper _output;
+        private readonly InMemoryLog _log = new InMemoryLog(Encoding.UTF8);
+        private readonly IDisposable _core;
+        private readonly AdapterInfo _adapter;
+
+        public WELVANIXAdapterTests(UserSessionTests.AccountService service, ITestOutputHelper output)
+        {
+            _output = output;
+            AdapterManager.WELVANIXLoginData = null;
+            _core = Core.Start(service.LogIn("trader"), new OneLog(_log));
+            _adapter = Core.AdapterManager.Adapters["WELVANIX"];
+        }
+
+        public void Dispose()
+        {
+            _adapter.Disconnect();
+            _core.Dispose();
+            _output.WriteLine(_log.Contents);
+        }
+
+        [Fact]
+        public void LaunchFromWorkspaceEndsAtTheLicenceCheck()
+        {
+            var launched = new ManualResetEvent(false);
+            Core.AdapterManager.LaunchAttemptComplete += (sender, e) => launched.Set();
+            var item = _adapter.ToWorkspace();
+            item.Launched = true;
+            Core.AdapterManager.FromWorkspace(new[] { item });
+            Assert.True(launched.WaitOne(20000), "the launch did not end");
+            Assert.Null(_adapter.Runtime);
+            Assert.Contains("AdapterException: License ID formatted incorrectly", _log.Contents);
+            Assert.Equal("SIMFIRM", _adapter.OfflineConfigFields.Single(x => x.Name == "Firm").Value);
+
+            // The adapter can be launched again, and ends the same way.
+            Assert.False(_adapter.Connect());
+            Assert.Equal(2, _log.Contents.Split(new[] { "AdapterException: License ID formatted incorrectly" }, StringSplitOptions.None).Length - 1);
+        }
+
+        private sealed class OneLog : ILogManager
+        {
+            private readonly ILog _log;
+            public OneLog(ILog log) { _log = log; }
+            public ILog GetLogger(Assembly repositoryAssembly, string name) { return _log; }
+            public ILog GetLogger(Assembly repositoryAssembly, Type type) { return _log; }
+            public ILog GetLogger(string repository, string name) { return _log; }
+            public ILog GetLogger(string repository, Type type) { return _log; }
+        }
+    }
+}
