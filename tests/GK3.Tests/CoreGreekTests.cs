@@ -9,6 +9,7 @@ namespace GK3.Tests
     /// <summary>
     /// The greeks of an option instrument, worked out from its quotes and its underlying's.
     /// </summary>
+    [Collection("Core")]
     public class CoreGreekTests
     {
         public CoreGreekTests()

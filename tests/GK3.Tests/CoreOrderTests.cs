@@ -11,6 +11,7 @@ namespace GK3.Tests
     /// Orders on an instrument of the core, driven the way an adapter drives them, with the
     /// instrument's events and the position that PositionManager keeps.
     /// </summary>
+    [Collection("Core")]
     public class CoreOrderTests
     {
         private static readonly Account s_account = new Account("A1");

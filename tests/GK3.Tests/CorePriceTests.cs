@@ -14,6 +14,7 @@ namespace GK3.Tests
     /// Prices of an instrument of the core: parsed and rounded by the adapter, taken through the
     /// instrument's price model, and shown; and the depth lists an adapter writes.
     /// </summary>
+    [Collection("Core")]
     public class CorePriceTests
     {
         public CorePriceTests()

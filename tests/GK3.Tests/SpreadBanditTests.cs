@@ -16,6 +16,7 @@ namespace GK3.Tests
     /// The spread engine on two legs of the test adapter: A bought and B sold for each spread lot
     /// bought, priced A - B, quoting on A and hedging on B.
     /// </summary>
+    [Collection("Core")]
     public class SpreadBanditTests : IDisposable
     {
         private static readonly Account s_legAccount = new Account("L1");

@@ -25,6 +25,8 @@ namespace GK3.Tests
         {
             _output = output;
             AdapterManager.WELVANIXLoginData = null;
+            // The core tests leave the core running; these tests start it with their own session and log.
+            Core.Stop();
             _core = Core.Start(service.LogIn("trader"), new OneLog(_log));
             _adapter = Core.AdapterManager.Adapters["WELVANIX"];
         }

@@ -26,6 +26,8 @@ namespace GK3.Tests
         public XTAPIAdapterTests(ITestOutputHelper output)
         {
             _output = output;
+            // The core tests leave the core running; these tests start it with their own session and log.
+            Core.Stop();
             _core = Core.Start(new UserSession("trader", "secret", new byte[128]), new OneLog(_log));
             _adapter = Core.AdapterManager.Adapters["XTAPI"];
             _adapter.OfflineConfigFields.Single(x => x.Name == "InstrumentDrop").Value = false;
