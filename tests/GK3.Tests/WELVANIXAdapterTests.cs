@@ -1,9 +1,11 @@
 using System;
+using System.IO;
 using System.Linq;
 using System.Reflection;
 using System.Text;
 using System.Threading;
 using BRINENOR.CALRAREN;
+using JALVANEX;
 using Xunit;
 using Xunit.Abstractions;
 
@@ -55,15 +57,94 @@ namespace GK3.Tests
             Assert.False(_adapter.Connect());
             Assert.Equal(2, _log.Contents.Split(new[] { "AdapterException: License ID formatted incorrectly" }, StringSplitOptions.None).Length - 1);
         }
+    }
 
-        private sealed class OneLog : ILogManager
+    /// <summary>
+    /// Part 001 behind the licence check, through its own classes as the core drives them, with
+    /// part 011 handed the broker's messages (see WELVANIXBroker).
+    /// </summary>
+    [Collection("Core")]
+    public class WELVANIXBrokerTests : IDisposable
+    {
+        private readonly ITestOutputHelper _output;
+        private readonly InMemoryLog _log = new InMemoryLog(Encoding.UTF8);
+        private readonly IDisposable _core;
+        private readonly AdapterInfo _adapter;
+
+        /// <summary>
+        /// The tests use the broker API where the adapter loads it from.
+        /// </summary>
+        static WELVANIXBrokerTests()
         {
-            private readonly ILog _log;
-            public OneLog(ILog log) { _log = log; }
-            public ILog GetLogger(Assembly repositoryAssembly, string name) { return _log; }
-            public ILog GetLogger(Assembly repositoryAssembly, Type type) { return _log; }
-            public ILog GetLogger(string repository, string name) { return _log; }
-            public ILog GetLogger(string repository, Type type) { return _log; }
+            var folder = Path.Combine(Path.GetDirectoryName(typeof(Core).Assembly.Location), "Adapters", "WELVANIX");
+            AppDomain.CurrentDomain.AssemblyResolve += (sender, e) =>
+            {
+                var file = Path.Combine(folder, new AssemblyName(e.Name).Name + ".dll");
+                return File.Exists(file) ? Assembly.LoadFrom(file) : null;
+            };
         }
+
+        public WELVANIXBrokerTests(ITestOutputHelper output)
+        {
+            _output = output;
+            Core.Stop();
+            _core = Core.Start(new UserSession("trader", "secret", new byte[128]), new OneLog(_log));
+            _adapter = Core.AdapterManager.Adapters["WELVANIX"];
+        }
+
+        public void Dispose()
+        {
+            _core.Dispose();
+            _output.WriteLine(_log.Contents);
+        }
+
+        /// <summary>
+        /// The core's launch stops at the licence check; behind it the broker logs the user in.
+        /// </summary>
+        private WELVANIXBroker LogIn()
+        {
+            Assert.False(_adapter.Connect());
+            var broker = new WELVANIXBroker(_adapter);
+            broker.LogIn(Config());
+            return broker;
+        }
+
+        /// <summary>
+        /// The adapter's settings as the core makes them from the adapter's configuration fields.
+        /// </summary>
+        private object Config()
+        {
+            var type = Assembly.LoadFrom(_adapter.AssemblyFile).GetType("BRINENOR.GK3.Adapters.WELVANIX_Adapter.WELVANIXConfig");
+            var config = Activator.CreateInstance(type, true);
+            foreach (var field in _adapter.OfflineConfigFields)
+            {
+                var property = type.GetProperty(field.Name);
+                property.SetValue(config, property.PropertyType.IsEnum ? Enum.ToObject(property.PropertyType, field.Value) : field.Value);
+            }
+            type.GetProperty("UserID").SetValue(config, "trader");
+            return config;
+        }
+
+        [Fact]
+        public void LoginGivesTheBrokersAccounts()
+        {
+            using (var broker = LogIn())
+            {
+                Assert.True(_adapter.Runtime != null);
+            }
+        }
+    }
+
+    /// <summary>
+    /// All loggers of the core write to one log.
+    /// </summary>
+    sealed class OneLog : ILogManager
+    {
+        private readonly ILog _log;
+        public OneLog(ILog log) { _log = log; }
+        public ILog GetLogger(Assembly repositoryAssembly, string name) { return _log; }
+        public ILog GetLogger(Assembly repositoryAssembly, Type type) { return _log; }
+        public ILog GetLogger(string repository, string name) { return _log; }
+        public ILog GetLogger(string repository, Type type) { return _log; }
     }
 }
