@@ -93,7 +93,7 @@ Public Class MarketList
 
 #Region "Container functions"
 
-    Public ReadOnly Property Item(ByVal index As Integer) As Market
+    Default Public ReadOnly Property Item(ByVal index As Integer) As Market
         Get
             ' The index refers to sorted order, not insertion order, and can shift after each
             ' Add.
@@ -101,7 +101,7 @@ Public Class MarketList
         End Get
     End Property
 
-    Public ReadOnly Property Item(ByVal MarketID As String) As Market
+    Default Public ReadOnly Property Item(ByVal MarketID As String) As Market
         Get
             Dim poMarket As Market = Nothing
 

@@ -5,7 +5,10 @@ using System.Reflection;
 using System.Text;
 using System.Threading;
 using BRINENOR.CALRAREN;
+using BRINENOR.CALRAREN.Enumeration;
 using JALVANEX;
+using T4;
+using T4.Messages;
 using Xunit;
 using Xunit.Abstractions;
 
@@ -125,12 +128,53 @@ namespace GK3.Tests
             return config;
         }
 
+        private static readonly InstrumentIdentifier s_future = new InstrumentIdentifier("WELVANIX", new[]
+        {
+            new InstrumentIdentifier.Facet("CME_Eq"), new InstrumentIdentifier.Facet("ES"), new InstrumentIdentifier.Facet("ESZ30")
+        });
+
+        /// <summary>
+        /// The future's book, as tick and volume pairs: bids, then offers with negative ticks.
+        /// </summary>
+        private static object Book(params int[] levels)
+        {
+            var book = new MsgMarketDepth { MarketID = "ESZ30", Mode = MarketMode.Open, Time = DateTime.Now };
+            for (var i = 0; i < levels.Length; i += 2)
+                (levels[i] > 0 ? book.Bids : book.Offers).Add(new MsgMarketDepth.DepthItem { Ticks = Math.Abs(levels[i]), Volume = levels[i + 1] });
+            return book;
+        }
+
+        [Fact]
+        public void MarketIsMappedToAnInstrumentWithPricesAndDepth()
+        {
+            using (var broker = LogIn())
+            {
+                var instrument = _adapter.OpenInstrument(s_future);
+                broker.ServeFuture();
+                broker.ServeDepth(Book(400000, 5, 399975, 8, -400025, 3), () => instrument.DirectBid.IsValid);
+
+                Assert.Equal(InstrumentType.Future, instrument.Type);
+                Assert.Equal(InstrumentStatus.Open, instrument.Status);
+                Assert.Equal(new DateTime(2030, 12, 20), instrument.Expiry);
+                Assert.Equal(0.25, instrument.PriceIncrement);
+                Assert.Equal(new[] { 4000.0, 4000.25, 5, 3 }, new[] { instrument.DirectBid.Decimal.Value, instrument.DirectAsk.Decimal.Value, instrument.DirectBidQuantity, instrument.DirectAskQuantity });
+                Assert.Null(instrument.Depth);
+
+                // Watching the book asks the broker for all levels.
+                instrument.DepthUpdated += (sender, e) => { };
+                broker.ServeDepth(Book(400000, 5, 399975, 8, -400025, 3, -400050, 9), () => instrument.Depth != null && instrument.Depth.DirectAsk.Count == 2);
+                Assert.Equal(new[] { "4000.00=5", "3999.75=8" }, instrument.Depth.DirectBid.Select(x => x.Key.ToString() + "=" + x.Value));
+                Assert.Equal(new[] { "4000.25=3", "4000.50=9" }, instrument.Depth.DirectAsk.Select(x => x.Key.ToString() + "=" + x.Value));
+            }
+        }
+
         [Fact]
         public void LoginGivesTheBrokersAccounts()
         {
             using (var broker = LogIn())
             {
-                Assert.True(_adapter.Runtime != null);
+                Assert.Equal(new[] { "A1" }, _adapter.Accounts.Select(x => x.Identifier));
+                Assert.Equal("A1", broker.Sent<MsgAccountSubscribe>().Accounts[0].AccountID);
             }
         }
     }

@@ -104,15 +104,34 @@ namespace GK3.Tests
         /// </summary>
         public T Sent<T>()
         {
-            for (var deadline = DateTime.Now.AddSeconds(10); ; _gotMessage.WaitOne(100))
-            {
+            T message;
+            for (var deadline = DateTime.Now.AddSeconds(10); !TryTake(out message); _gotMessage.WaitOne(100))
                 lock (_received)
-                    foreach (var message in _received.OfType<T>())
-                    {
-                        _received.Remove((Message)(object)message);
-                        return message;
-                    }
-                Assert.True(DateTime.Now < deadline, "the API sent no " + typeof(T).Name);
+                    Assert.True(DateTime.Now < deadline, "the API sent no " + typeof(T).Name + " but " + string.Join(", ", _received.Select(x => x.GetType().Name)));
+            return message;
+        }
+
+        private bool TryTake<T>(out T message)
+        {
+            lock (_received)
+            {
+                message = _received.OfType<T>().FirstOrDefault();
+                return _received.Remove((Message)(object)message);
+            }
+        }
+
+        /// <summary>
+        /// Answers each of the API's depth subscriptions with the book, as the broker's host does,
+        /// until the condition holds.
+        /// </summary>
+        public void ServeDepth(object book, Func<bool> until)
+        {
+            for (var deadline = DateTime.Now.AddSeconds(15); !until(); _gotMessage.WaitOne(50))
+            {
+                MsgMarketDepthSubscribe subscription;
+                if (TryTake(out subscription))
+                    Reply(book);
+                Assert.True(DateTime.Now < deadline, "Waited in vain for the book to show");
             }
         }
 
@@ -181,6 +200,15 @@ namespace GK3.Tests
             Reply(new MsgUserSettings { UserID = "U1", Settings = "<Settings/>" });
             WaitFor(() => Adapter.Connected, "the login");
 
+            // The user's account and the exchange list, both asked for at login.
+            Sent<MsgAccountList>();
+            Reply(new MsgAccountList2 { UserID = "U1", Accounts = { new MsgAccountList2.Account { AccountID = "A1", Account = "SIM-TRADER" } } },
+                  new MsgAccountListComplete { UserID = "U1" });
+            Sent<MsgExchangeRequest>();
+            var exchanges = new MsgExchangeDetailsMulti();
+            exchanges.Add(new MsgExchangeDetails2 { ExchangeID = "CME_Eq", Description = "CME Equity", ContractType = ContractType.Future, HasPermission = true });
+            Reply(exchanges);
+
             // The constructor's remaining steps, on the adapter's thread; then the core holds it as launched.
             Send(() =>
             {
@@ -190,6 +218,24 @@ namespace GK3.Tests
                 var runtime = typeof(AdapterInfo.AdapterRuntime).GetConstructors(Flags).Single().Invoke(new object[] { _info, Adapter, _dispatcher });
                 typeof(AdapterInfo).GetProperty("Runtime").SetValue(_info, runtime);
             });
+        }
+
+        /// <summary>
+        /// Answers 011's requests for a contract and its markets: one future, E-mini Dec30, priced in
+        /// hundredths with a step of 25.
+        /// </summary>
+        public void ServeFuture()
+        {
+            var contracts = new MsgContractDetailsMulti { ExchangeID = Sent<MsgContractRequest>().ExchangeID };
+            contracts.Add(new MsgContractDetails2 { ExchangeID = "CME_Eq", ContractID = "ES", Description = "E-mini", ContractType = ContractType.Future, Currency = "USD" });
+            Reply(contracts);
+            var markets = new MsgMarketDetailsMulti { FilterID = Sent<MsgMarketFilterRequest>().FilterID };
+            markets.Add(new MsgMarketDetails
+            {
+                MarketID = "ESZ30", ExchangeID = "CME_Eq", ContractID = "ES", Description = "E-mini Dec30", ContractType = ContractType.Future,
+                ExpiryDate = 203012, LastTradingDate = new DateTime(2030, 12, 20), Numerator = 25, Denominator = 100, TickValue = 12.5, VolumeIncrement = 1
+            });
+            Reply(markets);
         }
 
         private T Handler<T>(string name)
