@@ -11,6 +11,9 @@ using T4;
 using T4.Messages;
 using Xunit;
 using Xunit.Abstractions;
+using OrderSource = BRINENOR.CALRAREN.Enumeration.OrderSource;
+using OrderStatus = T4.OrderStatus;
+using OrderType = BRINENOR.CALRAREN.Enumeration.OrderType;
 
 namespace GK3.Tests
 {
@@ -171,10 +174,76 @@ namespace GK3.Tests
         [Fact]
         public void LoginGivesTheBrokersAccounts()
         {
+            using (LogIn())
+                Assert.Equal(new[] { "A1" }, _adapter.Accounts.Select(x => x.Identifier));
+        }
+
+        /// <summary>
+        /// The future, open with a book of 4000.00 bid and 4000.25 offered.
+        /// </summary>
+        private IInstrument OpenFuture(WELVANIXBroker broker)
+        {
+            var instrument = _adapter.OpenInstrument(s_future);
+            broker.ServeFuture();
+            broker.ServeDepth(Book(400000, 5, -400025, 3), () => instrument.DirectBid.IsValid);
+            return instrument;
+        }
+
+        [Fact]
+        public void OrderIsSentRevisedAndPulledWithTheBrokersMessages()
+        {
             using (var broker = LogIn())
             {
-                Assert.Equal(new[] { "A1" }, _adapter.Accounts.Select(x => x.Identifier));
-                Assert.Equal("A1", broker.Sent<MsgAccountSubscribe>().Accounts[0].AccountID);
+                var instrument = OpenFuture(broker);
+                var order = new Order(instrument, _adapter.Accounts[0], Side.Buy, OrderType.Limit, 10, OrderSource.Manual, null, instrument.GetPrice("3999.75"));
+                var position = Core.PositionManager[instrument][order.Account];
+
+                Assert.True(instrument.NewOrder(order));
+                var submission = broker.Sent<MsgOrderSubmission2>();
+                Assert.Equal(new object[] { "A1", "ESZ30", BuySell.Buy, PriceType.Limit, TimeType.GoodTillCancelled, 10, 399975 },
+                             new object[] { submission.AccountID, submission.MarketID, submission.Orders[0].BuySell, submission.Orders[0].PriceType, submission.Orders[0].TimeType, submission.Orders[0].Volume, submission.Orders[0].LimitTicks });
+                var id = submission.Orders[0].UniqueID;
+                Assert.Equal(id, order.NativeOrderID);
+                broker.Reply(broker.OrderUpdate(id, OrderChange.SubmissionSuccess, OrderStatus.Working, 10, 10, 399975));
+                WELVANIXBroker.WaitFor(() => order.Status == BRINENOR.CALRAREN.Enumeration.OrderStatus.Acknowledged, "the order to work");
+                Assert.Equal(10, position.WorkingBidQuantity);
+
+                Assert.True(order.Replace(8, instrument.GetPrice("4000.00")));
+                var revision = broker.Sent<MsgOrderRevision2>();
+                Assert.Equal(new object[] { id, 8, 400000 }, new object[] { revision.Orders[0].UniqueID, revision.Orders[0].Volume, revision.Orders[0].LimitTicks });
+                broker.Reply(broker.OrderUpdate(id, OrderChange.RevisionSuccess, OrderStatus.Working, 8, 8, 400000));
+                WELVANIXBroker.WaitFor(() => order.LimitPrice.Decimal == 4000.0 && !order.IsPending, "the revision");
+                Assert.Equal(8, position.WorkingBidQuantity);
+
+                Assert.True(order.Cancel());
+                Assert.Equal(id, broker.Sent<MsgOrderPull2>().Orders[0].UniqueID);
+                broker.Reply(broker.OrderUpdate(id, OrderChange.PullSuccess, OrderStatus.Finished, 8, 0, 400000));
+                WELVANIXBroker.WaitFor(() => order.Status == BRINENOR.CALRAREN.Enumeration.OrderStatus.Cancelled, "the pull");
+                Assert.Equal(0, position.WorkingBidQuantity);
+            }
+        }
+
+        [Fact]
+        public void FillsReachTheCoresOrderAndPosition()
+        {
+            using (var broker = LogIn())
+            {
+                var instrument = OpenFuture(broker);
+                var order = new Order(instrument, _adapter.Accounts[0], Side.Buy, OrderType.Limit, 10, OrderSource.Manual, null, instrument.GetPrice("4000.25"));
+                var position = Core.PositionManager[instrument][order.Account];
+                Assert.True(instrument.NewOrder(order));
+                var id = broker.Sent<MsgOrderSubmission2>().Orders[0].UniqueID;
+                broker.Reply(broker.OrderUpdate(id, OrderChange.SubmissionSuccess, OrderStatus.Working, 10, 10, 400025));
+
+                broker.Reply(broker.Trade(id, 4, 400025, 6, 4));
+                WELVANIXBroker.WaitFor(() => order.FillQuantity == 4, "the first fill");
+                Assert.Equal(new[] { 6, 4 }, new[] { position.WorkingBidQuantity, position.FilledBidQuantity });
+
+                broker.Reply(broker.Trade(id, 6, 400000, 0, 10));
+                WELVANIXBroker.WaitFor(() => order.FillQuantity == 10, "the second fill");
+                Assert.Equal(BRINENOR.CALRAREN.Enumeration.OrderStatus.Filled, order.Status);
+                Assert.Equal(10, position.NetPosition);
+                Assert.Equal(0, position.WorkingBidQuantity);
             }
         }
     }

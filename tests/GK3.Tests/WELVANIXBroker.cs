@@ -218,6 +218,12 @@ namespace GK3.Tests
                 var runtime = typeof(AdapterInfo.AdapterRuntime).GetConstructors(Flags).Single().Invoke(new object[] { _info, Adapter, _dispatcher });
                 typeof(AdapterInfo).GetProperty("Runtime").SetValue(_info, runtime);
             });
+
+            // The adapter subscribes to the account, which the broker then loads (with no orders).
+            WaitFor(() => _info.Accounts != null, "the accounts");
+            Assert.Equal("A1", Sent<MsgAccountSubscribe>().Accounts[0].AccountID);
+            Reply(new MsgAccountComplete { AccountIDs = { "A1" } });
+            WaitFor(() => _host.Accounts["A1"].Complete, "the account");
         }
 
         /// <summary>
@@ -236,6 +242,37 @@ namespace GK3.Tests
                 ExpiryDate = 203012, LastTradingDate = new DateTime(2030, 12, 20), Numerator = 25, Denominator = 100, TickValue = 12.5, VolumeIncrement = 1
             });
             Reply(markets);
+        }
+
+        /// <summary>
+        /// The broker's update of an order of account A1 on the future (enums as System.Enum, see above).
+        /// </summary>
+        public object OrderUpdate(string uniqueId, Enum change, Enum status, int volume, int working, int limitTicks, int filled = 0)
+        {
+            var update = new MsgOrderUpdateMulti { AccountID = "A1", MarketID = "ESZ30" };
+            update.Add(new MsgOrderUpdate
+            {
+                UniqueID = uniqueId, AccountID = "A1", MarketID = "ESZ30", ExchangeID = "CME_Eq", BuySell = BuySell.Buy, PriceType = PriceType.Limit,
+                TimeType = TimeType.Normal, CurrentVolume = volume, NewVolume = volume, WorkingVolume = working, TotalFillVolume = filled,
+                CurrentLimitTicks = limitTicks, NewLimitTicks = limitTicks, Status = (OrderStatus)status, Change = (OrderChange)change,
+                SubmitTime = DateTime.Now, Time = DateTime.Now
+            });
+            return update;
+        }
+
+        /// <summary>
+        /// The broker's report of a trade of that order.
+        /// </summary>
+        public object Trade(string uniqueId, int volume, int ticks, int working, int filled)
+        {
+            var update = new MsgOrderUpdateMulti { AccountID = "A1", MarketID = "ESZ30" };
+            update.Add(new MsgOrderUpdateTrade
+            {
+                UniqueID = uniqueId, Volume = volume, Ticks = ticks, ResidualVolume = working, WorkingVolume = working, TotalFillVolume = filled,
+                Status = working == 0 ? OrderStatus.Finished : OrderStatus.Working, Change = OrderChange.Trade, ExchangeTradeID = "T" + filled,
+                Time = DateTime.Now, TradeDate = DateTime.Today
+            });
+            return update;
         }
 
         private T Handler<T>(string name)
