@@ -1,13 +1,9 @@
 using System;
 using System.Linq;
-using System.Reflection;
-using System.Text;
 using System.Threading;
 using BRINENOR.CALRAREN;
 using BRINENOR.CALRAREN.Enumeration;
-using JALVANEX;
 using Xunit;
-using Xunit.Abstractions;
 
 namespace GK3.Tests
 {
@@ -18,17 +14,11 @@ namespace GK3.Tests
     [Collection("Core")]
     public class XTAPIAdapterTests : IDisposable
     {
-        private readonly ITestOutputHelper _output;
-        private readonly InMemoryLog _log = new InMemoryLog(Encoding.UTF8);
-        private readonly IDisposable _core;
         private readonly AdapterInfo _adapter;
 
-        public XTAPIAdapterTests(ITestOutputHelper output)
+        public XTAPIAdapterTests()
         {
-            _output = output;
-            // The core tests leave the core running; these tests start it with their own session and log.
-            Core.Stop();
-            _core = Core.Start(new UserSession("trader", "secret", new byte[128]), new OneLog(_log));
+            CoreTestAdapter.StartCore();
             _adapter = Core.AdapterManager.Adapters["XTAPI"];
             _adapter.OfflineConfigFields.Single(x => x.Name == "InstrumentDrop").Value = false;
         }
@@ -36,8 +26,6 @@ namespace GK3.Tests
         public void Dispose()
         {
             _adapter.Disconnect();
-            _core.Dispose();
-            _output.WriteLine(_log.Contents);
         }
 
         private static InstrumentIdentifier Future(string contract)
@@ -72,14 +60,67 @@ namespace GK3.Tests
             Assert.Equal(0.25, instrument.GetPrice(instrument.DirectBid, 1).Decimal.Value - instrument.DirectBid.Decimal.Value, 6);
         }
 
-        private sealed class OneLog : ILogManager
+        private IInstrument OpenWithPrices(string contract)
         {
-            private readonly ILog _log;
-            public OneLog(ILog log) { _log = log; }
-            public ILog GetLogger(Assembly repositoryAssembly, string name) { return _log; }
-            public ILog GetLogger(Assembly repositoryAssembly, Type type) { return _log; }
-            public ILog GetLogger(string repository, string name) { return _log; }
-            public ILog GetLogger(string repository, Type type) { return _log; }
+            Assert.True(_adapter.Connect());
+            var instrument = _adapter.OpenInstrument(Future(contract));
+            WaitFor(() => instrument.DirectBid.IsValid && _adapter.Accounts != null, "prices and accounts");
+            return instrument;
+        }
+
+        [Fact]
+        public void OrderIsPlacedChangedAndCancelled()
+        {
+            var instrument = OpenWithPrices("ES Dec30");
+            var far = instrument.GetPrice(instrument.DirectAsk, 40);
+            var order = new Order(instrument, new Account("SIM"), Side.Sell, OrderType.Limit, 2, OrderSource.Manual, "test", far);
+
+            Assert.True(instrument.NewOrder(order));
+            WaitFor(() => order.SimpleStatus == SimpleOrderStatus.Working, "the order working");
+            Assert.Equal(2u, order.WorkingQuantity);
+
+            var farther = instrument.GetPrice(far, 4);
+            Assert.True(order.Replace(3, farther));
+            WaitFor(() => order.BaseQuantity == 3, "the order changed");
+            Assert.Equal(farther.Decimal.Value, order.LimitPrice.Decimal.Value);
+
+            Assert.True(order.Cancel());
+            WaitFor(() => order.SimpleStatus == SimpleOrderStatus.Finished, "the order cancelled");
+            Assert.Equal(OrderStatus.Cancelled, order.Status);
+            Assert.False(order.Cancel());
+        }
+
+        [Fact]
+        public void CrossingLimitOrderIsFilledIntoThePosition()
+        {
+            var instrument = OpenWithPrices("ES Dec30");
+            var position = Core.PositionManager.Attach(instrument)[new Account("HOUSE")];
+            var before = position.NetPosition;
+            var order = new Order(instrument, new Account("HOUSE"), Side.Buy, OrderType.Limit, 1, OrderSource.Manual, "test", instrument.GetPrice(instrument.DirectAsk, 10));
+
+            Assert.True(instrument.NewOrder(order));
+            WaitFor(() => order.FillQuantity == 1, "the fill");
+
+            Assert.Equal(SimpleOrderStatus.Finished, order.SimpleStatus);
+            WaitFor(() => position.NetPosition == before + 1, "the position");
+        }
+
+        [Fact]
+        public void OrderOffTheTickIsRejected()
+        {
+            var instrument = OpenWithPrices("ES Dec30");
+            var order = new Order(instrument, new Account("SIM"), Side.Buy, OrderType.Limit, 1, OrderSource.Manual, "test", Price.Create(instrument, "4000.10", 4000.10));
+
+            Assert.True(instrument.NewOrder(order));
+            WaitFor(() => order.SimpleStatus == SimpleOrderStatus.Rejected, "the rejection");
+        }
+
+        [Fact]
+        public void UnknownInstrumentIsReportedNotFound()
+        {
+            Assert.True(_adapter.Connect());
+            var instrument = _adapter.OpenInstrument(Future("ES Jan99"));
+            WaitFor(() => instrument.DiscoveryState == DiscoveryState.NotFound, "not found");
         }
     }
 }
