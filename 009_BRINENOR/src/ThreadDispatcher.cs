@@ -55,7 +55,7 @@ namespace BRINENOR
             private void Dispose(Boolean disposing)
             {
                 if (_dispatcher == null) return;
-                _dispatcher.InvokeShutdown();
+                DispatcherHelper.Shutdown(_dispatcher);
                 _dispatcher = null;
             }
         }
@@ -94,13 +94,13 @@ namespace BRINENOR
                     dispatcher = Dispatcher.CurrentDispatcher;
                     // Sets a synchronization context so that awaits and Rx scheduling on this
                     // thread go back to its own dispatcher.
-                    System.Threading.SynchronizationContext.SetSynchronizationContext(new DispatcherSynchronizationContext(dispatcher));
+                    System.Threading.SynchronizationContext.SetSynchronizationContext(DispatcherHelper.CreateContext(dispatcher));
                     dispatcherContext.Dispatcher = dispatcher;
                     Monitor.Pulse(dispatcherContext._threadStartupLock);
                 }
                 // Runs the message loop until shutdown, outside the lock so the creating thread
                 // can wake up.
-                Dispatcher.Run();
+                DispatcherHelper.Run();
             }
         }
     }

@@ -16,20 +16,11 @@ using System.Windows.Forms;
 using System.Windows.Forms.DataVisualization.Charting;
 using log4net;
 using BRINENOR.GK3.Properties;
-using BRINENOR.GK3.Services;
 using BRINENOR.CALRAREN;
-using BRINENOR.CALRAREN.Core;
+using static BRINENOR.CALRAREN.Core;
 using BRINENOR.CALRAREN.Enumeration;
-using BRINENOR.CALRAREN.ExternalReference;
-using BRINENOR.CALRAREN.Gateway;
-using BRINENOR.CALRAREN.InstrumentManager;
-using BRINENOR.CALRAREN.SpreadBandit;
-using BRINENOR.CALRAREN.StrategyManager;
-using BRINENOR.CALRAREN.VSpreadStuff;
-using SDLib.Controls;
-using SpreadBandit;
 using Color = System.Drawing.Color;
-using IStrategyForm = BRINENOR.GK3.Formula.IStrategyForm;
+using IStrategyForm = BRINENOR.GK3.Forms.IStrategyForm;
 
 namespace BRINENOR.GK3.Forms
 {
@@ -91,13 +82,15 @@ namespace BRINENOR.GK3.Forms
             _auditTrailForm.FormClosing += AuditTrailForm_FormClosing;
             _auditTrailForm.NCActivated += AuditTrailForm_NCActivated;
             // The form now exists, so the button that was disabled in the constructor can be used.
-            // This has to be posted back, because the button belongs to the main form's thread.
-            ControlHelper.Post(this, () =>
+            // This has to be posted back, because the button belongs to the main form's thread,
+            // and it is tried until this form has a handle to post to.
+            while (!ControlHelper.Post(this, () =>
             {
                 btnAuditTrail.Enabled = true;
                 Focus();
                 Activate();
-            });
+            }) && !IsDisposed)
+                Thread.Sleep(5);
             ApplicationContext context = new ApplicationContext();
             EventHandler idle = null;
             idle = (sender, e) =>
@@ -170,9 +163,9 @@ namespace BRINENOR.GK3.Forms
         private void MainForm_HandleCreated(object sender, EventArgs e)
         {
             if (DesignMode) return;
-            AdapterManager.LaunchAttemptStarted += AdapterManager_LaunchAttemptStarted;
-            AdapterManager.LaunchAttemptComplete += AdapterManager_LaunchAttemptComplete;
-            AdapterManager.InstrumentsDoneLoading += AdapterManager_InstrumentsDoneLoading;
+            Core.AdapterManager.LaunchAttemptStarted += AdapterManager_LaunchAttemptStarted;
+            Core.AdapterManager.LaunchAttemptComplete += AdapterManager_LaunchAttemptComplete;
+            Core.AdapterManager.InstrumentsDoneLoading += AdapterManager_InstrumentsDoneLoading;
         }
 
         private void MainForm_Load(object sender, EventArgs e)
@@ -219,9 +212,9 @@ namespace BRINENOR.GK3.Forms
 
         private void MainForm_FormClosed(object sender, FormClosedEventArgs e)
         {
-            AdapterManager.LaunchAttemptStarted -= AdapterManager_LaunchAttemptStarted;
-            AdapterManager.LaunchAttemptComplete -= AdapterManager_LaunchAttemptComplete;
-            AdapterManager.InstrumentsDoneLoading -= AdapterManager_InstrumentsDoneLoading;
+            Core.AdapterManager.LaunchAttemptStarted -= AdapterManager_LaunchAttemptStarted;
+            Core.AdapterManager.LaunchAttemptComplete -= AdapterManager_LaunchAttemptComplete;
+            Core.AdapterManager.InstrumentsDoneLoading -= AdapterManager_InstrumentsDoneLoading;
         }
 
 

@@ -6,8 +6,8 @@ using System.IO;
 using System.Linq;
 using System.Windows.Forms;
 using Printing.DataGridViewPrint;
-using Printing.DataGridViewPrint.Tools;
 using BRINENOR.GK3.Controls;
+using BRINENOR.CALRAREN;
 
 namespace BRINENOR.GK3.Forms
 {

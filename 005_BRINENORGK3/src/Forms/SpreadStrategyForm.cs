@@ -6,13 +6,12 @@ using System.Drawing;
 using System.Linq;
 using System.Reflection;
 using System.Windows.Forms;
-using BRINENOR.DesignPatterns;
 using BRINENOR.GK3.Controls;
 using BRINENOR.GK3.Properties;
 using BRINENOR.CALRAREN;
+using BRINENOR.CALRAREN.Enumeration;
 using BRINENOR.CALRAREN.Leasing;
 using BRINENOR.SpreadBandit;
-using BRINENOR.Util;
 
 namespace BRINENOR.GK3.Forms
 {
@@ -286,7 +285,7 @@ namespace BRINENOR.GK3.Forms
 				return false;
 			}
 			// AddInstrument returns false on a name clash.
-			if (!CalraRenCore.Instruments.AddInstrument(spreadInstrument))
+			if (!Core.InstrumentSet.AddInstrument(spreadInstrument))
 			{
 				spreadInstrument.Dispose();
 				MessageBox.Show(this, "Spread must have a unique name.", "Invalid Input", MessageBoxButtons.OK, MessageBoxIcon.Error);

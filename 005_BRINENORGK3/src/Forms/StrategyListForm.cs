@@ -7,8 +7,6 @@ using System.Reflection;
 using System.Runtime.Serialization;
 using System.Security;
 using System.Windows.Forms;
-using OptionsMath;
-using OptionsMath.Greeks;
 using BRINENOR.GK3.Controls;
 using BRINENOR.GK3.Enumeration;
 using BRINENOR.GK3.Event;
@@ -1006,7 +1004,7 @@ namespace BRINENOR.GK3.Forms
                     if(wItem.VolatilityNudgeIncrement.HasValue)
                         strategyWindow.VolatilityNudgeIncrement = wItem.VolatilityNudgeIncrement.Value;
 
-                    foreach (StrategyBase strategy in wItem.Strategies.Reverse()) {
+                    foreach (StrategyBase strategy in Enumerable.Reverse(wItem.Strategies)) {
                         strategyWindow.AddStrategy(strategy);
                         Program.StrategyManager.AddFromWorkspace(strategy);
                     }
