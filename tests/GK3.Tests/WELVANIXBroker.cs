@@ -67,11 +67,8 @@ namespace GK3.Tests
             if (_dispatcher != null)
             {
                 _info.Disconnect();
-                _dispatcher.BeginInvoke(DispatcherPriority.Normal, new Action(() =>
-                {
-                    ((IDisposable)Adapter).Dispose();
-                    _dispatcher.InvokeShutdown();
-                }));
+                Send(((IDisposable)Adapter).Dispose);
+                BRINENOR.DispatcherHelper.Shutdown(_dispatcher);
             }
             _listener.StopListening();
         }
@@ -107,7 +104,7 @@ namespace GK3.Tests
             T message;
             for (var deadline = DateTime.Now.AddSeconds(10); !TryTake(out message); _gotMessage.WaitOne(100))
                 lock (_received)
-                    Assert.True(DateTime.Now < deadline, "the API sent no " + typeof(T).Name + " but " + string.Join(", ", _received.Select(x => x.GetType().Name)));
+                    Assert.True(DateTime.Now < deadline, "the API sent no " + typeof(T).Name + " but " + string.Join(", ", _received.Cast<object>().Select(x => x.GetType().Name)));
             return message;
         }
 
@@ -166,8 +163,7 @@ namespace GK3.Tests
                 try
                 {
                     _dispatcher = Dispatcher.CurrentDispatcher;
-                    var helper = typeof(Core).Assembly.GetType("BRINENOR.CALRAREN.DispatcherHelper");
-                    SynchronizationContext.SetSynchronizationContext((SynchronizationContext)helper.GetMethod("CreateContext").Invoke(null, new object[] { _dispatcher }));
+                    SynchronizationContext.SetSynchronizationContext(BRINENOR.DispatcherHelper.CreateContext(_dispatcher));
                     var adapter = FormatterServices.GetUninitializedObject(adapterType);
                     var check = Assert.Throws<TargetInvocationException>(() => adapterType.GetConstructors(Flags).Single().Invoke(adapter, new[] { _info, config }));
                     Assert.Equal("License ID formatted incorrectly", check.InnerException.Message);
@@ -184,7 +180,7 @@ namespace GK3.Tests
                     failure = x;
                 }
                 ready.Set();
-                Dispatcher.Run();
+                BRINENOR.DispatcherHelper.Run();
             }) { Name = _info.Name };
             thread.SetApartmentState(ApartmentState.STA);
             thread.Start();
@@ -285,17 +281,7 @@ namespace GK3.Tests
         /// </summary>
         public void Send(Action action)
         {
-            Exception failure = null;
-            var done = new ManualResetEvent(false);
-            _dispatcher.BeginInvoke(DispatcherPriority.Normal, new Action(() =>
-            {
-                try { action(); }
-                catch (Exception x) { failure = x; }
-                done.Set();
-            }));
-            Assert.True(done.WaitOne(10000), "the adapter's thread did not answer");
-            if (failure != null)
-                throw new TargetInvocationException(failure);
+            BRINENOR.DispatcherHelper.Send(_dispatcher, action);
         }
 
         /// <summary>
