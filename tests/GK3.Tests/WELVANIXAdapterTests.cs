@@ -163,6 +163,13 @@ namespace GK3.Tests
                 Assert.Equal(new[] { 4000.0, 4000.25, 5, 3 }, new[] { instrument.DirectBid.Decimal.Value, instrument.DirectAsk.Decimal.Value, instrument.DirectBidQuantity, instrument.DirectAskQuantity });
                 Assert.Null(instrument.Depth);
 
+                // A request for quotes on the market reaches the instrument.
+                string rfq = null;
+                instrument.RequestForQuote += (sender, e) => rfq = e.Side + " " + e.Quantity;
+                broker.Reply(new MsgMarketRFQ { MarketID = "ESZ30", RFQID = "R1", BuySell = BuySell.Sell, Volume = 7 });
+                WELVANIXBroker.WaitFor(() => rfq != null, "the request for quotes");
+                Assert.Equal("Sell 7", rfq);
+
                 // Watching the book asks the broker for all levels.
                 instrument.DepthUpdated += (sender, e) => { };
                 broker.ServeDepth(Book(400000, 5, 399975, 8, -400025, 3, -400050, 9), () => instrument.Depth != null && instrument.Depth.DirectAsk.Count == 2);
@@ -220,6 +227,18 @@ namespace GK3.Tests
                 broker.Reply(broker.OrderUpdate(id, OrderChange.PullSuccess, OrderStatus.Finished, 8, 0, 400000));
                 WELVANIXBroker.WaitFor(() => order.Status == BRINENOR.CALRAREN.Enumeration.OrderStatus.Cancelled, "the pull");
                 Assert.Equal(0, position.WorkingBidQuantity);
+
+                // An order that the broker refuses is rejected with its reason.
+                var refused = new Order(instrument, order.Account, Side.Buy, OrderType.Limit, 99, OrderSource.Manual, null, instrument.GetPrice("3999.75"));
+                string reason = null;
+                instrument.OrderRejected += (sender, e) => reason = e.Message;
+                Assert.True(instrument.NewOrder(refused));
+                var update = (MsgOrderUpdateMulti)broker.OrderUpdate(broker.Sent<MsgOrderSubmission2>().Orders[0].UniqueID, OrderChange.SubmissionRejected, OrderStatus.Rejected, 99, 0, 399975);
+                ((MsgOrderUpdate)update[0]).StatusDetail = "Volume over the limit";
+                broker.Reply(update);
+                WELVANIXBroker.WaitFor(() => reason != null, "the rejection");
+                Assert.Equal("Volume over the limit", reason);
+                Assert.Equal(BRINENOR.CALRAREN.Enumeration.OrderStatus.Rejected, refused.Status);
             }
         }
 
