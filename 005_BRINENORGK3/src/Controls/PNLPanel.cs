@@ -7,6 +7,7 @@ using System.Security;
 using System.Windows.Forms;
 using BRINENOR.CALRAREN;
 using BRINENOR.CALRAREN.Enumeration;
+using BRINENOR.GK3.Controls.Filtering;
 using BRINENOR.GK3.Forms;
 
 namespace BRINENOR.GK3.Controls
@@ -43,6 +44,7 @@ namespace BRINENOR.GK3.Controls
         private readonly float _smallFontSize;
         private bool _bidAsk, _fifo, _bold, _large;
         private DataGridViewThrottledPaint dgvPNL;
+        private FilterContextMenu<PNLDataItem> _filterContextMenu;
 
         public PNLPanel()
         {
@@ -278,6 +280,14 @@ namespace BRINENOR.GK3.Controls
             dgvPNL.ReadOnly = true;
             dgvPNL.RowHeadersVisible = false;
             dgvPNL.SelectionMode = DataGridViewSelectionMode.FullRowSelect;
+            // Column headers get the filter menu, as in the fill panel; the order book saves and restores these filters.
+            dgvPNL.CellContextMenuStripNeeded += (sender, e) =>
+            {
+                if (e.RowIndex != -1 || _items == null) return;
+                DataGridViewColumn column = dgvPNL.Columns[e.ColumnIndex];
+                _filterContextMenu = new FilterContextMenu<PNLDataItem>(_items, column, dgvPNL, _items.GetFilterCriteria(column.DataPropertyName));
+                e.ContextMenuStrip = _filterContextMenu.ContextMenuStrip;
+            };
             foreach (var column in new[]
             {
                 Tuple.Create("Instrument", "Instrument", 180, ""), Tuple.Create("Account", "Account", 100, ""),
@@ -335,7 +345,10 @@ namespace BRINENOR.GK3.Controls
             if (figures.Equals(_figures)) return;
             _figures = figures;
             PropertyChangedEventHandler handler = PropertyChanged;
-            if (handler != null) handler(this, new PropertyChangedEventArgs(string.Empty));
+            // Named changes, as a nameless one resets the whole list and leaves its filters as they were.
+            if (handler != null)
+                foreach (string name in new[] { "Position", "Bought", "Sold", "AverageBuy", "AverageSell", "Mark", "Realized", "Open", "Total" })
+                    handler(this, new PropertyChangedEventArgs(name));
         }
     }
 }

@@ -68,10 +68,12 @@ namespace BRINENOR.GK3.Controls.Filtering
 
 		/// <summary>
 		/// A value passes when it lies from Minimum to Maximum, both included. Null, or a value of
-		/// another type, does not pass.
+		/// another type, does not pass; a number of another type (the numeric columns are filtered
+		/// with a decimal range) is taken as T.
 		/// </summary>
 		public bool Accepts(object value)
 		{
+			if (value != null && !(value is T) && value.GetType().IsPrimitive) value = Convert.ChangeType(value, typeof(T));
 			return value is T && ((T)value).CompareTo(_minimum) >= 0 && ((T)value).CompareTo(_maximum) <= 0;
 		}
 
