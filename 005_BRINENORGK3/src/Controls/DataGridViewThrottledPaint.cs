@@ -66,6 +66,15 @@ namespace BRINENOR.GK3.Controls
 			if (method == null)
 			{
 				VerticalScrollBar.Scroll += EventApplyAndReset;
+				// Mono keeps its scrolled offset when the grid grows to show every row and hides its
+				// scroll bar, so the top rows stay out of reach; the grid is scrolled back to the top.
+				var monoScrolled = typeof(DataGridView).GetMethod("OnVScrollBarScroll", BindingFlags.Instance | BindingFlags.NonPublic);
+				VerticalScrollBar.VisibleChanged += (sender, e) =>
+				{
+					if (VerticalScrollBar.Visible || VerticalScrollingOffset == 0 || monoScrolled == null) return;
+					VerticalScrollBar.Value = 0;
+					monoScrolled.Invoke(this, new object[] { VerticalScrollBar, new ScrollEventArgs(ScrollEventType.First, 0) });
+				};
 				return;
 			}
 			var del = (ScrollEventHandler)Delegate.CreateDelegate(typeof(ScrollEventHandler), this, method);
