@@ -27,7 +27,7 @@ namespace GK3.Tests
         {
             // The core tests leave the core running; these tests start it with their own session.
             Core.Stop();
-            _core = Core.Start(service.LogIn("trader"), null);
+            _core = Core.Start(service.LogIn("trader"), new BRINENOR.GK3.Log4NetLogManager());
         }
 
         public void Dispose()
@@ -208,6 +208,63 @@ namespace GK3.Tests
                 Assert.Equal(2, pnl.Position);
                 Assert.Equal("SIM", pnl.Account.Identifier);
                 book.Close();
+            }
+        }
+
+        private static bool s_logConfigured;
+
+        /// <summary>The program's log configuration: its audit trail appender, at INFO.</summary>
+        private static void ConfigureAuditTrailLog()
+        {
+            if (!s_logConfigured)
+                log4net.Config.BasicConfigurator.Configure(new BRINENOR.GK3.Impl.AsyncForwardingAppender { Name = "AuditTrail", Threshold = log4net.Core.Level.Info });
+            s_logConfigured = true;
+        }
+
+        [Fact]
+        public void AuditTrailShowsTheOrderRequests()
+        {
+            var instrument = OpenXTAPI("ES Dec30");
+            ConfigureAuditTrailLog();
+            using (var form = new System.Windows.Forms.Form())
+            {
+                var trail = new AuditTrail { Dock = DockStyle.Fill };
+                form.Controls.Add(trail);
+                form.Show();
+                trail.AttachToLogger();
+                var order = new Order(instrument, new Account("SIM"), Side.Sell, OrderType.Limit, 1, OrderSource.Manual, null, instrument.GetPrice(instrument.DirectAsk, 40));
+                Assert.True(instrument.NewOrder(order));
+                Assert.True(order.Cancel());
+
+                var grid = Field<DataGridView>(trail, "dataGridView");
+                Func<string[]> messages = () => grid.Rows.Cast<DataGridViewRow>().Select(x => (string)x.Cells[2].Value)
+                    .Where(x => x.Contains("(" + order.NativeOrderID + ")")).ToArray();
+                Pump(() => messages().Length == 2, "the requests in the audit trail");
+                Assert.StartsWith("XTAPI: NewOrder request invoked for order", messages()[0]);
+                Assert.StartsWith("XTAPI: Cancel request invoked for order", messages()[1]);
+            }
+        }
+
+        [Fact]
+        public void ClosingTheProgramWarnsWhileOrdersWork()
+        {
+            var instrument = OpenXTAPI("ES Dec30");
+            ConfigureAuditTrailLog();
+            using (var launcher = new MainForm())
+            {
+                launcher.Show();
+                var order = new Order(instrument, new Account("SIM"), Side.Sell, OrderType.Limit, 1, OrderSource.Manual, null, instrument.GetPrice(instrument.DirectAsk, 40));
+                Assert.True(instrument.NewOrder(order));
+                Pump(() => order.Status == OrderStatus.Working, "the order working");
+
+                var asked = AnswerMessageBoxes(DialogResult.No, launcher.Close);
+                Assert.Equal(new[] { "You have working orders. Are you sure you want to quit the Gatekeeper?" }, asked);
+                Assert.True(launcher.Visible);
+
+                Assert.True(order.Cancel());
+                Pump(() => order.Status == OrderStatus.Cancelled, "the order cancelled");
+                Assert.Empty(AnswerMessageBoxes(DialogResult.No, launcher.Close));
+                Assert.False(launcher.Visible);
             }
         }
 
