@@ -7,8 +7,9 @@ namespace BRINENOR.GK3.Enumeration
     public enum StrategyStatus
     {
         Disabled,
-        Unknown,
-        NotStarted,
+        // Names that callers use for a strategy that is not running.
+        Unknown = Disabled,
+        NotStarted = Disabled,
         Enabling,
         Enabled,
         Disabling,

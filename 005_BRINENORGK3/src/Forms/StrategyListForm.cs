@@ -57,6 +57,10 @@ namespace BRINENOR.GK3.Forms
             // The drag column starts at the front regardless of its position in the designer
             // column list.
             reorderDataGridViewDragColumn.DisplayIndex = 0;
+            // Mono writes the current cell back whenever an edit ends, edited or not, and a row's
+            // status cannot be written: there the status cell is only clicked, never edited.
+            if (!NativeMethods.IsWindows)
+                statusDataGridViewTextBoxColumn.ReadOnly = true;
         }
 
         protected override void Dispose(bool disposing) {

@@ -1007,6 +1007,9 @@ namespace BRINENOR.GK3.Strategies
                 Owner._logger.InfoFormat(BRINENOR.CALRAREN.Properties.Resources.Status_changed_to_0_for_order_1, newStatus, eOrder);
                 switch (newStatus)
                 {
+                    // An acknowledged order goes the same way: pulled while disabling, and the
+                    // last one of the ladder to work completes the entry.
+                    case OrderStatus.Acknowledged:
                     case OrderStatus.Filled:
                     case OrderStatus.IndividualFill:
                         // If we are disabling pull any order we are filling
