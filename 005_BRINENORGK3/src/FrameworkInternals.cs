@@ -1,4 +1,5 @@
 using System;
+using System.Windows.Forms;
 
 namespace BRINENOR.GK3
 {
@@ -14,6 +15,22 @@ namespace BRINENOR.GK3
         {
             try { return expose(); }
             catch (ArgumentException) { return null; }
+        }
+
+        /// <summary>
+        /// AutoValidate.EnableAllowFocusChange for the controls below the container: Mono keeps the
+        /// focus on a control whose validation fails, whatever AutoValidate says, and swallows the
+        /// click that tried to move it. There the failure of the active control, the one being
+        /// left, no longer holds the focus (its handlers still run); ValidateChildren still fails.
+        /// </summary>
+        public static void AllowFocusChange(Control container)
+        {
+            if (NativeMethods.IsWindows) return;
+            foreach (Control control in container.Controls)
+            {
+                control.Validating += (sender, e) => e.Cancel &= ((Control)sender).GetContainerControl().ActiveControl != sender;
+                AllowFocusChange(control);
+            }
         }
     }
 }

@@ -91,6 +91,7 @@ namespace BRINENOR.GK3.Controls {
 
 
             InitializeComponent();
+            FrameworkInternals.AllowFocusChange(this);
 
             _instruments = instruments;
             this.GKParser = gkParser;

@@ -47,9 +47,6 @@ namespace BRINENOR.GK3.Controls
 		public FormulaEntry(FormulaEditType type, string text, GKParser gkParser, double volatility)
 		{
 			this.InitializeComponent();
-			// Mono keeps focus on a control whose validation fails, whatever AutoValidate allows,
-			// and then swallows the clicks; so moving into this editor validates nothing there.
-			if (!NativeMethods.IsWindows) NoValidation(this);
 
 			this.Type = type;
 
@@ -75,12 +72,6 @@ namespace BRINENOR.GK3.Controls
 
 			this.txtFormulaBox.ParserProvider = this.GKParser;
 			this.txtFormulaBox.Text = text;
-		}
-
-		private static void NoValidation(Control control)
-		{
-			control.CausesValidation = false;
-			foreach (Control child in control.Controls) NoValidation(child);
 		}
 
 		protected override void OnLoad(EventArgs e)

@@ -119,6 +119,7 @@ namespace BRINENOR.GK3.Controls
 
             // The designer fields must exist before any of the property setters below touch them.
             InitializeComponent();
+            FrameworkInternals.AllowFocusChange(this);
 
             _instrumentList = instrumentList;
 

@@ -6,9 +6,10 @@ namespace BRINENOR.GK3.Enumeration
     /// </summary>
     public enum StrategyStatus
     {
-        Disabled,
-        // Names that callers use for a strategy that is not running.
+        // Names that callers use for a strategy that is not running; Disabled stands between
+        // them, where a status's name is looked up among equal values, so that it prints.
         Unknown = Disabled,
+        Disabled = 0,
         NotStarted = Disabled,
         Enabling,
         Enabled,

@@ -231,6 +231,7 @@ namespace BRINENOR.GK3.Forms
         private BookStackerForm(bool a)
         {
             InitializeComponent();
+            FrameworkInternals.AllowFocusChange(this);
 
             // This captures the designer's placeholder colour before any code changes it. Black
             // text then means a real name, and this colour means the placeholder.
