@@ -924,12 +924,14 @@ namespace BRINENOR.GK3.Strategies
 
     void order_StatusUpdated(object sender, OrderEventArgs e)
     {
+      // The status is taken as reported: by the time the strategy thread runs, an order that was
+      // acknowledged may be filled already, and its fill must not be handled twice.
+      OrderStatus orderStatus = e.Order.Status;
       this.PostOrExecute(() =>
       {
         if (Status == StrategyStatus.RecoveryMode)
           return;
         Order eOrder = e.Order;
-        OrderStatus orderStatus = eOrder.Status;
         _logger.InfoFormat(Resources.Status_changed_to_0_for_order_1, orderStatus, eOrder);
         switch (orderStatus)
         {
