@@ -52,7 +52,7 @@ namespace GK3.Tests
                 .ToArray();
         }
 
-        private static void SetBook(Instrument instrument, double[] bids, double[] asks)
+        internal static void SetBook(Instrument instrument, double[] bids, double[] asks)
         {
             var bid = Levels(instrument, bids);
             var ask = Levels(instrument, asks);
