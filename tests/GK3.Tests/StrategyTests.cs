@@ -21,6 +21,7 @@ namespace GK3.Tests
     /// manager on its strategy thread: the book stacker, the formula strategy, the spread built in
     /// the spread form and the strategy window. The test plays the exchange through the orders.
     /// </summary>
+    [Collection("Core")]
     public class StrategyTests : IDisposable
     {
         private static readonly object s_managerMutex = new object();
