@@ -4,6 +4,7 @@ using System.Linq;
 using System.Reflection;
 using System.Threading;
 using System.Windows.Forms;
+using BRINENOR;
 using BRINENOR.CALRAREN;
 using BRINENOR.CALRAREN.Enumeration;
 using BRINENOR.GK3;
@@ -83,9 +84,9 @@ namespace GK3.Tests
             order.ProcessFill(new FillData(order, Guid.NewGuid().ToString("N"), DateTime.Now, order.WorkingQuantity, order.LimitPrice), 0);
         }
 
-        private BookStacker NewBookStacker(string midpoint, bool offsetOnce)
+        private BookStacker NewBookStacker(string midpoint, bool offsetOnce, BookStacker strategy = null)
         {
-            var strategy = Program.StrategyManager.Create<BookStacker>();
+            strategy = strategy ?? Program.StrategyManager.Create<BookStacker>();
             strategy.Instruments.Primary = _instrument;
             strategy.Name = "BS";
             strategy.DefaultAccount = s_account;
@@ -151,6 +152,28 @@ namespace GK3.Tests
             Assert.False(sells[1].IsPending);
             Assert.Equal(4, _instrument.Orders.Count);
             Assert.Equal(StrategyStatus.Enabled, strategy.Status);
+        }
+
+        [Fact]
+        public void BookStackerBuiltInItsFormIsEditedAfterTheFormHasClosed()
+        {
+            var builder = new BookStackerForm();
+            var strategy = NewBookStacker("100", false, builder.Strategy);
+            // saved: the launcher keeps the strategy from being disposed with the form
+            builder.DisposeStrategy = false;
+            builder.IntervalFormula = builder.LotSizeFormula = builder.ProfitTargetFormula = "1";
+            builder.MidpointFormula = "100";
+            Field<NumericUpDown>(builder, "nudOrderQty").Value = 2;
+            builder.Show();
+            builder.Close();
+            WaitFor(() => builder.IsDisposed, "the builder closed");
+
+            var editor = new BookStackerForm(strategy);
+            editor.Strategy.OrderCount = 3;
+            Program.StrategyManager.SendOrExecute(() => strategy.CopyFrom(editor.Strategy));
+            Assert.Equal(3, strategy.OrderCount);
+            Assert.Same(_instrument, strategy.Instruments.Primary);
+            editor.Dispose();
         }
 
         private FormulaStrategy NewFormulaStrategy(string price, bool doNotCross)

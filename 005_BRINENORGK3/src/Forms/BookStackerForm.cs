@@ -916,10 +916,9 @@ namespace BRINENOR.GK3.Forms
             base.OnFormClosed(e);
 
             if (DisposeStrategy)
-            {
                 _strategy.Dispose();
-                Strategy = null;
-            }
+            // A strategy kept by the manager outlives the form, which stops listening to it.
+            Strategy = null;
         }
 
         /// <summary>
