@@ -100,8 +100,7 @@ namespace GK3.Tests
 
             Assert.True(instrument.NewOrder(order));
             WaitFor(() => order.FillQuantity == 1, "the fill");
-
-            Assert.Equal(SimpleOrderStatus.Finished, order.SimpleStatus);
+            WaitFor(() => order.SimpleStatus == SimpleOrderStatus.Finished, "the order to finish");
             WaitFor(() => position.NetPosition == before + 1, "the position");
         }
 
