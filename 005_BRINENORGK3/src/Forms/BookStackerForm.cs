@@ -231,6 +231,7 @@ namespace BRINENOR.GK3.Forms
         private BookStackerForm(bool a)
         {
             InitializeComponent();
+            FrameworkInternals.AllowFocusChange(this);
 
             // This captures the designer's placeholder colour before any code changes it. Black
             // text then means a real name, and this colour means the placeholder.
@@ -915,10 +916,9 @@ namespace BRINENOR.GK3.Forms
             base.OnFormClosed(e);
 
             if (DisposeStrategy)
-            {
                 _strategy.Dispose();
-                Strategy = null;
-            }
+            // A strategy kept by the manager outlives the form, which stops listening to it.
+            Strategy = null;
         }
 
         /// <summary>
