@@ -16,6 +16,7 @@ namespace GK3.Tests
     /// The spread engine on two legs of the test adapter: A bought and B sold for each spread lot
     /// bought, priced A - B, quoting on A and hedging on B.
     /// </summary>
+    [Collection("Core")]
     public class SpreadBanditTests : IDisposable
     {
         private static readonly Account s_legAccount = new Account("L1");
@@ -52,7 +53,7 @@ namespace GK3.Tests
                 .ToArray();
         }
 
-        private static void SetBook(Instrument instrument, double[] bids, double[] asks)
+        internal static void SetBook(Instrument instrument, double[] bids, double[] asks)
         {
             var bid = Levels(instrument, bids);
             var ask = Levels(instrument, asks);

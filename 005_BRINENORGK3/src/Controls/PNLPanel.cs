@@ -7,6 +7,7 @@ using System.Security;
 using System.Windows.Forms;
 using BRINENOR.CALRAREN;
 using BRINENOR.CALRAREN.Enumeration;
+using BRINENOR.GK3.Controls.Filtering;
 using BRINENOR.GK3.Forms;
 
 namespace BRINENOR.GK3.Controls
@@ -42,7 +43,8 @@ namespace BRINENOR.GK3.Controls
         private readonly Timer _timer;
         private readonly float _smallFontSize;
         private bool _bidAsk, _fifo, _bold, _large;
-        private DataGridView dgvPNL;
+        private DataGridViewThrottledPaint dgvPNL;
+        private FilterContextMenu<PNLDataItem> _filterContextMenu;
 
         public PNLPanel()
         {
@@ -107,6 +109,9 @@ namespace BRINENOR.GK3.Controls
             var font = new Font(dgvPNL.DefaultCellStyle.Font.FontFamily, size, _bold ? FontStyle.Bold : FontStyle.Regular);
             dgvPNL.DefaultCellStyle.Font = font;
             dgvPNL.ColumnHeadersDefaultCellStyle.Font = font;
+            dgvPNL.RowTemplate.Height = font.Height + 9;
+            foreach (DataGridViewRow row in dgvPNL.Rows) row.Height = dgvPNL.RowTemplate.Height;
+            dgvPNL.Invalidate();
         }
 
         /// <summary>Shows the P&L of the orders in the given list (as it is filtered).</summary>
@@ -263,7 +268,7 @@ namespace BRINENOR.GK3.Controls
 
         private void InitializeComponent()
         {
-            dgvPNL = new DataGridView();
+            dgvPNL = new DataGridViewThrottledPaint();
             SuspendLayout();
             dgvPNL.AllowUserToAddRows = false;
             dgvPNL.AllowUserToDeleteRows = false;
@@ -275,12 +280,20 @@ namespace BRINENOR.GK3.Controls
             dgvPNL.ReadOnly = true;
             dgvPNL.RowHeadersVisible = false;
             dgvPNL.SelectionMode = DataGridViewSelectionMode.FullRowSelect;
+            // Column headers get the filter menu, as in the fill panel; the order book saves and restores these filters.
+            dgvPNL.CellContextMenuStripNeeded += (sender, e) =>
+            {
+                if (e.RowIndex != -1 || _items == null) return;
+                DataGridViewColumn column = dgvPNL.Columns[e.ColumnIndex];
+                _filterContextMenu = new FilterContextMenu<PNLDataItem>(_items, column, dgvPNL, _items.GetFilterCriteria(column.DataPropertyName));
+                e.ContextMenuStrip = _filterContextMenu.ContextMenuStrip;
+            };
             foreach (var column in new[]
             {
                 Tuple.Create("Instrument", "Instrument", 180, ""), Tuple.Create("Account", "Account", 100, ""),
                 Tuple.Create("Position", "Position", 70, ""), Tuple.Create("Bought", "Bought", 70, ""), Tuple.Create("Sold", "Sold", 70, ""),
                 Tuple.Create("AverageBuy", "Avg Buy", 80, "N4"), Tuple.Create("AverageSell", "Avg Sell", 80, "N4"), Tuple.Create("Mark", "Mark", 80, "N4"),
-                Tuple.Create("Realized", "Realized P&L", 100, "N2"), Tuple.Create("Open", "Open P&L", 100, "N2"), Tuple.Create("Total", "Total P&L", 100, "N2")
+                Tuple.Create("Realized", "Realized", 100, "N2"), Tuple.Create("Open", "Open", 100, "N2"), Tuple.Create("Total", "Total", 100, "N2")
             })
             {
                 var gridColumn = new DataGridViewTextBoxColumn { DataPropertyName = column.Item1, HeaderText = column.Item2, Name = column.Item1, Width = column.Item3 };
@@ -332,7 +345,10 @@ namespace BRINENOR.GK3.Controls
             if (figures.Equals(_figures)) return;
             _figures = figures;
             PropertyChangedEventHandler handler = PropertyChanged;
-            if (handler != null) handler(this, new PropertyChangedEventArgs(string.Empty));
+            // Named changes, as a nameless one resets the whole list and leaves its filters as they were.
+            if (handler != null)
+                foreach (string name in new[] { "Position", "Bought", "Sold", "AverageBuy", "AverageSell", "Mark", "Realized", "Open", "Total" })
+                    handler(this, new PropertyChangedEventArgs(name));
         }
     }
 }

@@ -598,6 +598,9 @@ internal partial class OrderListForm : WorkspaceForm
                 var newFont = new Font(oldFont.FontFamily, font, oldFont.Style);
                 dataGridView.DefaultCellStyle.Font = newFont;
                 dataGridView.ColumnHeadersDefaultCellStyle.Font = newFont;
+                // Rows take the text's height, as Mono draws no text that does not fit its row.
+                dataGridView.RowTemplate.Height = newFont.Height + 9;
+                foreach (DataGridViewRow row in dataGridView.Rows) row.Height = dataGridView.RowTemplate.Height;
                 dataGridView.EndUpdate(true);
             }
         }
@@ -610,6 +613,7 @@ internal partial class OrderListForm : WorkspaceForm
             var font = new Font(dataGridView.DefaultCellStyle.Font, boldTextToolStripMenuItem.Checked ? FontStyle.Bold : FontStyle.Regular);
             dataGridView.DefaultCellStyle.Font = font;
             dataGridView.ColumnHeadersDefaultCellStyle.Font = font;
+            dataGridView.Invalidate(); // Mono's grid does not repaint for a new font by itself
         }
 
         private void bidAskSettleToolStripMenuItem_CheckedChanged(object sender, EventArgs e)
