@@ -33,7 +33,7 @@ namespace GK3.Tests
     /// (WorkspaceScript) plays the user from a thread of its own, working the program's windows on
     /// their thread.
     /// </summary>
-    [Collection("Program")]
+    [Collection("Core")]
     public class WorkspaceTests : IDisposable
     {
         private readonly string dataFolder = Path.Combine(Path.GetTempPath(), "account-" + Guid.NewGuid().ToString("N"));
@@ -61,20 +61,19 @@ namespace GK3.Tests
             Directory.Delete(files, true);
         }
 
+        /// <summary>
+        /// Runs the program with a script in a domain of its own. The domain is left loaded: under
+        /// Mono an unloaded domain that drew windows takes process-wide native state with it (it
+        /// shuts GDI+ down, and the X error handlers point into it), and the windows of the test
+        /// domain then crash.
+        /// </summary>
         private Dictionary<string, string> Run(string script, params string[] args)
         {
             var bin = AppDomain.CurrentDomain.BaseDirectory;
             var setup = new AppDomainSetup { ApplicationBase = bin, ConfigurationFile = Path.Combine(bin, "BRINENOR.GK3.exe.config") };
             var domain = AppDomain.CreateDomain("GK3", null, setup);
-            try
-            {
-                var runner = (WorkspaceScript)domain.CreateInstanceAndUnwrap(typeof(WorkspaceScript).Assembly.FullName, typeof(WorkspaceScript).FullName);
-                return runner.Run(address, files, script, args);
-            }
-            finally
-            {
-                AppDomain.Unload(domain);
-            }
+            var runner = (WorkspaceScript)domain.CreateInstanceAndUnwrap(typeof(WorkspaceScript).Assembly.FullName, typeof(WorkspaceScript).FullName);
+            return runner.Run(address, files, script, args);
         }
 
         private string FileIn(string name)
