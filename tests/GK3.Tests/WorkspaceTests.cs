@@ -11,6 +11,8 @@ using System.Net.Sockets;
 using System.Reflection;
 using System.Threading;
 using System.Windows.Forms;
+using System.Xml.Linq;
+using BrightIdeasSoftware;
 using BRINENOR;
 using BRINENOR.CALRAREN;
 using BRINENOR.CALRAREN.Enumeration;
@@ -119,6 +121,25 @@ namespace GK3.Tests
             var opened = Run("OpenLocal", "trader", "trader-pass");
             Assert.Equal("mid=(Bid + Ask) / 2", opened["formulas"]);
             Assert.Equal("GK3 - plain.gkwx (" + files + ")", opened["title"]);
+        }
+
+        [Fact]
+        public void WindowSavedOnAScreenThatIsGoneIsMovedBackFromTheRecoveryWindow()
+        {
+            Run("SavePlain", "trader", "trader-pass");
+            // Saved with a second screen to the right of this one, and the order book on it.
+            var workspace = XDocument.Load(FileIn("plain.xml"));
+            XNamespace drawing = "http://schemas.datacontract.org/2004/07/System.Drawing";
+            var width = workspace.Descendants().Single(x => x.Name.LocalName == "Screens").Descendants(drawing + "width").Single();
+            workspace.Descendants().Single(x => x.Name.LocalName == "Bounds").Element(drawing + "x").Value = ((int)width + 100).ToString();
+            width.Value = (2 * (int)width).ToString();
+            workspace.Save(FileIn("second screen.xml"));
+
+            var seen = Run("RecoverWindow", "trader", "trader-pass", FileIn("second screen.xml"));
+            Assert.Equal("", seen["partly off"]);
+            Assert.Equal("Order Book", seen["mostly off"]);
+            Assert.Equal("0", seen["order books before"]);
+            Assert.Equal("True", seen["order book on the screen"]);
         }
 
         [Fact]
@@ -537,6 +558,7 @@ namespace GK3.Tests
         public void SavePlain()
         {
             Program.FormulaManager.Add("mid", "(Bid + Ask) / 2");
+            Ui(() => new OrderListForm { StartPosition = FormStartPosition.Manual, Bounds = new Rectangle(40, 50, 600, 300) }.Show());
             var dialog = InFolder(Field<FileDialog>(_main, "saveWorkspaceDialog"));
             Later(() => Handle(_main, "btnSaveWorkspaceAs_Click"));
             Click(Shown<SaveWorkSpaceDialogForm>(), "Local File");
@@ -552,6 +574,20 @@ namespace GK3.Tests
             WaitFor(() => Program.FormulaManager.Formulae.Count == 1, "the workspace's formula");
             _seen["formulas"] = Formulas();
             _seen["title"] = Ui(() => _main.Text);
+        }
+
+        public void RecoverWindow()
+        {
+            var form = Shown<WorkspaceWindowsForm>();
+            Func<string, string> titles = list => string.Join(",", Field<ObjectListView>(form, list).Objects.Cast<WorkspaceForm.WItem>().Select(x => x.Title));
+            _seen["partly off"] = Ui(() => titles("objectListView1"));
+            _seen["mostly off"] = Ui(() => titles("objectListView2"));
+            _seen["order books before"] = Ui(() => Application.OpenForms.OfType<OrderListForm>().Count().ToString());
+            Ui(() => Field<ObjectListView>(form, "objectListView2").Items[0].Selected = true);
+            Ui(() => Field<Button>(form, "btnMoveSelected2").PerformClick());
+            WaitFor(() => !form.Visible, "the recovery window to close");
+            var orderBook = Shown<OrderListForm>();
+            _seen["order book on the screen"] = Ui(() => Screen.PrimaryScreen.Bounds.Contains(orderBook.Location)).ToString();
         }
 
         public void SaveRemote()
