@@ -67,11 +67,14 @@ namespace BRINENOR.GK3.Controls.Filtering
 		}
 
 		/// <summary>
-		/// A value passes when it lies from Minimum to Maximum, both included. Null, or a value of
-		/// another type, does not pass.
+		/// A value passes when it lies from Minimum to Maximum, both included. Null does not pass. A
+		/// number of another type (a uint or double column under the menu's decimal range) is
+		/// compared as T.
 		/// </summary>
 		public bool Accepts(object value)
 		{
+			if (value is IConvertible && !(value is T))
+				value = Convert.ChangeType(value, typeof(T));
 			return value is T && ((T)value).CompareTo(_minimum) >= 0 && ((T)value).CompareTo(_maximum) <= 0;
 		}
 
