@@ -274,19 +274,22 @@ namespace BRINENOR.GK3
                         if (e.ListChangedType == ListChangedType.ItemDeleted)
                         {
                                 // This runs before the removal, so the item is still at e.NewIndex
-                                // and can be taken out of the master list too. The removal itself
-                                // is passed on once done, by FilteredList_ListChanged.
+                                // and can be taken out of the master list too.
                                 _fullList.Remove(_filteredInList[e.NewIndex]);
+                                FireListChanged(e.ListChangedType, FlipIndex(e.NewIndex), e.PropertyDescriptor);
                         }
                 }
 
                 void FilteredList_ListChanged(object sender, ListChangedEventArgs e)
                 {
+                        // A removal is told before it happens, while its index still holds.
+                        if (e.ListChangedType == ListChangedType.ItemDeleted)
+                        {
+                                return;
+                        }
                         if (e.ListChangedType != ListChangedType.ItemChanged)
                         {
-                                // A removed item's index counts back from the end of the list it
-                                // left, which held one item more.
-                                FireListChanged(e.ListChangedType, FlipIndex(e.ListChangedType == ListChangedType.ItemDeleted ? e.NewIndex - 1 : e.NewIndex), e.PropertyDescriptor);
+                                FireListChanged(e.ListChangedType, FlipIndex(e.NewIndex), e.PropertyDescriptor);
                         }
                         else
                         {
@@ -306,8 +309,9 @@ namespace BRINENOR.GK3
                                 {
                                         // Detach the BeforeRemove handler so this removal only
                                         // hides the item. If the handler stayed attached, the item
-                                        // would also be dropped from _fullList and a delete would
-                                        // be reported as if the user had removed it.
+                                        // would also be dropped from _fullList, as if the user
+                                        // had removed it. The view is told of the hiding first.
+                                        FireListChanged(ListChangedType.ItemDeleted, FlipIndex(e.NewIndex), null);
                                         _filteredInList.BeforeRemove -= FilteredList_BeforeRemove;
                                         _filteredInList.Remove(t);
                                         _filteredInList.BeforeRemove += FilteredList_BeforeRemove;
@@ -394,8 +398,16 @@ namespace BRINENOR.GK3
                         _filterLists.Remove(filterList);
                 }
 
+                /// <summary>
+                /// Takes effect at the next ApplyFilter, for a property that is filtered.
+                /// </summary>
                 public void SetIncludeNullValues(string propertyName, bool val)
                 {
+                        PropertyFilterList filterList = _filterLists.FirstOrDefault(x => x.PropertyName == propertyName);
+                        if (filterList != null)
+                        {
+                                filterList.IncludeNullValues = val;
+                        }
                 }
 
                 public bool GetIncludeNullValues(string propertyName)

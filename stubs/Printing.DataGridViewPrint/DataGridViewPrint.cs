@@ -27,17 +27,15 @@ namespace Printing.DataGridViewPrint
 		public int LeftMargin { get; set; }
 		public int TopMargin { get; set; }
 
-		public static DocumentMetrics FromPrintDocument(PrintDocument document)
+		/// <summary>The area within the margins of the page being printed.</summary>
+		public static DocumentMetrics FromMarginBounds(Rectangle marginBounds)
 		{
-			PageSettings settings = document.DefaultPageSettings;
-			Rectangle bounds = settings.Bounds;
-			Margins margins = settings.Margins;
 			return new DocumentMetrics
 			{
-				LeftMargin = margins.Left,
-				TopMargin = margins.Top,
-				PrintAbleWidth = bounds.Width - margins.Left - margins.Right,
-				PrintAbleHeight = bounds.Height - margins.Top - margins.Bottom
+				LeftMargin = marginBounds.Left,
+				TopMargin = marginBounds.Top,
+				PrintAbleWidth = marginBounds.Width,
+				PrintAbleHeight = marginBounds.Height
 			};
 		}
 	}
@@ -135,25 +133,22 @@ namespace Printing.DataGridViewPrint
 		{
 			_nextRow = 0;
 			_pageNumber = 0;
-			// A dry run over the pages counts them, so each footer can say "of N".
-			using (var bitmap = new Bitmap(1, 1))
-			using (Graphics g = Graphics.FromImage(bitmap))
-			{
-				var metrics = DocumentMetrics.FromPrintDocument(PrintDocument);
-				int pages = 0, row = 0, rowCount = Rows.Count;
-				do
-				{
-					pages++;
-					row = LayOutPage(g, metrics, row, null);
-				} while (row < rowCount);
-				_totalPages = pages;
-			}
+			_totalPages = 0;
 		}
 
 		private void Document_PrintPage(object sender, PrintPageEventArgs e)
 		{
-			_pageNumber++;
-			var metrics = DocumentMetrics.FromPrintDocument(PrintDocument);
+			var metrics = DocumentMetrics.FromMarginBounds(e.MarginBounds);
+			if (_pageNumber++ == 0)
+			{
+				// A dry run over the pages counts them, so each footer can say "of N".
+				int row = 0, rowCount = Rows.Count;
+				do
+				{
+					_totalPages++;
+					row = LayOutPage(e.Graphics, metrics, row, null);
+				} while (row < rowCount);
+			}
 			_nextRow = LayOutPage(e.Graphics, metrics, _nextRow, e.Graphics);
 			e.HasMorePages = _nextRow < Rows.Count;
 		}

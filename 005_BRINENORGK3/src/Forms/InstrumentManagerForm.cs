@@ -101,7 +101,9 @@ namespace BRINENOR.GK3.Forms
                 if (_matches != null)
                 {
                     // The grid is detached from the list before the items are disposed. This keeps
-                    // the grid from reading rows whose leases have already been freed.
+                    // the grid from reading rows whose leases have already been freed. (Mono's grid
+                    // lets go of its rows first, or it moves its current row in the emptied list.)
+                    dgvMatches.DataSource = null;
                     instrumentMatchBindingSource.DataSource = null;
 
                     // Each option's discovery handler is removed before its lease is released.
@@ -119,6 +121,7 @@ namespace BRINENOR.GK3.Forms
                 
                 if (_options != null)
                 {
+                    dgvOptions.DataSource = null;
                     optionInstrumentBindingSource.DataSource = null;
                     foreach (OptionInstrument op in _options)
                     {
