@@ -966,7 +966,7 @@ namespace BRINENOR.GK3.Forms
             {
                 _changedOrders.Add(
                     new Tuple<VolatilityEditOrder, FormulaOrder, double>(volOrder, entry, newY));
-                entry.GKParser.Variables.Volatility.Value = entry.Volatility;
+                entry.GKParser.Variables.Volatility.Value = newY;
                 if (entry.PriceFunction == null || entry.GKParser.Variables.InstrumentList.Primary == null)
                     return;
                 double price = (double)entry.GKParser.Variables.InstrumentList.Primary.GetPrice(
@@ -1049,7 +1049,7 @@ namespace BRINENOR.GK3.Forms
                     if (entry != null)
                     {
                         _changedOrders.Add(new Tuple<VolatilityEditOrder, FormulaOrder, double>(volOrder, entry, newY));
-                        entry.GKParser.Variables.Volatility.Value = entry.Volatility;
+                        entry.GKParser.Variables.Volatility.Value = newY;
                         if (entry.PriceFunction == null)
                             continue;
                         if (entry.GKParser.Variables.InstrumentList.Primary == null || !entry.Enabled)
@@ -1434,7 +1434,8 @@ namespace BRINENOR.GK3.Forms
         /// </summary>
         private void dgvStrategies_SelectionChanged(object sender, EventArgs e)
         {
-            if (_suppressDgvSelectionChanged)
+            // Mono selects the first row while the grid is bound, before the series list exists.
+            if (_suppressDgvSelectionChanged || cmbShow.SelectedItem == null)
                 return;
 
             Series series = chrtVolatilityChart.Series.FindByName(((OrderSeriesItem)cmbShow.SelectedItem).Name);
