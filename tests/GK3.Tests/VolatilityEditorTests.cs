@@ -131,8 +131,35 @@ namespace GK3.Tests
             Assert.Equal(new[] { Math.Round(dragged + 0.01, 4), Math.Round(dragged, 4), Math.Round(dragged + 0.02, 4) }, Curve(chart));
             Assert.Equal(0.22, strategies[1].Bids.Single().Volatility);
 
+            // the outer rows picked in the grid and nudged up by the arrow key, a quarter point
+            var grid = Field<DataGridView>(editor, "dgvStrategies");
+            grid.ClearSelection();
+            grid.Rows[0].Selected = grid.Rows[2].Selected = true;
+            Field<ComboBox>(editor, "cmbDummy").Focus();
+            editor.GetType().GetMethod("VolatilityEditForm_KeyDown", BindingFlags.NonPublic | BindingFlags.Instance)
+                .Invoke(editor, new object[] { editor, new KeyEventArgs(Keys.Up) });
+            var committed = new[] { dragged + 0.0125, dragged, dragged + 0.0225 };
+            Assert.Equal(committed.Select(x => Math.Round(x, 4)), Curve(chart));
+            WaitFor(() => Math.Abs(rows[2].Volatility.Value - committed[2]) < 1e-9, "the nudge in the grid");
+
             Field<Button>(editor, "btnCommit").PerformClick();
-            Assert.Equal(new[] { dragged + 0.01, dragged, dragged + 0.02 }, strategies.Select(x => x.Bids.Single().Volatility));
+            Assert.Equal(committed.Select(x => Math.Round(x, 9)), strategies.Select(x => Math.Round(x.Bids.Single().Volatility, 9)));
+            editor.Close();
+        }
+
+        [Fact]
+        public void ExponentialSkewGrowsItsStepByOneUnitEachStrike()
+        {
+            foreach (var name in new[] { "K90", "K95", "K100", "K105", "K110" })
+                NewStrategy(name, 0.20);
+            var editor = OpenEditor();
+            var grid = Field<DataGridView>(editor, "dgvStrategies");
+            grid.ClearSelection();
+            grid.Rows[4].Selected = true;
+            Field<NumericUpDown>(editor, "nudDown").Value = 0.5m;
+            Field<CheckBox>(editor, "chkExponential").Checked = true;
+            Field<Button>(editor, "btnSkew").PerformClick();
+            Assert.Equal(new[] { 0.235, 0.22, 0.21, 0.205, 0.20 }, editor.VolatilityOrders.Select(x => Math.Round(x.Volatility.Value, 9)));
             editor.Close();
         }
     }

@@ -48,7 +48,7 @@ namespace BRINENOR.GK3.Forms
         /// Always false once construction finishes.
         /// </summary>
         private readonly bool _firstInit = true;
-        private double _arrowKeyIncrementSize = 0.25;
+        private double _arrowKeyIncrementSize = 0.0025;
 
         private readonly Color[] _askColors =
         {
