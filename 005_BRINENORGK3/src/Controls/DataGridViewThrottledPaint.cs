@@ -24,6 +24,12 @@ namespace BRINENOR.GK3.Controls
 		/// </summary>
 		private const int DefaultThrottledPaintRedrawsPerInterval = 2;
 
+		/// <summary>
+		/// Mono's grid repaints every row when any one changes, and a row whose paint is held back
+		/// shows blank; there rows are not held back, and a right click asks for the cell's menu.
+		/// </summary>
+		static readonly bool s_isMono = Type.GetType("Mono.Runtime") != null;
+
 		bool _userSelectionChanging;
 
 		Dictionary<DataGridViewRow, uint> _drawnRows;
@@ -60,6 +66,15 @@ namespace BRINENOR.GK3.Controls
 			if (method == null)
 			{
 				VerticalScrollBar.Scroll += EventApplyAndReset;
+				// Mono keeps its scrolled offset when the grid grows to show every row and hides its
+				// scroll bar, so the top rows stay out of reach; the grid is scrolled back to the top.
+				var monoScrolled = typeof(DataGridView).GetMethod("OnVScrollBarScroll", BindingFlags.Instance | BindingFlags.NonPublic);
+				VerticalScrollBar.VisibleChanged += (sender, e) =>
+				{
+					if (VerticalScrollBar.Visible || VerticalScrollingOffset == 0 || monoScrolled == null) return;
+					VerticalScrollBar.Value = 0;
+					monoScrolled.Invoke(this, new object[] { VerticalScrollBar, new ScrollEventArgs(ScrollEventType.First, 0) });
+				};
 				return;
 			}
 			var del = (ScrollEventHandler)Delegate.CreateDelegate(typeof(ScrollEventHandler), this, method);
@@ -121,7 +136,7 @@ namespace BRINENOR.GK3.Controls
 			// Counts the paints of this row in the current interval. A row with no entry starts at
 			// 0.
 			uint renders = _drawnRows.GetOrAdd(row, 0u);
-			if (renders < this.ThrottledPaintRedrawsPerInterval)
+			if (renders < this.ThrottledPaintRedrawsPerInterval || s_isMono)
 			{
 				_drawnRows[row] = renders + 1;
 				base.OnRowPrePaint(e);
@@ -165,6 +180,31 @@ namespace BRINENOR.GK3.Controls
 			_userSelectionChanging = true;
 			base.OnCellMouseDown(e);
 			_userSelectionChanging = false;
+		}
+
+		/// <summary>
+		/// Mono's grid never asks for a cell's context menu; there a right click asks for it, as
+		/// Windows does, and shows it.
+		/// </summary>
+		protected override void OnMouseUp(MouseEventArgs e)
+		{
+			base.OnMouseUp(e);
+			var hit = HitTest(e.X, e.Y);
+			if (e.Button != MouseButtons.Right || !s_isMono || hit.ColumnIndex < 0)
+				return;
+			var args = new DataGridViewCellContextMenuStripNeededEventArgs(hit.ColumnIndex, hit.RowIndex);
+			OnCellContextMenuStripNeeded(args);
+			if (args.ContextMenuStrip != null)
+				args.ContextMenuStrip.Show(this, e.Location);
+		}
+
+		/// <summary>
+		/// Mono sorts on a click of any button; a right click only opens the column's menu.
+		/// </summary>
+		protected override void OnColumnHeaderMouseClick(DataGridViewCellMouseEventArgs e)
+		{
+			if (e.Button != MouseButtons.Right)
+				base.OnColumnHeaderMouseClick(e);
 		}
 
 		protected override void OnMouseMove(MouseEventArgs e)
