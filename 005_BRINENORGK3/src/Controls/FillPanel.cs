@@ -357,7 +357,7 @@ namespace BRINENOR.GK3.Controls
                 var f = new Font(this.dgvFills.DefaultCellStyle.Font, (this._bold) ? FontStyle.Bold : FontStyle.Regular);
                 this.dgvFills.DefaultCellStyle.Font = f;
                 this.dgvFills.ColumnHeadersDefaultCellStyle.Font = f;
-
+                this.dgvFills.Invalidate(); // Mono's grid does not repaint for a new font by itself
             }
         }
 
@@ -384,6 +384,9 @@ namespace BRINENOR.GK3.Controls
                 f = new Font(f.FontFamily, fontSize, f.Style);
                 this.dgvFills.DefaultCellStyle.Font = f;
                 this.dgvFills.ColumnHeadersDefaultCellStyle.Font = f;
+                // Rows take the text's height, as Mono draws no text that does not fit its row.
+                this.dgvFills.RowTemplate.Height = f.Height + 9;
+                foreach (DataGridViewRow row in this.dgvFills.Rows) row.Height = this.dgvFills.RowTemplate.Height;
                 this.dgvFills.EndUpdate(true);
             }
         }
