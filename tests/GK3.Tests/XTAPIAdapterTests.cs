@@ -64,7 +64,7 @@ namespace GK3.Tests
         {
             Assert.True(_adapter.Connect());
             var instrument = _adapter.OpenInstrument(Future(contract));
-            WaitFor(() => instrument.DirectBid.IsValid && _adapter.Accounts != null, "prices and accounts");
+            WaitFor(() => instrument.DirectBid.IsValid && instrument.DirectAsk.IsValid && _adapter.Accounts != null, "prices and accounts");
             return instrument;
         }
 
