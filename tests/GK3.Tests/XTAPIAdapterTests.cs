@@ -81,8 +81,7 @@ namespace GK3.Tests
 
             var farther = instrument.GetPrice(far, 4);
             Assert.True(order.Replace(3, farther));
-            WaitFor(() => order.BaseQuantity == 3, "the order changed");
-            Assert.Equal(farther.Decimal.Value, order.LimitPrice.Decimal.Value);
+            WaitFor(() => order.BaseQuantity == 3 && order.LimitPrice.Decimal.Value == farther.Decimal.Value, "the order changed");
 
             Assert.True(order.Cancel());
             WaitFor(() => order.SimpleStatus == SimpleOrderStatus.Finished, "the order cancelled");
