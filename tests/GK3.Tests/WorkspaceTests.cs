@@ -316,6 +316,9 @@ namespace GK3.Tests
                 timer.Start();
                 Program.Main(args);
             }
+            // The windows still open go with the launcher, as they would with the program's process.
+            foreach (var form in Application.OpenForms.Cast<System.Windows.Forms.Form>().Where(x => !x.InvokeRequired).ToList())
+                form.Dispose();
             if (failure != null) throw new Exception(failure);
             return _seen;
         }

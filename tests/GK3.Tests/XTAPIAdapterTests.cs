@@ -64,8 +64,14 @@ namespace GK3.Tests
         {
             Assert.True(_adapter.Connect());
             var instrument = _adapter.OpenInstrument(Future(contract));
-            WaitFor(() => instrument.DirectBid.IsValid && instrument.DirectAsk.IsValid && _adapter.Accounts != null, "prices and accounts");
+            // The instrument stays open in the core across connections: its adapter instrument of this connection must be found.
+            WaitFor(() => Found(((Instrument)instrument).AdapterInstrument) && instrument.DirectBid.IsValid && instrument.DirectAsk.IsValid && _adapter.Accounts != null, "prices and accounts");
             return instrument;
+        }
+
+        private static bool Found(IAdapterInstrument adapterInstrument)
+        {
+            return adapterInstrument != null && (DiscoveryState)adapterInstrument.GetType().GetProperty("DiscoveryState").GetValue(adapterInstrument) == DiscoveryState.Subscribed;
         }
 
         [Fact]
