@@ -87,7 +87,8 @@ namespace GK3.Tests
                 new InstrumentIdentifier.Facet("CME"), new InstrumentIdentifier.Facet("FUTURE", "Future"),
                 new InstrumentIdentifier.Facet(contract.Split(' ')[0]), new InstrumentIdentifier.Facet(contract)
             }));
-            Pump(() => instrument.DirectBid.IsValid && _xtapi.Accounts != null, "prices and accounts");
+            // The instrument stays open in the core across connections: its adapter instrument of this connection must be found.
+            Pump(() => XTAPIAdapterTests.Found(((Instrument)instrument).AdapterInstrument) && instrument.DirectBid.IsValid && _xtapi.Accounts != null, "prices and accounts");
             return instrument;
         }
 

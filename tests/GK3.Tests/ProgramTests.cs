@@ -16,8 +16,12 @@ namespace GK3.Tests
     /// <summary>
     /// Part 005's start and its window manager. The program runs in an application domain of its
     /// own, with the program's own configuration file, so its static state (the core, the session)
-    /// is its own; the account stand-in serves it from this domain on a free loopback port.
+    /// is its own; the account stand-in serves it from this domain on a free loopback port. The
+    /// domain is left loaded, as the workspace tests leave theirs (an unloaded domain that drew
+    /// takes Mono's GDI+ and X error handlers with it), and the tests run in the core's collection,
+    /// apart from the other windows.
     /// </summary>
+    [Collection("Core")]
     public class ProgramTests : IDisposable
     {
         private readonly string dataFolder = Path.Combine(Path.GetTempPath(), "account-" + Guid.NewGuid().ToString("N"));
@@ -48,15 +52,8 @@ namespace GK3.Tests
             var bin = AppDomain.CurrentDomain.BaseDirectory;
             var setup = new AppDomainSetup { ApplicationBase = bin, ConfigurationFile = Path.Combine(bin, "BRINENOR.GK3.exe.config") };
             var domain = AppDomain.CreateDomain("GK3", null, setup);
-            try
-            {
-                var runner = (ProgramRunner)domain.CreateInstanceAndUnwrap(typeof(ProgramRunner).Assembly.FullName, typeof(ProgramRunner).FullName);
-                return runner.Run(address, args);
-            }
-            finally
-            {
-                AppDomain.Unload(domain);
-            }
+            var runner = (ProgramRunner)domain.CreateInstanceAndUnwrap(typeof(ProgramRunner).Assembly.FullName, typeof(ProgramRunner).FullName);
+            return runner.Run(address, args);
         }
 
         [Fact]
@@ -78,7 +75,7 @@ namespace GK3.Tests
         }
 
         [Fact]
-        public void WindowManagerKeepsTheWindowsFrontToBack()
+        public void WindowManagerKeepsTheWindowsFrontToBackAndMinimizesAndRestoresThem()
         {
             var windowManager = new WindowManager();
             using (var back = new ActivatedForm { Text = "back" })
@@ -93,9 +90,23 @@ namespace GK3.Tests
                 Assert.Equal(new System.Windows.Forms.Form[] { back, front }, windowManager.ZOrderList);
                 Assert.Same(windowManager.ZOrderList.First(), back.ZOrderNode.List.First.Value);
 
+                windowManager.MinimizeAllWindows();
+                Settle(() => back.WindowState == FormWindowState.Minimized && front.WindowState == FormWindowState.Minimized);
+                Assert.All(new[] { back, front }, x => Assert.Equal(FormWindowState.Minimized, x.WindowState));
+                windowManager.RestoreAllWindows();
+                Settle(() => back.WindowState == FormWindowState.Normal && front.WindowState == FormWindowState.Normal);
+                Assert.All(new[] { back, front }, x => Assert.Equal(FormWindowState.Normal, x.WindowState));
+
                 back.Close();
                 Assert.Equal(new System.Windows.Forms.Form[] { front }, windowManager.ZOrderList);
             }
+        }
+
+        /// <summary>Lets the window manager (.ci/run starts one on the test display) answer, for up to three seconds.</summary>
+        private static void Settle(Func<bool> done)
+        {
+            for (var end = DateTime.Now.AddSeconds(3); DateTime.Now < end && !done(); System.Threading.Thread.Sleep(20))
+                Application.DoEvents();
         }
     }
 

@@ -69,7 +69,7 @@ namespace GK3.Tests
             return instrument;
         }
 
-        private static bool Found(IAdapterInstrument adapterInstrument)
+        internal static bool Found(IAdapterInstrument adapterInstrument)
         {
             return adapterInstrument != null && (DiscoveryState)adapterInstrument.GetType().GetProperty("DiscoveryState").GetValue(adapterInstrument) == DiscoveryState.Subscribed;
         }
