@@ -699,7 +699,10 @@ namespace GK3.Tests
                 var order = new Order(es, adapter.Accounts.First(), Side.Sell, OrderType.Limit, 1, OrderSource.Manual, "test", es.GetPrice(es.DirectAsk, 40));
                 es.NewOrder(order);
                 WaitFor(() => order.SimpleStatus == SimpleOrderStatus.Working, "the order working");
-                var heard = isPlaying();
+                // The sound starts on the submit event's own way through the program: a second's grace.
+                var heard = false;
+                for (var end = DateTime.Now.AddSeconds(1); !heard && DateTime.Now < end; Thread.Sleep(50))
+                    heard = isPlaying();
                 order.Cancel();
                 WaitFor(() => !isPlaying(), "the sound to end");
                 return heard;
