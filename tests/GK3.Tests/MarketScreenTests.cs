@@ -100,7 +100,9 @@ namespace GK3.Tests
         {
             IInstrument future = _adapter.OpenInstrument(Contract("FUTURE", "ES Dec30"));
             var call = (IInstrumentGreek)_adapter.OpenInstrument(Contract("OPTION", "ES Dec30 C5000"));
-            Until(() => future.DirectBid.IsValid && call.DirectBid.IsValid && call.Underlying == future && _adapter.Accounts != null, "prices");
+            // Both stay open in the core across connections: their adapter instruments of this connection must be found.
+            Until(() => XTAPIAdapterTests.Found(((Instrument)future).AdapterInstrument) && XTAPIAdapterTests.Found(((Instrument)call).AdapterInstrument)
+                && future.DirectBid.IsValid && call.DirectBid.IsValid && call.Underlying == future && _adapter.Accounts != null, "prices");
             return Tuple.Create(future, call);
         }
 

@@ -52,7 +52,7 @@ namespace GK3.Tests
             Assert.Equal(new[] { "SIM", "HOUSE" }, _adapter.Accounts.Select(x => x.Identifier));
 
             var instrument = _adapter.OpenInstrument(Future("ES Dec30"));
-            WaitFor(() => instrument.DirectBid.IsValid && instrument.Depth != null, "prices and depth");
+            WaitFor(() => Found(((Instrument)instrument).AdapterInstrument) && instrument.DirectBid.IsValid && instrument.Depth != null, "prices and depth");
 
             Assert.Equal(InstrumentType.Future, instrument.Type);
             Assert.Equal("ES Dec30", instrument.ShortDescription);
