@@ -30,10 +30,9 @@ using Timer = System.Windows.Forms.Timer;
 namespace GK3.Tests
 {
     /// <summary>
-    /// Workspaces and the launcher's other jobs, through the running program: as in ProgramTests the
-    /// program runs in an application domain of its own against the account stand-in, and a script
-    /// (WorkspaceScript) plays the user from a thread of its own, working the program's windows on
-    /// their thread.
+    /// Workspaces and the launcher's other jobs, through the running program: the program runs in a
+    /// process of its own (ScriptHost) against the account stand-in, and a script (WorkspaceScript)
+    /// plays the user from a thread of its own, working the program's windows on their thread.
     /// </summary>
     [Collection("Core")]
     public class WorkspaceTests : IDisposable
@@ -64,18 +63,40 @@ namespace GK3.Tests
         }
 
         /// <summary>
-        /// Runs the program with a script in a domain of its own. The domain is left loaded: under
-        /// Mono an unloaded domain that drew windows takes process-wide native state with it (it
-        /// shuts GDI+ down, and the X error handlers point into it), and the windows of the test
-        /// domain then crash.
+        /// Runs the program with a script in a process of its own (ScriptHost): under Mono, program
+        /// domains that drew windows, piled up in the test process, bring it down at times.
         /// </summary>
         private Dictionary<string, string> Run(string script, params string[] args)
         {
-            var bin = AppDomain.CurrentDomain.BaseDirectory;
-            var setup = new AppDomainSetup { ApplicationBase = bin, ConfigurationFile = Path.Combine(bin, "BRINENOR.GK3.exe.config") };
-            var domain = AppDomain.CreateDomain("GK3", null, setup);
-            var runner = (WorkspaceScript)domain.CreateInstanceAndUnwrap(typeof(WorkspaceScript).Assembly.FullName, typeof(WorkspaceScript).FullName);
-            return runner.Run(address, files, script, args);
+            var result = Path.Combine(files, script + ".result");
+            // Mono's X11 driver races when the launcher's and the audit trail's threads both pump at
+            // start, and the program can die there: a run that dies without a result is run again once.
+            for (int attempt = 1; ; attempt++)
+            {
+                var host = new System.Diagnostics.ProcessStartInfo("mono", string.Join(" ", new[] { typeof(ScriptHost).Assembly.Location, result, address, files, script }.Concat(args).Select(x => "\"" + x + "\"")))
+                {
+                    UseShellExecute = false, RedirectStandardError = true, RedirectStandardOutput = true
+                };
+                using (var process = System.Diagnostics.Process.Start(host))
+                {
+                    var output = process.StandardOutput.ReadToEndAsync();
+                    var error = process.StandardError.ReadToEndAsync();
+                    if (!process.WaitForExit(120000))
+                    {
+                        process.Kill();
+                        process.WaitForExit();
+                    }
+                    if (File.Exists(result)) break;
+                    if (attempt == 2) throw new Exception("The program ended with " + process.ExitCode + " and no result: " + error.Result + output.Result);
+                }
+            }
+            Dictionary<string, string> seen;
+            using (var stream = File.OpenRead(result))
+                seen = (Dictionary<string, string>)new System.Runtime.Serialization.Formatters.Binary.BinaryFormatter().Deserialize(stream);
+            File.Delete(result);
+            string failure;
+            if (seen.TryGetValue("!failure", out failure)) throw new Exception(failure);
+            return seen;
         }
 
         private string FileIn(string name)
@@ -282,6 +303,34 @@ namespace GK3.Tests
     /// its scripts on a thread of its own; what the script saw comes back by name. The launcher is
     /// closed when the script ends, and any question on the way out is answered.
     /// </summary>
+    /// <summary>
+    /// The test assembly started as a program: runs one WorkspaceScript in a domain with the
+    /// program's configuration and writes what it saw (or why it failed) to the result file.
+    /// Arguments: result file, account service address, files folder, script, program arguments.
+    /// </summary>
+    public static class ScriptHost
+    {
+        public static void Main(string[] args)
+        {
+            var bin = AppDomain.CurrentDomain.BaseDirectory;
+            var setup = new AppDomainSetup { ApplicationBase = bin, ConfigurationFile = Path.Combine(bin, "BRINENOR.GK3.exe.config") };
+            var domain = AppDomain.CreateDomain("GK3", null, setup);
+            var runner = (WorkspaceScript)domain.CreateInstanceAndUnwrap(typeof(WorkspaceScript).Assembly.FullName, typeof(WorkspaceScript).FullName);
+            Dictionary<string, string> seen;
+            try
+            {
+                seen = runner.Run(args[1], args[2], args[3], args.Skip(4).ToArray());
+            }
+            catch (Exception x)
+            {
+                seen = new Dictionary<string, string> { { "!failure", x.Message } };
+            }
+            using (var stream = File.Create(args[0]))
+                new System.Runtime.Serialization.Formatters.Binary.BinaryFormatter().Serialize(stream, seen);
+            Environment.Exit(0);
+        }
+    }
+
     public class WorkspaceScript : MarshalByRefObject
     {
         private readonly Dictionary<string, string> _seen = new Dictionary<string, string>();
@@ -332,13 +381,17 @@ namespace GK3.Tests
                 {
                     Ui(() =>
                     {
-                        foreach (var dialog in Application.OpenForms.Cast<System.Windows.Forms.Form>().Where(x => x.Modal).ToList())
+                        var dialogs = Application.OpenForms.Cast<System.Windows.Forms.Form>().Where(x => x.Modal).ToList();
+                        foreach (var dialog in dialogs)
                             dialog.DialogResult = DialogResult.Cancel;
+                        // A close that came while a dialog was up can be lost with it: closed again.
+                        if (dialogs.Count == 0) _main.Close();
                     });
                 }
                 catch (Exception)
                 {
-                    return;
+                    // Gone, or between two handles (Mono makes a window's handle again for some changes).
+                    if (_main.IsDisposed) return;
                 }
             }
         }
@@ -772,10 +825,16 @@ namespace GK3.Tests
             _seen["about"] = Ui(() => Field<Label>(Shown<AboutForm>(), "lblUser").Text);
             Click(Shown<AboutForm>(), "OK");
 
-            var auditTrail = Field<AuditTrailForm>(_main, "_auditTrailForm");
             var button = Field<Button>(_main, "btnAuditTrail");
-            Func<bool> shown = () => auditTrail.Visible;
             WaitFor(() => button.Enabled, "the audit trail");
+            var auditTrail = Field<AuditTrailForm>(_main, "_auditTrailForm");
+            Func<bool> shown = () => auditTrail.Visible;
+            // A warning logged at start shows the audit trail by itself: the toggle starts from hidden.
+            if (shown())
+            {
+                Ui(() => button.PerformClick());
+                WaitFor(() => button.Enabled && !shown(), "the audit trail hidden first");
+            }
             foreach (var step in new[] { "audit trail shown", "audit trail hidden" })
             {
                 var wasShown = shown();
