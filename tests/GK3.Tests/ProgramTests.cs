@@ -1,4 +1,5 @@
 using System;
+using System.Collections.Generic;
 using System.IO;
 using System.Linq;
 using System.Net;
@@ -14,12 +15,9 @@ using GK3Form = BRINENOR.GK3.Forms.Form;
 namespace GK3.Tests
 {
     /// <summary>
-    /// Part 005's start and its window manager. The program runs in an application domain of its
-    /// own, with the program's own configuration file, so its static state (the core, the session)
-    /// is its own; the account stand-in serves it from this domain on a free loopback port. The
-    /// domain is left loaded, as the workspace tests leave theirs (an unloaded domain that drew
-    /// takes Mono's GDI+ and X error handlers with it), and the tests run in the core's collection,
-    /// apart from the other windows.
+    /// Part 005's start and its window manager. The program runs in a process of its own
+    /// (ScriptHost), in a domain with the program's own configuration file; the account stand-in
+    /// serves it from this domain on a free loopback port.
     /// </summary>
     [Collection("Core")]
     public class ProgramTests : IDisposable
@@ -49,11 +47,9 @@ namespace GK3.Tests
 
         private ProgramRunner.Result Run(params string[] args)
         {
-            var bin = AppDomain.CurrentDomain.BaseDirectory;
-            var setup = new AppDomainSetup { ApplicationBase = bin, ConfigurationFile = Path.Combine(bin, "BRINENOR.GK3.exe.config") };
-            var domain = AppDomain.CreateDomain("GK3", null, setup);
-            var runner = (ProgramRunner)domain.CreateInstanceAndUnwrap(typeof(ProgramRunner).Assembly.FullName, typeof(ProgramRunner).FullName);
-            return runner.Run(address, args);
+            var result = ScriptHost.Run(Path.Combine(dataFolder, "program.result"), address, dataFolder, "-", args);
+            if (result is Dictionary<string, string>) throw new Exception(((Dictionary<string, string>)result)["!failure"]);
+            return (ProgramRunner.Result)result;
         }
 
         [Fact]

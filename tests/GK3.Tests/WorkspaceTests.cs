@@ -68,32 +68,7 @@ namespace GK3.Tests
         /// </summary>
         private Dictionary<string, string> Run(string script, params string[] args)
         {
-            var result = Path.Combine(files, script + ".result");
-            // Mono's X11 driver races when the launcher's and the audit trail's threads both pump at
-            // start, and the program can die there: a run that dies without a result is run again once.
-            for (int attempt = 1; ; attempt++)
-            {
-                var host = new System.Diagnostics.ProcessStartInfo("mono", string.Join(" ", new[] { typeof(ScriptHost).Assembly.Location, result, address, files, script }.Concat(args).Select(x => "\"" + x + "\"")))
-                {
-                    UseShellExecute = false, RedirectStandardError = true, RedirectStandardOutput = true
-                };
-                using (var process = System.Diagnostics.Process.Start(host))
-                {
-                    var output = process.StandardOutput.ReadToEndAsync();
-                    var error = process.StandardError.ReadToEndAsync();
-                    if (!process.WaitForExit(120000))
-                    {
-                        process.Kill();
-                        process.WaitForExit();
-                    }
-                    if (File.Exists(result)) break;
-                    if (attempt == 2) throw new Exception("The program ended with " + process.ExitCode + " and no result: " + error.Result + output.Result);
-                }
-            }
-            Dictionary<string, string> seen;
-            using (var stream = File.OpenRead(result))
-                seen = (Dictionary<string, string>)new System.Runtime.Serialization.Formatters.Binary.BinaryFormatter().Deserialize(stream);
-            File.Delete(result);
+            var seen = (Dictionary<string, string>)ScriptHost.Run(Path.Combine(files, script + ".result"), address, files, script, args);
             string failure;
             if (seen.TryGetValue("!failure", out failure)) throw new Exception(failure);
             return seen;
@@ -315,11 +290,14 @@ namespace GK3.Tests
             var bin = AppDomain.CurrentDomain.BaseDirectory;
             var setup = new AppDomainSetup { ApplicationBase = bin, ConfigurationFile = Path.Combine(bin, "BRINENOR.GK3.exe.config") };
             var domain = AppDomain.CreateDomain("GK3", null, setup);
-            var runner = (WorkspaceScript)domain.CreateInstanceAndUnwrap(typeof(WorkspaceScript).Assembly.FullName, typeof(WorkspaceScript).FullName);
-            Dictionary<string, string> seen;
+            object seen;
             try
             {
-                seen = runner.Run(args[1], args[2], args[3], args.Skip(4).ToArray());
+                // "-" is the program's start alone, as ProgramTests plays it.
+                if (args[3] == "-")
+                    seen = ((ProgramRunner)domain.CreateInstanceAndUnwrap(typeof(ProgramRunner).Assembly.FullName, typeof(ProgramRunner).FullName)).Run(args[1], args.Skip(4).ToArray());
+                else
+                    seen = ((WorkspaceScript)domain.CreateInstanceAndUnwrap(typeof(WorkspaceScript).Assembly.FullName, typeof(WorkspaceScript).FullName)).Run(args[1], args[2], args[3], args.Skip(4).ToArray());
             }
             catch (Exception x)
             {
@@ -328,6 +306,41 @@ namespace GK3.Tests
             using (var stream = File.Create(args[0]))
                 new System.Runtime.Serialization.Formatters.Binary.BinaryFormatter().Serialize(stream, seen);
             Environment.Exit(0);
+        }
+
+        /// <summary>
+        /// Starts the test assembly as ScriptHost and returns what it wrote. Mono's X11 driver races
+        /// when the launcher's and the audit trail's threads both pump at start, and the program can
+        /// die there: a run that dies without a result is run again once.
+        /// </summary>
+        public static object Run(string result, string address, string files, string script, string[] args)
+        {
+            for (int attempt = 1; ; attempt++)
+            {
+                var host = new System.Diagnostics.ProcessStartInfo("mono", string.Join(" ", new[] { typeof(ScriptHost).Assembly.Location, result, address, files, script }.Concat(args).Select(x => "\"" + x + "\"")))
+                {
+                    UseShellExecute = false, RedirectStandardError = true, RedirectStandardOutput = true
+                };
+                using (var process = System.Diagnostics.Process.Start(host))
+                {
+                    var output = process.StandardOutput.ReadToEndAsync();
+                    var error = process.StandardError.ReadToEndAsync();
+                    if (!process.WaitForExit(120000))
+                    {
+                        process.Kill();
+                        process.WaitForExit();
+                    }
+                    if (File.Exists(result)) break;
+                    if (attempt == 2) throw new Exception("The program ended with " + process.ExitCode + " and no result: " + error.Result + output.Result);
+                }
+            }
+            using (var stream = File.OpenRead(result))
+            {
+                var seen = new System.Runtime.Serialization.Formatters.Binary.BinaryFormatter().Deserialize(stream);
+                stream.Close();
+                File.Delete(result);
+                return seen;
+            }
         }
     }
 
