@@ -311,7 +311,7 @@ namespace GK3.Tests
         /// <summary>
         /// Starts the test assembly as ScriptHost and returns what it wrote. Mono's X11 driver races
         /// when the launcher's and the audit trail's threads both pump at start, and the program can
-        /// die there: a run that dies without a result is run again once.
+        /// die there: a run that dies without a result is run again, up to three times in all.
         /// </summary>
         public static object Run(string result, string address, string files, string script, string[] args)
         {
@@ -331,7 +331,7 @@ namespace GK3.Tests
                         process.WaitForExit();
                     }
                     if (File.Exists(result)) break;
-                    if (attempt == 2) throw new Exception("The program ended with " + process.ExitCode + " and no result: " + error.Result + output.Result);
+                    if (attempt == 3) throw new Exception("The program ended with " + process.ExitCode + " and no result: " + error.Result + output.Result);
                 }
             }
             using (var stream = File.OpenRead(result))
