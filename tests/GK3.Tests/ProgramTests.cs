@@ -2,8 +2,6 @@ using System;
 using System.Collections.Generic;
 using System.IO;
 using System.Linq;
-using System.Net;
-using System.Net.Sockets;
 using System.Reflection;
 using System.Windows.Forms;
 using BRINENOR.GK3;
@@ -22,32 +20,21 @@ namespace GK3.Tests
     [Collection("Core")]
     public class ProgramTests : IDisposable
     {
-        private readonly string dataFolder = Path.Combine(Path.GetTempPath(), "account-" + Guid.NewGuid().ToString("N"));
-        private readonly AccountServer.AccountServer server;
-        private readonly string address;
+        private readonly AccountStandIn service = new AccountStandIn();
 
         public ProgramTests()
         {
-            var bin = AppDomain.CurrentDomain.BaseDirectory;
-            Directory.CreateDirectory(dataFolder);
-            Directory.CreateDirectory(Path.Combine(bin, "Adapters"));
-            File.Copy(Path.Combine(bin, "data", "users.json"), Path.Combine(dataFolder, "users.json"));
-            var freePort = new TcpListener(IPAddress.Loopback, 0);
-            freePort.Start();
-            address = "http://127.0.0.1:" + ((IPEndPoint)freePort.LocalEndpoint).Port + "/api/";
-            freePort.Stop();
-            server = new AccountServer.AccountServer(address, dataFolder);
+            Directory.CreateDirectory(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Adapters"));
         }
 
         public void Dispose()
         {
-            server.Dispose();
-            Directory.Delete(dataFolder, true);
+            service.Dispose();
         }
 
         private ProgramRunner.Result Run(params string[] args)
         {
-            var result = ScriptHost.Run(Path.Combine(dataFolder, "program.result"), address, dataFolder, "-", args);
+            var result = ScriptHost.Run(Path.Combine(service.DataFolder, "program.result"), service.Address, service.DataFolder, "-", args);
             if (result is Dictionary<string, string>) throw new Exception(((Dictionary<string, string>)result)["!failure"]);
             return (ProgramRunner.Result)result;
         }

@@ -17,24 +17,15 @@ namespace GK3.Tests
     [Collection("Core")]
     public class UserSessionTests : IClassFixture<UserSessionTests.AccountService>
     {
-        public class AccountService : IDisposable
+        public class AccountService : AccountStandIn
         {
-            public readonly AccountServer.AccountServer Server;
             public readonly byte[] Modulus;
-            private readonly string dataFolder = Path.Combine(Path.GetTempPath(), "account-" + Guid.NewGuid().ToString("N"));
 
             public AccountService()
             {
-                var bin = AppDomain.CurrentDomain.BaseDirectory;
-                Directory.CreateDirectory(dataFolder);
-                File.Copy(Path.Combine(bin, "data", "users.json"), Path.Combine(dataFolder, "users.json"));
-                var freePort = new TcpListener(IPAddress.Loopback, 0);
-                freePort.Start();
-                UserSession.ServiceAddress = new Uri("http://127.0.0.1:" + ((IPEndPoint)freePort.LocalEndpoint).Port + "/api/");
-                freePort.Stop();
-                Server = new AccountServer.AccountServer(UserSession.ServiceAddress.ToString(), dataFolder);
+                UserSession.ServiceAddress = new Uri(Address);
                 var key = new RSACryptoServiceProvider();
-                key.FromXmlString(File.ReadAllText(Path.Combine(bin, "key.xml")));
+                key.FromXmlString(File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "key.xml")));
                 Modulus = key.ExportParameters(false).Modulus;
             }
 
@@ -44,12 +35,6 @@ namespace GK3.Tests
                 string error;
                 Assert.True(session.Authenticate(out error), error);
                 return session;
-            }
-
-            public void Dispose()
-            {
-                Server.Dispose();
-                Directory.Delete(dataFolder, true);
             }
         }
 
@@ -175,6 +160,34 @@ namespace GK3.Tests
             Assert.Equal("SIM", login.Server);
             Assert.Equal("trader", login.Username);
             Assert.Equal("", login.AppLicense);
+        }
+    }
+
+    /// <summary>
+    /// The account service stand-in on a free loopback port, serving a copy of its users file from
+    /// a folder of its own that goes with it.
+    /// </summary>
+    public class AccountStandIn : IDisposable
+    {
+        public readonly AccountServer.AccountServer Server;
+        public readonly string Address;
+        public readonly string DataFolder = Path.Combine(Path.GetTempPath(), "account-" + Guid.NewGuid().ToString("N"));
+
+        public AccountStandIn()
+        {
+            Directory.CreateDirectory(DataFolder);
+            File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", "users.json"), Path.Combine(DataFolder, "users.json"));
+            var freePort = new TcpListener(IPAddress.Loopback, 0);
+            freePort.Start();
+            Address = "http://127.0.0.1:" + ((IPEndPoint)freePort.LocalEndpoint).Port + "/api/";
+            freePort.Stop();
+            Server = new AccountServer.AccountServer(Address, DataFolder);
+        }
+
+        public void Dispose()
+        {
+            Server.Dispose();
+            Directory.Delete(DataFolder, true);
         }
     }
 }

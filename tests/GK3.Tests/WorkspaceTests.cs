@@ -7,7 +7,6 @@ using System.IO;
 using System.IO.Compression;
 using System.Linq;
 using System.Net;
-using System.Net.Sockets;
 using System.Reflection;
 using System.Threading;
 using System.Windows.Forms;
@@ -37,28 +36,17 @@ namespace GK3.Tests
     [Collection("Core")]
     public class WorkspaceTests : IDisposable
     {
-        private readonly string dataFolder = Path.Combine(Path.GetTempPath(), "account-" + Guid.NewGuid().ToString("N"));
+        private readonly AccountStandIn service = new AccountStandIn();
         private readonly string files = Path.Combine(Path.GetTempPath(), "workspaces-" + Guid.NewGuid().ToString("N"));
-        private readonly AccountServer.AccountServer server;
-        private readonly string address;
 
         public WorkspaceTests()
         {
-            var bin = AppDomain.CurrentDomain.BaseDirectory;
-            Directory.CreateDirectory(dataFolder);
             Directory.CreateDirectory(files);
-            File.Copy(Path.Combine(bin, "data", "users.json"), Path.Combine(dataFolder, "users.json"));
-            var freePort = new TcpListener(IPAddress.Loopback, 0);
-            freePort.Start();
-            address = "http://127.0.0.1:" + ((IPEndPoint)freePort.LocalEndpoint).Port + "/api/";
-            freePort.Stop();
-            server = new AccountServer.AccountServer(address, dataFolder);
         }
 
         public void Dispose()
         {
-            server.Dispose();
-            Directory.Delete(dataFolder, true);
+            service.Dispose();
             Directory.Delete(files, true);
         }
 
@@ -68,7 +56,7 @@ namespace GK3.Tests
         /// </summary>
         private Dictionary<string, string> Run(string script, params string[] args)
         {
-            var seen = (Dictionary<string, string>)ScriptHost.Run(Path.Combine(files, script + ".result"), address, files, script, args);
+            var seen = (Dictionary<string, string>)ScriptHost.Run(Path.Combine(files, script + ".result"), service.Address, files, script, args);
             string failure;
             if (seen.TryGetValue("!failure", out failure)) throw new Exception(failure);
             return seen;
@@ -378,9 +366,6 @@ namespace GK3.Tests
                 timer.Start();
                 Program.Main(args);
             }
-            // The windows still open go with the launcher, as they would with the program's process.
-            foreach (var form in Application.OpenForms.Cast<System.Windows.Forms.Form>().Where(x => !x.InvokeRequired).ToList())
-                form.Dispose();
             if (failure != null) throw new Exception(failure);
             return _seen;
         }
