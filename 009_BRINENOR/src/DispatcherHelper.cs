@@ -1,4 +1,5 @@
 using System;
+using System.Reflection;
 using System.Threading;
 using System.Windows.Threading;
 
@@ -9,7 +10,11 @@ namespace BRINENOR
     /// DispatcherSynchronizationContext is not implemented, Invoke does not return, Run shares one
     /// frame among all threads (so a second dispatcher thread fails), and InvokeShutdown from
     /// another thread does not wake the loop. The same is done through PushFrame and
-    /// BeginInvoke(DispatcherPriority, Delegate, object), which work everywhere.
+    /// BeginInvoke(DispatcherPriority, Delegate, object), which work everywhere. Its loop also sets and
+    /// clears each priority's bit in one mask under that priority queue's own lock, so work queued at
+    /// one priority while the loop empties another can lose its bit and never run (a Send then waits
+    /// forever); there every priority of the dispatcher gets the same queue, and so one lock, and
+    /// work runs in the order it was queued.
     /// </summary>
     public static class DispatcherHelper
     {
@@ -29,7 +34,13 @@ namespace BRINENOR
         public static SynchronizationContext CreateContext(Dispatcher dispatcher)
         {
             try { return new DispatcherSynchronizationContext(dispatcher); }
-            catch (NotImplementedException) { return new PostingContext(dispatcher); }
+            catch (NotImplementedException)
+            {
+                // Called on the new dispatcher's thread before anything is queued to it.
+                var queues = (object[])typeof(Dispatcher).GetField("priority_queues", BindingFlags.NonPublic | BindingFlags.Instance).GetValue(dispatcher);
+                for (int i = 1; i < queues.Length; i++) queues[i] = queues[queues.Length - 1];
+                return new PostingContext(dispatcher);
+            }
         }
 
         /// <summary>Runs the action on the dispatcher's thread and waits until it is done.</summary>
@@ -44,7 +55,12 @@ namespace BRINENOR
                 return;
             }
             Exception error = null;
-            using (var done = new ManualResetEvent(false))
+            // Work still queued when the dispatcher shuts down is dropped, so its shutdown ends the
+            // wait too (the event is not disposed: the shutdown may still set it after the wait).
+            var done = new ManualResetEvent(false);
+            EventHandler shutDown = (sender, e) => done.Set();
+            dispatcher.ShutdownFinished += shutDown;
+            if (!dispatcher.HasShutdownFinished)
             {
                 dispatcher.BeginInvoke(DispatcherPriority.Send, new Action(() =>
                 {
@@ -54,6 +70,7 @@ namespace BRINENOR
                 }));
                 done.WaitOne();
             }
+            dispatcher.ShutdownFinished -= shutDown;
             if (error != null) System.Runtime.ExceptionServices.ExceptionDispatchInfo.Capture(error).Throw();
         }
 

@@ -41,6 +41,45 @@ namespace GK3.Tests
         }
 
         [Fact]
+        public void DispatcherThreadRunsAllWorkSentFromManyThreadsWhileItRunsPostedWorkAndEndsSendsAtShutdown()
+        {
+            using (var handle = ThreadDispatcher.Create("Dispatcher test", true))
+            {
+                var dispatcher = handle.Dispatcher;
+                int sent = 0, posted = 0;
+                var senders = Enumerable.Range(0, 4).Select(_ => System.Threading.Tasks.Task.Run(() =>
+                {
+                    for (int i = 0; i < 3000; i++) DispatcherHelper.Send(dispatcher, () => sent++);
+                })).ToArray();
+                // Work is posted at two priorities for as long as the senders send.
+                int queued = 0;
+                var watch = System.Diagnostics.Stopwatch.StartNew();
+                while (senders.Any(s => !s.IsCompleted) && watch.Elapsed < TimeSpan.FromSeconds(60))
+                {
+                    dispatcher.BeginInvoke(queued++ % 2 == 0 ? System.Windows.Threading.DispatcherPriority.Normal : System.Windows.Threading.DispatcherPriority.Background, new Action(() => posted++));
+                    if (queued - Volatile.Read(ref posted) > 50) Thread.Sleep(0);
+                }
+                Assert.True(senders.All(s => s.IsCompleted), "sent work left waiting");
+                var done = new ManualResetEventSlim();
+                dispatcher.BeginInvoke(System.Windows.Threading.DispatcherPriority.Background, new Action(done.Set));
+                Assert.True(done.Wait(60000), "posted work left waiting");
+                Assert.Equal(12000, sent);
+                Assert.Equal(queued, posted);
+
+                // Work sent while the dispatcher shuts down is not run, and the sender goes on.
+                var release = new ManualResetEventSlim();
+                dispatcher.BeginInvoke(System.Windows.Threading.DispatcherPriority.Normal, new Action(release.Wait));
+                handle.Dispose();
+                var late = new Thread(() => DispatcherHelper.Send(dispatcher, () => sent++)) { IsBackground = true };
+                late.Start();
+                Assert.True(SpinWait.SpinUntil(() => (late.ThreadState & ThreadState.WaitSleepJoin) != 0, 60000));
+                release.Set();
+                Assert.True(late.Join(60000), "a send to a dispatcher that shut down left waiting");
+                Assert.Equal(12000, sent);
+            }
+        }
+
+        [Fact]
         public void CoalescerCombinesActionsPerItemAndPipesThemOn()
         {
             using (var coalescer = new SetActionCoalescer<int>(TimeSpan.FromSeconds(1)))
