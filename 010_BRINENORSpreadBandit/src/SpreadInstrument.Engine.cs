@@ -11,7 +11,7 @@ namespace BRINENOR.SpreadBandit
 	/// <summary>
 	/// The engine: the spread's prices and book from the legs' books, quotes on the active-quoting
 	/// legs for each order on the spread, hedges of quote fills on the other legs, and the spread
-	/// order's fills once every leg has filled its part.
+	/// order's fills once every leg has filled its part, never beyond its quantity.
 	/// </summary>
 	public sealed unsafe partial class SpreadInstrument
 	{
@@ -24,9 +24,9 @@ namespace BRINENOR.SpreadBandit
 			/// <summary>Spread lots to execute in all, and their price.</summary>
 			public uint Quantity;
 			public double Limit;
-			/// <summary>Spread lots executed by quote fills.</summary>
+			/// <summary>Spread lots executed by quote fills, at most Quantity.</summary>
 			public double Executed;
-			/// <summary>Lots of the leg filled by its quotes or sent as hedges.</summary>
+			/// <summary>Lots of the leg filled by its quotes or sent as hedges, less those sent back.</summary>
 			public uint[] Committed;
 			public uint[] Filled;
 			public double[] FilledValue;
@@ -427,18 +427,19 @@ namespace BRINENOR.SpreadBandit
 
 		/// <summary>
 		/// Sends what the executed lots still owe each leg, at the price the leg can be had,
-		/// paying up PayUpIncrements ticks.
+		/// paying up PayUpIncrements ticks; what a leg's quotes filled beyond them is sent back so.
 		/// </summary>
 		private void Hedge(SpreadOrder spreadOrder)
 		{
 			var side = spreadOrder.Order.Side;
 			for( int j = 0; j < _legs.Count; j++ ) {
 				var owed = (uint)Math.Floor( spreadOrder.Executed * Lot( j ) + 1e-9 );
-				if( owed <= spreadOrder.Committed[j] )
+				if( owed == spreadOrder.Committed[j] )
 					continue;
-				var quantity = owed - spreadOrder.Committed[j];
+				var back = owed < spreadOrder.Committed[j];
+				var quantity = back ? spreadOrder.Committed[j] - owed : owed - spreadOrder.Committed[j];
 				var leg = _legs[j];
-				var legSide = LegSide( j, side );
+				var legSide = LegSide( j, back == (side == Side.Buy) ? Side.Sell : Side.Buy );
 				var market = HedgePrice( j, legSide, quantity );
 				if( double.IsNaN( market ) ) {
 					SpreadLog.WarnFormat( "{0}: hedge of {1} on {2} waits for a market", ShortDescription, quantity, leg.Instrument.ShortDescription );
@@ -500,11 +501,13 @@ namespace BRINENOR.SpreadBandit
 				var spreadOrder = legOrder.Parent;
 				int i = legOrder.Leg;
 				legOrder.Filled += fill.Quantity;
-				spreadOrder.Filled[i] += fill.Quantity;
-				spreadOrder.FilledValue[i] += fill.Price.Decimal.Value * fill.Quantity;
+				if( order.Side == LegSide( i, spreadOrder.Order.Side ) ) {
+					spreadOrder.Filled[i] += fill.Quantity;
+					spreadOrder.FilledValue[i] += fill.Price.Decimal.Value * fill.Quantity;
+				}
 				if( legOrder.IsQuote ) {
 					spreadOrder.Committed[i] += fill.Quantity;
-					spreadOrder.Executed += fill.Quantity / (double)Lot( i );
+					spreadOrder.Executed = Math.Min( spreadOrder.Quantity, spreadOrder.Executed + fill.Quantity / (double)Lot( i ) );
 				}
 				Finish( order, legOrder );
 				if( legOrder.IsQuote ) {
@@ -517,12 +520,12 @@ namespace BRINENOR.SpreadBandit
 		}
 
 		/// <summary>
-		/// Fills the spread order with the lots that every leg has filled, at Σ multiplier x the
-		/// legs' average fill prices.
+		/// Fills the spread order with the lots that every leg has filled, up to its quantity, at
+		/// Σ multiplier x the legs' average fill prices (lots sent back left out).
 		/// </summary>
 		private void ReportFills(SpreadOrder spreadOrder)
 		{
-			uint done = uint.MaxValue;
+			uint done = spreadOrder.Quantity;
 			double value = 0;
 			for( int i = 0; i < _legs.Count; i++ ) {
 				done = Math.Min( done, spreadOrder.Filled[i] / (uint)Lot( i ) );

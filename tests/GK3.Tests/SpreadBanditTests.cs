@@ -65,12 +65,12 @@ namespace GK3.Tests
             writer.Depth = new DepthLists(ask, bid, new KeyValuePair<Price, uint>[0], new KeyValuePair<Price, uint>[0]);
         }
 
-        private SpreadInstrument NewSpread(PriceDisplayMode mode = PriceDisplayMode.Decimal)
+        private SpreadInstrument NewSpread(PriceDisplayMode mode = PriceDisplayMode.Decimal, bool quoteB = false)
         {
             var legs = new List<Leg>
             {
                 new Leg(_a, s_legAccount, true, 1, 1, 1.0, 1),
-                new Leg(_b, s_legAccount, false, 1, -1, -1.0, 1),
+                new Leg(_b, s_legAccount, quoteB, 1, -1, -1.0, 1),
             };
             var identifier = new InstrumentIdentifier("Spreader", new[] { new InstrumentIdentifier.Facet("CAL" + Guid.NewGuid().ToString("N")) });
             var spread = new SpreadInstrument(_core, identifier, legs, 2, mode, new SingleElement<Account>(s_spreadAccount));
@@ -172,6 +172,31 @@ namespace GK3.Tests
             Assert.Equal(OrderStatus.Filled, order.Status);
             Assert.Equal(2, Core.PositionManager[spread][s_spreadAccount].NetPosition);
             Assert.DoesNotContain(_a.Orders.Values, x => x.SimpleStatus != SimpleOrderStatus.Finished);
+        }
+
+        [Fact]
+        public void BothQuotesFilledInOneGoFillTheSpreadOnlyOnce()
+        {
+            var spread = NewSpread(quoteB: true);
+            var order = new Order(spread, s_spreadAccount, Side.Buy, OrderType.Limit, 1, OrderSource.Manual, null, spread.GetPrice("2.00"));
+            Assert.True(spread.NewOrder(order));
+            var quotes = new[] { WorkingOrder(_a), WorkingOrder(_b) };
+            foreach (var quote in quotes)
+                quote.DoSubmitted();
+
+            foreach (var quote in quotes)
+                quote.ProcessFill(new FillData(quote, "Q" + quote.OrderID, DateTime.Now, 1, quote.LimitPrice), 0);
+            // then the legs' hedges, and the lot of B that its quote sold beyond the order is bought back
+            foreach (var legOrder in _a.Orders.Values.Concat(_b.Orders.Values).Where(x => x.SimpleStatus != SimpleOrderStatus.Finished).ToList())
+            {
+                legOrder.DoSubmitted();
+                legOrder.ProcessFill(new FillData(legOrder, "H" + legOrder.OrderID, DateTime.Now, legOrder.BaseQuantity, legOrder.LimitPrice), 0);
+            }
+            Assert.Equal(OrderStatus.Filled, order.Status);
+            Assert.Equal(1u, order.FillQuantity);
+            Assert.Equal(0u, order.WorkingQuantity);
+            Assert.Equal(1, Core.PositionManager[_a][s_legAccount].NetPosition);
+            Assert.Equal(-1, Core.PositionManager[_b][s_legAccount].NetPosition);
         }
 
         [Fact]
