@@ -290,6 +290,27 @@ namespace GK3.Tests
         }
 
         [Fact]
+        public void MarketWindowShowingGreeksTakesAFilterThatHidesEveryRow()
+        {
+            var call = FutureAndCall().Item2;
+            typeof(Program).GetProperty("FormulaManager").SetValue(null, new FormulaManager());
+            using (var form = new InstrumentListForm())
+            {
+                form.Show();
+                var grid = Field<DataGridView>(form, "dgvInstruments");
+                Until(() => Row(grid, call) != null, "the call's row");
+                Field<CheckBox>(Field<OrderEntry>(form, "orderEntry1"), "chkGreeks").Checked = true;
+                int ticks = 0;
+                Field<System.Windows.Forms.Timer>(form, "_greeksTimer").Tick += (sender, e) => ticks++;
+
+                form.FilterFormula = "Primary.Bid > 100000";
+                Assert.Equal(0, grid.Rows.Count);
+                // the greeks timer ticks over the empty grid
+                Until(() => ticks > 0 || s_thrown.Count > 0, "a tick of the greeks timer");
+            }
+        }
+
+        [Fact]
         public void DepthLadderShowsLiveDepthPlacesAndCancelsOrdersAndRecentres()
         {
             IInstrument future = FutureAndCall().Item1;

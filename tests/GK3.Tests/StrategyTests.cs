@@ -271,14 +271,21 @@ namespace GK3.Tests
             spread.Dispose();
         }
 
-        [Fact]
-        public void StrategyWindowClonesReordersTogglesAndReEnablesItsStrategies()
+        /// <summary>A strategy window made on the program's main thread.</summary>
+        private static StrategyListForm NewStrategyWindow()
         {
             var main = new Control();
             main.CreateControl();
             typeof(Program).GetProperty("MainThread").SetValue(null, main);
             var window = new StrategyListForm();
             window.CreateControl();
+            return window;
+        }
+
+        [Fact]
+        public void StrategyWindowClonesReordersTogglesAndReEnablesItsStrategies()
+        {
+            var window = NewStrategyWindow();
             var first = NewBookStacker("100", false);
             window.AddStrategy(first);
             Program.StrategyManager.Clone(first, window);
@@ -307,6 +314,33 @@ namespace GK3.Tests
             Call(window, "disableAllToolStripMenuItem_Click", null, EventArgs.Empty);
             WaitFor(() => Live().Length == 4, "the ladder again");
             Assert.Equal(StrategyStatus.Disabled, clone.Status);
+            window.Dispose();
+        }
+
+        [Fact]
+        public void StrategyWindowDeletesTwoSelectedStrategiesAndShowsOneMadeAfter()
+        {
+            var window = NewStrategyWindow();
+            window.AddStrategy(NewBookStacker("100", false));
+            window.AddStrategy(NewBookStacker("100", false));
+            WaitFor(() => window.DataGridView.Rows.Count == 2, "the strategies' rows");
+            window.DataGridView.CurrentCell = window.DataGridView.Rows[1].Cells[1];
+            window.DataGridView.Rows[0].Selected = true;
+
+            // Delete Strategy, its question answered Yes
+            using (var timer = new System.Windows.Forms.Timer { Interval = 50 })
+            {
+                timer.Tick += (sender, e) =>
+                {
+                    var question = Application.OpenForms.Cast<System.Windows.Forms.Form>().FirstOrDefault(x => x.Visible && x.GetType().Name == "MessageBoxForm");
+                    if (question != null) question.DialogResult = DialogResult.Yes;
+                };
+                timer.Start();
+                Call(window, "deleteStrategyToolStripMenuItem_Click", null, EventArgs.Empty);
+            }
+            Assert.Equal(0, window.DataGridView.Rows.Count);
+            window.AddStrategy(NewBookStacker("100", false));
+            WaitFor(() => window.DataGridView.Rows.Count == 1, "the new strategy's row");
             window.Dispose();
         }
     }

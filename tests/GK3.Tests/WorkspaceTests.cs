@@ -172,7 +172,7 @@ namespace GK3.Tests
         {
             var seen = Run("FormulaAudit", "trader", "trader-pass");
             Assert.Equal("mid=(Bid + Ask) / 2", seen["added"]);
-            Assert.Equal("mid=Last", seen["edited"]);
+            Assert.Equal("mid=Last bid=Bid", seen["edited"]);
             Assert.Equal("", seen["removed"]);
         }
 
@@ -780,13 +780,15 @@ namespace GK3.Tests
             _seen["added"] = Formulas();
             Ui(() =>
             {
+                Program.FormulaManager.Add("bid", "Bid");
                 grid.CurrentCell = grid.Rows[0].Cells[1];
                 grid.BeginEdit(true);
                 grid.EditingControl.Text = "Last";
-                grid.EndEdit();
+                // Enter ends the edit and goes to the row below
+                typeof(DataGridView).GetMethod("ProcessDialogKey", BindingFlags.NonPublic | BindingFlags.Instance).Invoke(grid, new object[] { Keys.Enter });
             });
             _seen["edited"] = Formulas();
-            Ui(() => grid.Rows[0].Selected = true);
+            Ui(() => grid.SelectAll());
             Click(form, "Remove");
             _seen["removed"] = Formulas();
         }

@@ -1,4 +1,5 @@
 using System;
+using System.ComponentModel;
 using System.Drawing;
 using System.Linq;
 using System.Windows.Forms;
@@ -26,7 +27,15 @@ namespace BRINENOR.GK3.Forms
             // The list can change on other threads (a workspace loads on a worker thread); its
             // changes come here on this form's thread.
             _formulae = new ControlBindingList(Program.FormulaManager.Formulae, this);
-            _formulae.ListChanged += (sender, e) => RefreshRows();
+            // A changed formula is written to its own row alone: its change comes while the grid
+            // still ends the edit, and rebuilding every row then pulls them from under the grid.
+            _formulae.ListChanged += (sender, e) =>
+            {
+                if (e.ListChangedType == ListChangedType.ItemChanged)
+                    dgvFormulae.Rows[e.NewIndex].Cells[1].Value = Program.FormulaManager.Formulae[e.NewIndex].Formula;
+                else
+                    RefreshRows();
+            };
             RefreshRows();
         }
 

@@ -339,10 +339,10 @@ namespace BRINENOR.GK3.Forms
 			DataGridViewRowCollection rows = dgvInstruments.Rows;
 
 			// Only rows currently on screen are refreshed. FirstDisplayedScrollingRowIndex is -1
-			// on an empty grid, and GetNextRow returns -1 after the last displayed row, which ends
-			// the loop.
+			// on an empty grid (under Mono it can still name a row after a filter took every row
+			// away), and GetNextRow returns -1 after the last displayed row, which ends the loop.
 			Int32 rowIndex = dgvInstruments.FirstDisplayedScrollingRowIndex;
-			while (rowIndex >= 0)
+			while (rowIndex >= 0 && rowIndex < rows.Count)
 			{
 				((InstrumentListFormItem)rows[rowIndex].DataBoundItem).RaiseGreekPropertiesChanged();
 

@@ -468,8 +468,10 @@ namespace BRINENOR.GK3.Forms
                 return;
             }
 
-            var item = (StrategyListFormItem) srows[0].DataBoundItem;
-            IInstrument instrument = item.Instrument;
+            // Under Mono the grid changes the selection while it takes away a row whose item the
+            // list has already removed: that row has no item.
+            var item = srows[0].DataBoundItem as StrategyListFormItem;
+            IInstrument instrument = item?.Instrument;
             if (instrument == null) {
                 return;
             }
