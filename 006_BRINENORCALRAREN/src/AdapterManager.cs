@@ -817,8 +817,10 @@ namespace BRINENOR.CALRAREN
                     am.BeginInvoke(new Action<AdapterInfo>(am.RemoveActiveAdapter), Info);
                     Adapter.Dispose();
                     // Clearing Runtime after Dispose lets a later FromWorkspace or reconnect see
-                    // the adapter as not launched.
-                    Info.Runtime = null;
+                    // the adapter as not launched; only while it is still this launch's runtime, as
+                    // a Disconnect has cleared it already and a launch since then has set its own.
+                    if (ReferenceEquals(Info.Runtime, Runtime))
+                        Info.Runtime = null;
                 }
             }
 

@@ -1,6 +1,7 @@
 using System;
 using System.Linq;
 using System.Threading;
+using System.Windows.Threading;
 using BRINENOR.CALRAREN;
 using BRINENOR.CALRAREN.Enumeration;
 using Xunit;
@@ -117,6 +118,23 @@ namespace GK3.Tests
 
             Assert.True(instrument.NewOrder(order));
             WaitFor(() => order.SimpleStatus == SimpleOrderStatus.Rejected, "the rejection");
+        }
+
+        [Fact]
+        public void AdapterLaunchedAgainWhileTheClosedOneStillEndsStaysLaunched()
+        {
+            Assert.True(_adapter.Connect());
+            IAdapterRuntime closed = _adapter.Runtime;
+            using (var go = new ManualResetEvent(false))
+            {
+                // The closed adapter's thread is held at its end (a busy machine) until the adapter is launched again.
+                closed.Adapter.Closing += (sender, e) => Dispatcher.CurrentDispatcher.BeginInvoke(DispatcherPriority.Send, new Action(() => go.WaitOne()));
+                _adapter.Disconnect();
+                Assert.True(_adapter.Connect());
+                go.Set();
+                closed.Dispatcher.Thread.Join();
+            }
+            Assert.NotNull(_adapter.Runtime);
         }
 
         [Fact]
