@@ -194,6 +194,14 @@ namespace GK3.Tests
             Assert.Equal("True", seen["audit trail docked"]);
             Assert.Equal("False", seen["audit trail hidden"]);
             Assert.Equal("True True", seen["always on top"]);
+            Assert.Equal("True", seen["audit trail on the launcher's thread"]);
+        }
+
+        [Fact]
+        public void InstrumentDropWindowPaintsItsTextAndClosesWithTheAdapter()
+        {
+            var seen = Run("DropWindow", "trader", "trader-pass");
+            Assert.Equal("Drop instruments here", seen["drop window"]);
         }
 
         /// <summary>A config type with a field of each kind that the configurator edits.</summary>
@@ -297,9 +305,8 @@ namespace GK3.Tests
         }
 
         /// <summary>
-        /// Starts the test assembly as ScriptHost and returns what it wrote. Mono's X11 driver races
-        /// when the launcher's and the audit trail's threads both pump at start, and the program can
-        /// die there: a run that dies without a result is run again, up to three times in all.
+        /// Starts the test assembly as ScriptHost and returns what it wrote. A run that dies without
+        /// a result (Mono's X11 driver has died at start) is run again, up to three times in all.
         /// </summary>
         public static object Run(string result, string address, string files, string script, string[] args)
         {
@@ -370,9 +377,19 @@ namespace GK3.Tests
             return _seen;
         }
 
+        /// <summary>
+        /// Mono runs a call posted while a dialog closes inside that dialog's modal loop, and a
+        /// launcher closed there leaves its own loop without the quit it waits for: the launcher
+        /// is closed from its own loop only.
+        /// </summary>
+        private void CloseMain()
+        {
+            if (!new System.Diagnostics.StackTrace().GetFrames().Any(x => x.GetMethod().Name == "ShowDialog")) _main.Close();
+        }
+
         private void Exit()
         {
-            _main.BeginInvoke(new Action(_main.Close));
+            _main.BeginInvoke(new Action(CloseMain));
             for (var end = DateTime.Now.AddSeconds(20); DateTime.Now < end; Thread.Sleep(100))
             {
                 try
@@ -383,7 +400,7 @@ namespace GK3.Tests
                         foreach (var dialog in dialogs)
                             dialog.DialogResult = DialogResult.Cancel;
                         // A close that came while a dialog was up can be lost with it: closed again.
-                        if (dialogs.Count == 0) _main.Close();
+                        if (dialogs.Count == 0) CloseMain();
                     });
                 }
                 catch (Exception)
@@ -846,6 +863,28 @@ namespace GK3.Tests
             Ui(() => Field<CheckBox>(_main, "chkAlwaysOnTop").Checked = true);
             WaitFor(() => auditTrail.TopMost, "the audit trail on top");
             _seen["always on top"] = Ui(() => _main.TopMost + " " + auditTrail.TopMost);
+            // Under Mono one thread pumps the program's windows.
+            _seen["audit trail on the launcher's thread"] = Ui(() => !auditTrail.InvokeRequired).ToString();
+        }
+
+        public void DropWindow()
+        {
+            var adapter = Core.AdapterManager.Adapters["XTAPI"];
+            adapter.OfflineConfigFields.Single(x => x.Name == "InstrumentDrop").Value = true;
+            if (!adapter.Connect()) throw new Exception("XTAPI did not launch");
+            System.Windows.Forms.Form drop = null;
+            WaitFor(() => (drop = Application.OpenForms.Cast<System.Windows.Forms.Form>().FirstOrDefault(x => x.Text == "XTAPI" && x.Visible)) != null, "the drop window");
+            var label = drop.Controls.OfType<Label>().Single();
+            var painted = false;
+            Ui(() =>
+            {
+                label.Paint += delegate { painted = true; };
+                label.Invalidate();
+            });
+            WaitFor(() => painted, "the drop window's text painted");
+            _seen["drop window"] = label.Text;
+            adapter.Disconnect();
+            WaitFor(() => drop.IsDisposed, "the drop window closed with the adapter");
         }
 
         #endregion

@@ -7,8 +7,8 @@ namespace BRINENOR.GK3.Forms
 {
     /// <summary>
     /// The audit trail window: the live log of the program, docked beside the launcher. It runs on
-    /// a thread of its own, is a tool window that does not take the focus when shown, and shows
-    /// itself when a warning or worse is logged.
+    /// a thread of its own (under Mono on the launcher's), is a tool window that does not take the
+    /// focus when shown, and shows itself when a warning or worse is logged.
     /// </summary>
     [System.Security.SuppressUnmanagedCodeSecurity]
     internal class AuditTrailForm : Form

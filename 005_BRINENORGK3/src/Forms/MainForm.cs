@@ -46,6 +46,7 @@ namespace BRINENOR.GK3.Forms
         private readonly Color _alternateResponsiveColor = Color.FromArgb(255, Color.FromArgb(0x646464));
         private static readonly BRINENOR.CALRAREN.ILog _logger = Log.ByType(typeof(MainForm));
         private const int WM_DWMCOMPOSITIONCHANGED = 0x031E;
+        private static readonly bool s_isMono = Type.GetType("Mono.Runtime") != null;
         #endregion
 
         public MainForm()
@@ -62,7 +63,9 @@ namespace BRINENOR.GK3.Forms
                 Priority = ThreadPriority.BelowNormal,
                 IsBackground = true
             };
-            _auditTrailThread.Start();
+            // Under Mono a second thread that pumps WinForms messages breaks the X11 driver, so
+            // there the audit trail lives on this thread, made once this form has a handle.
+            if (!s_isMono) _auditTrailThread.Start();
             chkAlwaysOnTop.Checked = TopMost;
             saveWorkspaceDialog.InitialDirectory = Environment.GetFolderPath(Environment.SpecialFolder.Desktop);
             // Starting value for the state-change check in MainForm_ClientSizeChanged.
@@ -73,7 +76,8 @@ namespace BRINENOR.GK3.Forms
         /// <summary>
         /// Runs on its own thread with its own message loop, so the audit trail form and its handle
         /// belong to this thread. Every later touch of _auditTrailForm from the main form goes
-        /// through ControlHelper.Post to reach that loop.
+        /// through ControlHelper.Post to reach that loop. Under Mono it runs on the main form's
+        /// thread once the main form has a handle, and its loop is the main form's.
         /// </summary>
         private void RunAuditTrail()
         {
@@ -91,6 +95,7 @@ namespace BRINENOR.GK3.Forms
                 Activate();
             }) && !IsDisposed)
                 Thread.Sleep(5);
+            if (s_isMono) return;
             ApplicationContext context = new ApplicationContext();
             EventHandler idle = null;
             idle = (sender, e) =>
@@ -163,6 +168,7 @@ namespace BRINENOR.GK3.Forms
         private void MainForm_HandleCreated(object sender, EventArgs e)
         {
             if (DesignMode) return;
+            if (s_isMono && _auditTrailForm == null) RunAuditTrail();
             Core.AdapterManager.LaunchAttemptStarted += AdapterManager_LaunchAttemptStarted;
             Core.AdapterManager.LaunchAttemptComplete += AdapterManager_LaunchAttemptComplete;
             Core.AdapterManager.InstrumentsDoneLoading += AdapterManager_InstrumentsDoneLoading;
@@ -798,9 +804,11 @@ namespace BRINENOR.GK3.Forms
             }
             while (_auditTrailForm == null) Thread.Sleep(5); // Wait for form to load.
             // Unhooked so the close is no longer turned into a hide. ExitThread then ends the
-            // audit trail thread's message loop.
+            // audit trail thread's message loop; under Mono, where the form is this thread's,
+            // ExitThread would dispose every form of this thread and post a quit that the
+            // launcher's loop can miss, so only the form is closed.
             _auditTrailForm.FormClosing -= AuditTrailForm_FormClosing;
-            ControlHelper.Post(_auditTrailForm, Application.ExitThread);
+            ControlHelper.Post(_auditTrailForm, s_isMono ? (Action)_auditTrailForm.Close : Application.ExitThread);
         }
 
         /// <summary>

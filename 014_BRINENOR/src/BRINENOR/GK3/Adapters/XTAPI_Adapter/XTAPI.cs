@@ -5,6 +5,7 @@ namespace BRINENOR.GK3.Adapters.XTAPI_Adapter
     using System.Linq;
     using System.Collections.Concurrent;
     using System.Security;
+    using System.Windows.Forms;
     using BRINENOR.CALRAREN;
     using BRINENOR.CALRAREN.Enumeration;
     using BRINENOR.CALRAREN.Event;
@@ -118,11 +119,20 @@ namespace BRINENOR.GK3.Adapters.XTAPI_Adapter
 
             if (config.InstrumentDrop)
             {
-                DropForm = new XTAPIDropForm();
-                DropForm.Show();
                 _ttDropHandler = new TTDropHandler();
-                _ttDropHandler.RegisterDropWindow((int)DropForm.Handle);
                 _ttDropHandler.OnNotifyDrop += _ttDropHandler_OnNotifyDrop;
+                Action showDropForm = () =>
+                {
+                    DropForm = new XTAPIDropForm();
+                    DropForm.Show();
+                    _ttDropHandler.RegisterDropWindow((int)DropForm.Handle);
+                };
+                // Under Mono only the program's UI thread pumps WinForms messages, so the window is
+                // made there, through the program's first form; this thread's dispatcher pumps none.
+                if (Type.GetType("Mono.Runtime") != null && Application.OpenForms.Count != 0)
+                    Application.OpenForms[0].BeginInvoke(showDropForm);
+                else
+                    showDropForm();
             }
 
             // A gateway that is already running has sent its customer list before.
@@ -183,7 +193,10 @@ namespace BRINENOR.GK3.Adapters.XTAPI_Adapter
                 OnClosing(new EventArgs<AdapterInfo>(Info));
                 if (Core.IsActive)
                 {
-                    if (DropForm != null)
+                    // Under Mono the window is the UI thread's: it is closed there, unwaited.
+                    if (DropForm != null && DropForm.InvokeRequired)
+                        DropForm.Post(DropForm.Close);
+                    else if (DropForm != null)
                         DropForm.Close();
 
                     InstrumentNotifyDepth.DetachAllInstruments();
