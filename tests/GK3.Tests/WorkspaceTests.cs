@@ -305,29 +305,24 @@ namespace GK3.Tests
         }
 
         /// <summary>
-        /// Starts the test assembly as ScriptHost and returns what it wrote. A run that dies without
-        /// a result (Mono's X11 driver has died at start) is run again, up to three times in all.
+        /// Starts the test assembly as ScriptHost and returns what it wrote.
         /// </summary>
         public static object Run(string result, string address, string files, string script, string[] args)
         {
-            for (int attempt = 1; ; attempt++)
+            var host = new System.Diagnostics.ProcessStartInfo("mono", string.Join(" ", new[] { typeof(ScriptHost).Assembly.Location, result, address, files, script }.Concat(args).Select(x => "\"" + x + "\"")))
             {
-                var host = new System.Diagnostics.ProcessStartInfo("mono", string.Join(" ", new[] { typeof(ScriptHost).Assembly.Location, result, address, files, script }.Concat(args).Select(x => "\"" + x + "\"")))
+                UseShellExecute = false, RedirectStandardError = true, RedirectStandardOutput = true
+            };
+            using (var process = System.Diagnostics.Process.Start(host))
+            {
+                var output = process.StandardOutput.ReadToEndAsync();
+                var error = process.StandardError.ReadToEndAsync();
+                if (!process.WaitForExit(120000))
                 {
-                    UseShellExecute = false, RedirectStandardError = true, RedirectStandardOutput = true
-                };
-                using (var process = System.Diagnostics.Process.Start(host))
-                {
-                    var output = process.StandardOutput.ReadToEndAsync();
-                    var error = process.StandardError.ReadToEndAsync();
-                    if (!process.WaitForExit(120000))
-                    {
-                        process.Kill();
-                        process.WaitForExit();
-                    }
-                    if (File.Exists(result)) break;
-                    if (attempt == 3) throw new Exception("The program ended with " + process.ExitCode + " and no result: " + error.Result + output.Result);
+                    process.Kill();
+                    process.WaitForExit();
                 }
+                if (!File.Exists(result)) throw new Exception("The program ended with " + process.ExitCode + " and no result: " + error.Result + output.Result);
             }
             using (var stream = File.OpenRead(result))
             {
