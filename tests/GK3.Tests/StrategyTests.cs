@@ -117,6 +117,9 @@ namespace GK3.Tests
             // the ladder works once every level is acknowledged
             Enable(strategy, 4);
             Assert.Equal(new[] { "Buy 1 @ 99.75", "Buy 1 @ 99.50", "Sell 1 @ 100.25", "Sell 1 @ 100.50" }, Live());
+            // the theoretical bid and ask are the ladder's first levels, the highest bid and the lowest ask
+            Program.StrategyManager.SendOrExecute(strategy.UpdateUIOrders);
+            Assert.Equal("99.75 100.25", strategy.TheoBid + " " + strategy.TheoAsk);
 
             // a fill is offset one profit target away
             Fill(Working(Side.Buy, "99.75"));

@@ -779,9 +779,7 @@ namespace BRINENOR.GK3.Strategies
             {
                 if (AllBids == null)
                     return null;
-                // PriceComparer orders ascending, so this picks the lowest-priced bid among live
-                // orders, including offsets.
-                return AllBids.OrderBy(x => x.Price, new PriceComparer(PriceDisplayMode.Decimal)).FirstOrDefault();
+                return AllBids.OrderByDescending(x => x.Price, new PriceComparer(PriceDisplayMode.Decimal)).FirstOrDefault();
             }
         }
         /// <summary>
