@@ -1200,9 +1200,7 @@ Partial Public MustInherit Class ChartDataReader
 					Me.mbDueToSpread = (llAttributes And _
 						ChartFormat.TradeAttributes.DueToSpread) _
 						= ChartFormat.TradeAttributes.DueToSpread
-					' The side is matched against the whole attribute value. A value with
-					' DueToSpread also set matches neither AtBid nor AtOffer and gives Undefined.
-					Select Case llAttributes
+					Select Case llAttributes And (ChartFormat.TradeAttributes.AtBid Or ChartFormat.TradeAttributes.AtOffer)
 						Case ChartFormat.TradeAttributes.AtBid
 							Me.menAtBidOrOffer = T4.BuySell.Buy
 						Case ChartFormat.TradeAttributes.AtOffer
@@ -1229,7 +1227,7 @@ Partial Public MustInherit Class ChartDataReader
 					Me.mbDueToSpread = (llAttributes And _
 						ChartFormat.TradeAttributes.DueToSpread) _
 						= ChartFormat.TradeAttributes.DueToSpread
-					Select Case llAttributes
+					Select Case llAttributes And (ChartFormat.TradeAttributes.AtBid Or ChartFormat.TradeAttributes.AtOffer)
 						Case ChartFormat.TradeAttributes.AtBid
 							Me.menAtBidOrOffer = T4.BuySell.Buy
 						Case ChartFormat.TradeAttributes.AtOffer

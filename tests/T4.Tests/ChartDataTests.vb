@@ -13,8 +13,8 @@ Public Class ChartDataTests
         Return TradeDate.AddHours(hour).AddMinutes(minute).AddSeconds(second).Ticks
     End Function
 
-    ''' <summary>A tick data set: the open, three trades (the last one due to a spread), a quote
-    ''' and a settlement.</summary>
+    ''' <summary>A tick data set: the open, four trades (the last two due to a spread, a buy up and
+    ''' a sell down), a quote and a settlement.</summary>
     Private Shared Function WriteTicks(format As ChartDataFormat) As Byte()
         Dim data As New MemoryStream()
         Dim writer As ChartDataWriter = ChartDataWriter.CreateChartDataWriter(data, TradeDate, MarketID, format, ChartDataType.Tick)
@@ -22,7 +22,8 @@ Public Class ChartDataTests
         writer.SaveTrade(At(8, 30, 5), 2, 450000, 2, 25, 100, "", 12.5, False, BuySell.Buy)
         writer.SaveQuote(At(8, 30, 6), 449975, 5, 1, 450000, 7, 0, 25, 100, "", 12.5)
         writer.SaveTrade(At(8, 30, 40), 3, 449950, 5, 25, 100, "", 12.5, False, BuySell.Sell)
-        writer.SaveTrade(At(8, 31, 10), 1, 449975, 6, 25, 100, "", 12.5, True, BuySell.Undefined)
+        writer.SaveTrade(At(8, 31, 10), 1, 449975, 6, 25, 100, "", 12.5, True, BuySell.Buy)
+        writer.SaveTrade(At(8, 31, 20), 1, 449950, 7, 25, 100, "", 12.5, True, BuySell.Sell)
         writer.SaveSettlement(At(15, 15, 0), 450025, 25, 100, "", 12.5)
         writer.Dispose()
         Return data.ToArray()
@@ -63,7 +64,8 @@ Public Class ChartDataTests
             "trade 08:30:05 2@450000 ttv 2 spread False side 1",
             "quote 08:30:06 5x449975+1 7x450000+0",
             "trade 08:30:40 3@449950 ttv 5 spread False side -1",
-            "trade 08:31:10 1@449975 ttv 6 spread True side 0",
+            "trade 08:31:10 1@449975 ttv 6 spread True side 1",
+            "trade 08:31:20 1@449950 ttv 7 spread True side -1",
             "settlement 15:15:00 450025"}, ReadAll(reader))
         Assert.Equal(25, reader.Numerator)
         Assert.Equal(100, reader.Denominator)
@@ -102,7 +104,7 @@ Public Class ChartDataTests
             Dim zip As New C1ZipFile(zipPath)
             Using reader As ChartDataReader = ChartDataReader.GetChartDataReader(zip, zip.Entries(0), TradeDate, MarketID, ChartDataType.Tick)
                 Assert.Equal(format, reader.FormatType)
-                Assert.Equal(6, ReadAll(reader).Count)
+                Assert.Equal(7, ReadAll(reader).Count)
             End Using
         Finally
             File.Delete(zipPath)
