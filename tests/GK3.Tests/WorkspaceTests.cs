@@ -180,6 +180,7 @@ namespace GK3.Tests
         public void AdapterSettingsSaveLaunchAndCloseTheAdapter()
         {
             var seen = Run("AdapterSettings", "trader", "trader-pass");
+            Assert.Equal("WELVANIX could not be launched; the audit trail says why. True", seen["failed launch"]);
             Assert.Equal("False", seen["saved"]);
             Assert.Equal("XTAPI is running.", seen["launched"]);
             Assert.Equal("XTAPI is not running.", seen["closed"]);
@@ -194,6 +195,7 @@ namespace GK3.Tests
             Assert.Equal("True", seen["audit trail docked"]);
             Assert.Equal("False", seen["audit trail hidden"]);
             Assert.Equal("True True", seen["always on top"]);
+            Assert.Equal("True", seen["always on top left as it was"]);
         }
 
         /// <summary>A config type with a field of each kind that the configurator edits.</summary>
@@ -797,9 +799,14 @@ namespace GK3.Tests
             var form = Shown<AdapterConfiguratorForm>();
             var state = Field<Label>(form, "lblState");
             var field = Core.AdapterManager.Adapters["XTAPI"].OfflineConfigFields.Single(x => x.Name == "InstrumentDrop");
+            var tabs = Field<TabControl>(form, "tabAdapters");
+            // the broker adapter stops at its licence check: its message is shown whole, so told where to look
+            Ui(() => tabs.SelectedTab = tabs.TabPages.Cast<TabPage>().Single(x => x.Text == "WELVANIX"));
+            Click(form, "Launch");
+            WaitFor(() => state.Text.Contains("could not"), "the failed launch");
+            _seen["failed launch"] = Ui(() => state.Text + " " + (TextRenderer.MeasureText(state.Text, state.Font, state.Size, TextFormatFlags.WordBreak).Height <= state.Height));
             Ui(() =>
             {
-                var tabs = Field<TabControl>(form, "tabAdapters");
                 tabs.SelectedTab = tabs.TabPages.Cast<TabPage>().Single(x => x.Text == "XTAPI");
                 var configurator = tabs.SelectedTab.Controls.OfType<AdapterConfigurator>().Single();
                 var checkBox = configurator.Controls.Cast<Control>().SelectMany(x => x.Controls.OfType<CheckBox>()).Single(x => x.Text == "Instrument Drop");
@@ -843,7 +850,16 @@ namespace GK3.Tests
                     _seen["audit trail docked"] = Ui(() => auditTrail.Location == new Point(_main.Bounds.Right, _main.Bounds.Top)).ToString();
             }
 
-            Ui(() => Field<CheckBox>(_main, "chkAlwaysOnTop").Checked = true);
+            // the mouse over the button and off it again leaves its background as it was
+            var onTop = Field<CheckBox>(_main, "chkAlwaysOnTop");
+            _seen["always on top left as it was"] = Ui(() =>
+            {
+                var back = onTop.BackColor;
+                foreach (var handler in new[] { "OnMouseEnter", "OnMouseLeave" })
+                    typeof(Control).GetMethod(handler, BindingFlags.NonPublic | BindingFlags.Instance).Invoke(onTop, new object[] { EventArgs.Empty });
+                return (onTop.BackColor == back).ToString();
+            });
+            Ui(() => onTop.Checked = true);
             WaitFor(() => auditTrail.TopMost, "the audit trail on top");
             _seen["always on top"] = Ui(() => _main.TopMost + " " + auditTrail.TopMost);
         }

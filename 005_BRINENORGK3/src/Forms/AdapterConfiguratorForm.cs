@@ -119,8 +119,8 @@ namespace BRINENOR.GK3.Forms
             tabAdapters.SelectedIndexChanged += (sender, e) => UpdateState();
             pnlButtons.Dock = DockStyle.Bottom;
             pnlButtons.Size = new Size(504, 36);
-            lblState.Location = new Point(8, 10);
-            lblState.Size = new Size(250, 20);
+            lblState.Location = new Point(8, 2);
+            lblState.Size = new Size(250, 32);
             btnSave.Text = "Save";
             btnSave.Location = new Point(262, 6);
             btnSave.Click += btnSave_Click;

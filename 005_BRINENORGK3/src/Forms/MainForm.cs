@@ -745,6 +745,7 @@ namespace BRINENOR.GK3.Forms
                 chkAlwaysOnTop.FlatAppearance.BorderColor = Color.Black;
             }
             lblButtonText.Visible = false;
+            chkAlwaysOnTop.BackColor = Color.FromArgb(254, 255, 255);
         }
         #endregion
         #endregion ContextMenuStrip Events
