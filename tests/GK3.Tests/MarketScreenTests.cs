@@ -375,14 +375,17 @@ namespace GK3.Tests
         public void OptionsSheetWorksOutTheoreticalValuesForTheStrikeRangeAndPrintsThem()
         {
             var instruments = FutureAndCall();
-            var put = _adapter.OpenInstrument(Contract("OPTION", "ES Dec30 P5000"));
-            Until(() => put.DirectBid.IsValid && ((IInstrumentGreek)put).Underlying == instruments.Item1, "the put");
+            // the series' other strikes, each a call and a put
+            var options = new[] { "P5000", "C4950", "P4950", "C5050", "P5050" }.Select(x => (IInstrumentGreek)_adapter.OpenInstrument(Contract("OPTION", "ES Dec30 " + x))).ToList();
+            Until(() => options.All(x => x.DirectBid.IsValid && x.Underlying == instruments.Item1), "the options");
             using (var form = new OptionsSheetForm())
             {
                 form.Show();
                 var picker = Field<DataGridView>(Field<InstrumentPicker>(form, "instrumentPicker"), "dgvInstruments");
                 Until(() => picker.Rows.Count > 0, "the instruments to pick from");
                 Choose(picker.Rows.Cast<DataGridViewRow>().First(x => ((InstrumentPickerDataItem)x.DataBoundItem).Instrument == instruments.Item1));
+                // the future's strike range is that of its options
+                Assert.Equal("4950 5050", Field<TextBox>(form, "txtStrikeStart").Text + " " + Field<TextBox>(form, "txtStrikeEnd").Text);
                 foreach (var field in new[] { Tuple.Create("txtStrikeStart", "4900"), Tuple.Create("txtStrikeEnd", "5100"), Tuple.Create("txtStrikeInterval", "100"),
                     Tuple.Create("txtPriceStart", "4800"), Tuple.Create("txtPriceEnd", "5200"), Tuple.Create("txtPriceInterval", "200") })
                     Field<TextBox>(form, field.Item1).Text = field.Item2;

@@ -255,12 +255,16 @@ namespace BRINENOR.GK3.Controls
 
             // Binding is suspended while the snapshot is loaded so the grid is not refreshed once
             // per item; ResetBindings(false) then refreshes it once, for item changes only, not
-            // for a schema change.
+            // for a schema change. Mono's suspended binding still tells the grid of each item, and
+            // the grid, following its current row, scrolls, which can hang Mono's X11 driver while
+            // the audit trail's thread pumps: the list's changes are not raised meanwhile.
             instrumentPickerDataItemBindingSource.SuspendBinding();
+            instrumentPickerDataItemBindingSource.RaiseListChangedEvents = false;
             foreach (var instrument in instruments)
             {
                 AddInstrument(instrument);
             }
+            instrumentPickerDataItemBindingSource.RaiseListChangedEvents = true;
             instrumentPickerDataItemBindingSource.ResumeBinding();
             instrumentPickerDataItemBindingSource.ResetBindings(false);
         }
