@@ -212,21 +212,19 @@ namespace GK3.Tests
                 var id = submission.Orders[0].UniqueID;
                 Assert.Equal(id, order.NativeOrderID);
                 broker.Reply(broker.OrderUpdate(id, OrderChange.SubmissionSuccess, OrderStatus.Working, 10, 10, 399975));
-                WELVANIXBroker.WaitFor(() => order.Status == BRINENOR.CALRAREN.Enumeration.OrderStatus.Acknowledged, "the order to work");
-                Assert.Equal(10, position.WorkingBidQuantity);
+                // The order's state changes before its events reach the position.
+                WELVANIXBroker.WaitFor(() => order.Status == BRINENOR.CALRAREN.Enumeration.OrderStatus.Acknowledged && position.WorkingBidQuantity == 10, "the order to work");
 
                 Assert.True(order.Replace(8, instrument.GetPrice("4000.00")));
                 var revision = broker.Sent<MsgOrderRevision2>();
                 Assert.Equal(new object[] { id, 8, 400000 }, new object[] { revision.Orders[0].UniqueID, revision.Orders[0].Volume, revision.Orders[0].LimitTicks });
                 broker.Reply(broker.OrderUpdate(id, OrderChange.RevisionSuccess, OrderStatus.Working, 8, 8, 400000));
-                WELVANIXBroker.WaitFor(() => order.LimitPrice.Decimal == 4000.0 && !order.IsPending, "the revision");
-                Assert.Equal(8, position.WorkingBidQuantity);
+                WELVANIXBroker.WaitFor(() => order.LimitPrice.Decimal == 4000.0 && !order.IsPending && position.WorkingBidQuantity == 8, "the revision");
 
                 Assert.True(order.Cancel());
                 Assert.Equal(id, broker.Sent<MsgOrderPull2>().Orders[0].UniqueID);
                 broker.Reply(broker.OrderUpdate(id, OrderChange.PullSuccess, OrderStatus.Finished, 8, 0, 400000));
-                WELVANIXBroker.WaitFor(() => order.Status == BRINENOR.CALRAREN.Enumeration.OrderStatus.Cancelled, "the pull");
-                Assert.Equal(0, position.WorkingBidQuantity);
+                WELVANIXBroker.WaitFor(() => order.Status == BRINENOR.CALRAREN.Enumeration.OrderStatus.Cancelled && position.WorkingBidQuantity == 0, "the pull");
 
                 // An order that the broker refuses is rejected with its reason.
                 var refused = new Order(instrument, order.Account, Side.Buy, OrderType.Limit, 99, OrderSource.Manual, null, instrument.GetPrice("3999.75"));
@@ -255,14 +253,12 @@ namespace GK3.Tests
                 broker.Reply(broker.OrderUpdate(id, OrderChange.SubmissionSuccess, OrderStatus.Working, 10, 10, 400025));
 
                 broker.Reply(broker.Trade(id, 4, 400025, 6, 4));
-                WELVANIXBroker.WaitFor(() => order.FillQuantity == 4, "the first fill");
-                Assert.Equal(new[] { 6, 4 }, new[] { position.WorkingBidQuantity, position.FilledBidQuantity });
+                // The order's state changes before its events reach the position.
+                WELVANIXBroker.WaitFor(() => order.FillQuantity == 4 && position.WorkingBidQuantity == 6 && position.FilledBidQuantity == 4, "the first fill");
 
                 broker.Reply(broker.Trade(id, 6, 400000, 0, 10));
-                WELVANIXBroker.WaitFor(() => order.FillQuantity == 10, "the second fill");
+                WELVANIXBroker.WaitFor(() => order.FillQuantity == 10 && position.NetPosition == 10 && position.WorkingBidQuantity == 0, "the second fill");
                 Assert.Equal(BRINENOR.CALRAREN.Enumeration.OrderStatus.Filled, order.Status);
-                Assert.Equal(10, position.NetPosition);
-                Assert.Equal(0, position.WorkingBidQuantity);
             }
         }
     }
