@@ -40,6 +40,9 @@ namespace BRINENOR.CALRAREN {
 			// constructing thread's dispatcher. The adapter should therefore be built on a thread
 			// whose dispatcher runs, such as the GUI thread.
 			_tmrIdleTick = new DispatcherTimer(TimeSpan.FromMilliseconds(100), DispatcherPriority.Background, DoTick, Dispatcher.CurrentDispatcher) {IsEnabled = true};
+			// Stopped when its dispatcher shuts down, before Dispose: under Mono a tick queued to a
+			// dispatcher that has shut down throws on the timer's thread and ends the program.
+			Dispatcher.CurrentDispatcher.ShutdownStarted += (sender, e) => _tmrIdleTick.Stop();
 		}
 
 		~AdapterBase() {
