@@ -32,7 +32,7 @@ namespace BRINENOR.GK3.Forms
             _formulae.ListChanged += (sender, e) =>
             {
                 if (e.ListChangedType == ListChangedType.ItemChanged)
-                    dgvFormulae.Rows[e.NewIndex].Cells[1].Value = Program.FormulaManager.Formulae[e.NewIndex].Formula;
+                    dgvFormulae.Rows[e.NewIndex].Cells[1].Value = ((FormulaManager.FormulaPair)dgvFormulae.Rows[e.NewIndex].Tag).Formula;
                 else
                     RefreshRows();
             };
