@@ -40,8 +40,8 @@ namespace BRINENOR.CALRAREN {
 			// constructing thread's dispatcher. The adapter should therefore be built on a thread
 			// whose dispatcher runs, such as the GUI thread.
 			_tmrIdleTick = new DispatcherTimer(TimeSpan.FromMilliseconds(100), DispatcherPriority.Background, DoTick, Dispatcher.CurrentDispatcher) {IsEnabled = true};
-			// Stopped when its dispatcher shuts down, before Dispose: under Mono a tick queued to a
-			// dispatcher that has shut down throws on the timer's thread and ends the program.
+			// Stopped when its dispatcher shuts down, before Dispose: under Mono the timer runs on
+			// its own thread and would go on queuing ticks that the dispatcher never runs.
 			Dispatcher.CurrentDispatcher.ShutdownStarted += (sender, e) => _tmrIdleTick.Stop();
 		}
 

@@ -14,14 +14,24 @@ namespace BRINENOR
     /// clears each priority's bit in one mask under that priority queue's own lock, so work queued at
     /// one priority while the loop empties another can lose its bit and never run (a Send then waits
     /// forever); there every priority of the dispatcher gets the same queue, and so one lock, and
-    /// work runs in the order it was queued.
+    /// work runs in the order it was queued. Its shutdown drops the queues and the wake-up event, so
+    /// work queued afterwards from another thread (a timer's last tick) throws there; Run puts them
+    /// back, and such work is never run, as on .NET.
     /// </summary>
     public static class DispatcherHelper
     {
+        private static readonly FieldInfo MonoQueues = typeof(Dispatcher).GetField("priority_queues", BindingFlags.NonPublic | BindingFlags.Instance);
+        private static readonly FieldInfo MonoWait = typeof(Dispatcher).GetField("wait", BindingFlags.NonPublic | BindingFlags.Instance);
+
         /// <summary>Runs the current thread's dispatcher until it shuts down, as Dispatcher.Run does.</summary>
         public static void Run()
         {
+            var dispatcher = Dispatcher.CurrentDispatcher;
+            object queues = MonoQueues?.GetValue(dispatcher), wait = MonoWait?.GetValue(dispatcher);
             Dispatcher.PushFrame(new DispatcherFrame());
+            if (queues == null) return;
+            MonoWait.SetValue(dispatcher, wait);
+            MonoQueues.SetValue(dispatcher, queues);
         }
 
         /// <summary>Shuts the dispatcher down from any thread.</summary>
@@ -37,7 +47,7 @@ namespace BRINENOR
             catch (NotImplementedException)
             {
                 // Called on the new dispatcher's thread before anything is queued to it.
-                var queues = (object[])typeof(Dispatcher).GetField("priority_queues", BindingFlags.NonPublic | BindingFlags.Instance).GetValue(dispatcher);
+                var queues = (object[])MonoQueues.GetValue(dispatcher);
                 for (int i = 1; i < queues.Length; i++) queues[i] = queues[queues.Length - 1];
                 return new PostingContext(dispatcher);
             }

@@ -76,6 +76,10 @@ namespace GK3.Tests
                 release.Set();
                 Assert.True(late.Join(60000), "a send to a dispatcher that shut down left waiting");
                 Assert.Equal(12000, sent);
+                // Work posted after the shutdown (a timer's last tick) is dropped without an error.
+                Assert.True(dispatcher.Thread.Join(60000));
+                dispatcher.BeginInvoke(System.Windows.Threading.DispatcherPriority.Background, new Action(() => sent++));
+                Assert.Equal(12000, sent);
             }
         }
 
