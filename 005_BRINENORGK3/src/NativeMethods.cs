@@ -131,6 +131,7 @@ namespace BRINENOR.GK3
     /// </summary>
     internal enum MouseMessages
     {
+        WM_KEYDOWN = 0x0100,
         WM_LBUTTONDOWN = 0x0201,
         WM_RBUTTONDOWN = 0x0204
     }

@@ -206,6 +206,13 @@ namespace GK3.Tests
             Assert.Equal("Drop instruments here", seen["drop window"]);
         }
 
+        [Fact]
+        public void OrderQuantityTypedInOneKeyIsTakenEachTime()
+        {
+            var seen = Run("TypeOrderQuantity", "trader", "trader-pass");
+            Assert.Equal("7 8", seen["order quantity"]);
+        }
+
         /// <summary>A config type with a field of each kind that the configurator edits.</summary>
         private class EveryKindConfig
         {
@@ -898,6 +905,36 @@ namespace GK3.Tests
             _seen["drop window"] = label.Text;
             adapter.Disconnect();
             WaitFor(() => drop.IsDisposed, "the drop window closed with the adapter");
+        }
+
+        public void TypeOrderQuantity()
+        {
+            Ui(() => Handle(_main, "cmiBookStacker_Click"));
+            var builder = Shown<BookStackerForm>();
+            var quantity = Field<NumericUpDown>(builder, "nudOrderQty");
+            var box = quantity.Controls.OfType<TextBox>().Single();
+            var orders = Field<TabPage>(builder, "tpOrders");
+            var typed = new List<decimal>();
+            foreach (var key in new[] { "7", "8" })
+            {
+                // Each key is sent once the one before it is taken.
+                Ui(() =>
+                {
+                    builder.Activate();
+                    ((TabControl)orders.Parent).SelectedTab = orders;
+                    quantity.Focus();
+                });
+                WaitFor(() => System.Windows.Forms.Form.ActiveForm == builder && box.Focused, "the order quantity's box focused");
+                Ui(() => SendKeys.Send("^a"));
+                WaitFor(() => box.SelectionLength == box.Text.Length, "the text selected");
+                Ui(() => SendKeys.Send(key));
+                WaitFor(() => box.Text == key, "the key typed");
+                Ui(() => SendKeys.Send("{TAB}"));
+                WaitFor(() => !box.Focused, "the box left");
+                typed.Add(Ui(() => quantity.Value));
+            }
+            _seen["order quantity"] = string.Join(" ", typed);
+            Ui(builder.Close);
         }
 
         #endregion

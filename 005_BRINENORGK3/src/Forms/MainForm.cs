@@ -66,6 +66,7 @@ namespace BRINENOR.GK3.Forms
             // Under Mono a second thread that pumps WinForms messages breaks the X11 driver, so
             // there the audit trail lives on this thread, made once this form has a handle.
             if (!s_isMono) _auditTrailThread.Start();
+            else Application.AddMessageFilter(new UpDownKeyMessageFilter());
             chkAlwaysOnTop.Checked = TopMost;
             saveWorkspaceDialog.InitialDirectory = Environment.GetFolderPath(Environment.SpecialFolder.Desktop);
             // Starting value for the state-change check in MainForm_ClientSizeChanged.
@@ -1079,6 +1080,21 @@ namespace BRINENOR.GK3.Forms
                     return false;
                 currentMain.marketContextMenu.Close();
                 return true;
+            }
+        }
+
+        /// <summary>
+        /// Under Mono an up-down box that sets its text to the text it already shows takes the next
+        /// change of its text as its own, so a number typed there in one key was lost; a key pressed
+        /// in its text box ends that, as .NET does when the text is set.
+        /// </summary>
+        private struct UpDownKeyMessageFilter : IMessageFilter
+        {
+            public bool PreFilterMessage(ref Message m)
+            {
+                if (m.Msg == (int)MouseMessages.WM_KEYDOWN && Control.FromHandle(m.HWnd)?.Parent is UpDownBase box)
+                    typeof(UpDownBase).GetProperty("ChangingText", BindingFlags.NonPublic | BindingFlags.Instance).SetValue(box, false);
+                return false;
             }
         }
 
