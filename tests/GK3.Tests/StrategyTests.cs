@@ -281,7 +281,7 @@ namespace GK3.Tests
             main.CreateControl();
             typeof(Program).GetProperty("MainThread").SetValue(null, main);
             var window = new StrategyListForm();
-            window.CreateControl();
+            window.Show();
             return window;
         }
 
@@ -301,23 +301,44 @@ namespace GK3.Tests
             Assert.True(window.MoveStrategy(window.StrategyItemMap[clone], ref top));
             Assert.Equal(new[] { clone, first }, ((StrategyListForm.WItem)window.ToWorkspace()).Strategies);
 
-            // its status box enables the original
+            // its status box enables the original; the clone is enabled too
             var cell = window.DataGridView.Rows[1].Cells.OfType<StatusCheckBoxCell>().Single();
             Call(cell, "OnContentClick", new DataGridViewCellEventArgs(cell.ColumnIndex, 1));
             WaitFor(() => Live().Length == 4, "the ladder");
             AcknowledgeAll();
             WaitFor(() => first.Status == StrategyStatus.Enabled, "the original enabled");
+            Enable(clone, 8);
 
-            // disable all, then re-enable the strategies it disabled
-            Call(window, "disableAllToolStripMenuItem_Click", null, EventArgs.Empty);
-            WaitFor(() => _instrument.Orders.Values.Count(x => x.IsPending) == 4, "4 cancels");
+            // disable all, the window's thread running what is posted to it as each disable is
+            // logged, then re-enable the strategies it disabled
+            var logManager = Core.LogManager;
+            var hook = new LineHook(line => { if (line.Contains("Disable invoked")) window.Invoke(new Action(() => { })); });
+            Core.LogManager = new Log4NetLogManager();
+            log4net.Config.BasicConfigurator.Configure(hook);
+            try
+            {
+                Call(window, "disableAllToolStripMenuItem_Click", null, EventArgs.Empty);
+                WaitFor(() => _instrument.Orders.Values.Count(x => x.IsPending) == 8, "8 cancels");
+            }
+            finally
+            {
+                Core.LogManager = logManager;
+                ((log4net.Repository.Hierarchy.Hierarchy)log4net.LogManager.GetRepository()).Root.RemoveAppender(hook);
+            }
             foreach (var order in _instrument.Orders.Values.Where(x => x.IsPending).ToList())
                 order.DoDeleted();
-            WaitFor(() => first.Status == StrategyStatus.Disabled, "the original disabled");
+            WaitFor(() => first.Status == StrategyStatus.Disabled && clone.Status == StrategyStatus.Disabled, "both disabled");
             Call(window, "disableAllToolStripMenuItem_Click", null, EventArgs.Empty);
-            WaitFor(() => Live().Length == 4, "the ladder again");
-            Assert.Equal(StrategyStatus.Disabled, clone.Status);
+            WaitFor(() => Live().Length == 8, "both ladders again");
             window.Dispose();
+        }
+
+        /// <summary>Hands each logged line to an action, on the thread that logs it.</summary>
+        private sealed class LineHook : log4net.Appender.AppenderSkeleton
+        {
+            private readonly Action<string> _line;
+            public LineHook(Action<string> line) { _line = line; }
+            protected override void Append(log4net.Core.LoggingEvent loggingEvent) { _line(loggingEvent.RenderedMessage); }
         }
 
         [Fact]

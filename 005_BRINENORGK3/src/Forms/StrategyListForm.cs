@@ -589,13 +589,13 @@ namespace BRINENOR.GK3.Forms
                                           // Each strategy is subscribed so that later status
                                           // changes keep the button label in sync. The direct call
                                           // with a null argument syncs the label for the
-                                          // strategy's current status right away.
+                                          // strategy's status once it is disabled.
                                           strategy.StatusChanged += Disable_StrategyStatusChanged;
-                                          Disable_StrategyStatusChanged(strategy, null);
                                           if (strategy.Status == StrategyStatus.Enabled) {
                                               strategy.Disable("User action");
                                               _strategiesDisabled.Add(strategy);
                                           }
+                                          Disable_StrategyStatusChanged(strategy, null);
                                       }
                                   });
         }
