@@ -397,7 +397,10 @@ Public Class T4APITests
         ReplyTo(loSubmission, Updates(New MsgOrderUpdateTrade With {.UniqueID = loOrder.UniqueID, .Change = OrderChange.Trade, .Status = OrderStatus.Working,
                                                                     .Volume = 2, .Ticks = 499975, .WorkingVolume = 3, .TotalFillVolume = 2}))
         WaitUntil(Function() loFills.Count = 1, "OrderFill was not raised")
-        Assert.Equal((2, 499975), (loFills(0).Volume, loFills(0).Ticks))
+        ' The count is raised before the trade is stored, so the trade is read once the handler is done.
+        SyncLock loFills
+            Assert.Equal((2, 499975), (loFills(0).Volume, loFills(0).Ticks))
+        End SyncLock
         Assert.Equal((2, 3), (loOrder.TotalFillVolume, loOrder.WorkingVolume))
 
         Assert.True(loOrder.Pull())
