@@ -993,9 +993,11 @@ namespace BRINENOR.GK3.Adapters.WELVANIX_Adapter
                                     // user's side this was a modify. Other change kinds for such
                                     // an order are dropped by the continue below.
                                     case OrderChange.PullFail:
+                                        _cancelReplaceOrders.Remove(gkOrder);
                                         Order_RevisionFailed(update);
                                         break;
                                     case OrderChange.PullReject:
+                                        _cancelReplaceOrders.Remove(gkOrder);
                                         Order_RevisionRejected(update);
                                         break;
                                 }
@@ -1464,7 +1466,7 @@ namespace BRINENOR.GK3.Adapters.WELVANIX_Adapter
                     WELVANIXAdapterInstrument adapterInstrument = GetOrAddAdapterInstrument(poMarket, out isNew);
                     // A newly created instrument already received the market; an existing one is
                     // given it here.
-                    if (!isNew) adapterInstrument.Market = poMarket;
+                    if (!isNew && adapterInstrument != null) adapterInstrument.Market = poMarket;
                 }
             });
         }
