@@ -977,8 +977,8 @@ namespace BRINENOR.GK3.Adapters.WELVANIX_Adapter
                             var underlyingContractId = ariesLegDetails.ContractID;
 
                             // Cuts the market ID at its last space, or earlier at the position
-                            // just before the first '(' when that comes first. For example, "AB
-                            // C(D) E" has its last space at 7 and the paren position at 3, so the
+                            // of the first '(' when that comes first. For example, "AB
+                            // C(D) E" has its last space at 7 and the paren position at 4, so the
                             // prefix is "AB C".
                             var optionMarketId = this._market.MarketID;
                             var datePos = optionMarketId.LastIndexOf(' ');
@@ -1054,8 +1054,8 @@ namespace BRINENOR.GK3.Adapters.WELVANIX_Adapter
             }
         }
         /// <summary>
-        /// Returns the position just before the first '(' that is not at index 0, or -1 if there is
-        /// none. For example, "AB C(D)" gives 3.
+        /// Returns the position of the first '(' that is not at index 0, or -1 if there is
+        /// none. For example, "AB C(D)" gives 4.
         /// </summary>
         private int FindLastParen(string optionMarketID)
         {
@@ -1063,7 +1063,7 @@ namespace BRINENOR.GK3.Adapters.WELVANIX_Adapter
             {
                 char c = optionMarketID[i];
                 if (c == '(' && i != 0)
-                    return i - 1;
+                    return i;
             }
             return -1;
         }
