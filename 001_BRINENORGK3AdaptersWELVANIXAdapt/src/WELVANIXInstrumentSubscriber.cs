@@ -68,8 +68,11 @@ namespace BRINENOR.GK3.Adapters.WELVANIX_Adapter
             {
                 lock(_setMarketForInstrumentsMutex)
                 {
-                    _setMarketForInstrumentsQueue.Enqueue(Tuple.Create(adapterInstrument, poMarket));
-                    _setMarketForInstrumentsTimer.IsEnabled = true;
+                    if(!_disposed)
+                    {
+                        _setMarketForInstrumentsQueue.Enqueue(Tuple.Create(adapterInstrument, poMarket));
+                        _setMarketForInstrumentsTimer.IsEnabled = true;
+                    }
                 }
                 // Unhooking before Close keeps the closure, and with it the instrument, from being
                 // held by the loader.
