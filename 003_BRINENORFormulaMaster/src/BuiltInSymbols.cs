@@ -103,9 +103,9 @@ namespace BRINENOR.FormulaMaster
 
         private static double IsNum(double value)
         {
-            // NaN becomes 0 and any other value, including infinities, passes through unchanged,
-            // so IsNum(5) is 5 rather than 1.
-            return double.IsNaN(value) ? 0 : value;
+            // NaN becomes 0 and any other value, including zero and infinities, becomes 1,
+            // so IsNum(5) is 1.
+            return double.IsNaN(value) ? 0 : 1;
         }
 
         private static double IsNaN(double value)
