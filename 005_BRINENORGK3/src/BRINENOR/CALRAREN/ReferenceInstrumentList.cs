@@ -63,6 +63,10 @@ namespace BRINENOR.CALRAREN {
             if (_isDisposed) {
                 throw new ObjectDisposedException(typeof(ReferenceInstrumentList).Name);
             }
+            int existing = IndexOf(item);
+            if (existing >= 0 && existing != index) {
+                throw new ArgumentException("Tried to add an instrument to a ReferenceInstrumentList which already contained it", "item");
+            }
 
             base.SetItem(index, item);
         }
