@@ -181,6 +181,12 @@ namespace BRINENOR.GK3.Controls {
                     FormulaEntry.Canceled -= FormulaEntry_Canceled;
                 }
 
+                if (_instrumentDataSource != null) {
+                    foreach (var bindingInstr in _instrumentDataSource) {
+                        bindingInstr.Dispose();
+                    }
+                }
+
                 this._instruments = null;
             }
             base.Dispose(disposing);
