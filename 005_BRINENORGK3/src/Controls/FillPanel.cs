@@ -122,6 +122,8 @@ namespace BRINENOR.GK3.Controls
         {
             this.Post(() =>
                 {
+                    // A null list means the panel was torn down before this posted work ran.
+                    if (this._fills == null) return;
                     switch (e.Action)
                     {
                         case NotifyCollectionChangedAction.Add:
