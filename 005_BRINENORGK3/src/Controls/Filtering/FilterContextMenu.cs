@@ -405,6 +405,12 @@ namespace BRINENOR.GK3.Controls.Filtering
                 // cannot be hidden; with two or more, the first two checked items are enabled
                 // again.
                 var checkables = dropDownItems.Cast<ToolStripMenuItem>().Where(x => x.Checked).Take(2).ToArray();
+                if (checkables.Length == 0)
+                {
+                    toolStripItem.Checked = true;
+                    column.Visible = true;
+                    checkables = new[] { toolStripItem };
+                }
                 bool canDisableItem = checkables.Length != 1;
                 checkables[0].Enabled = canDisableItem;
                 if (canDisableItem)
