@@ -501,9 +501,12 @@ namespace BRINENOR.GK3.Controls.Filtering
             var c = (InclusiveRangeFilterCriterion<decimal>) Criterion;
             // NumericUpDown throws ArgumentOutOfRangeException for a Value outside its Minimum and
             // Maximum. Any criterion set here must therefore lie within
-            // MinimumValue..MaximumValue.
-            _myPanel.RangeStart.Value = c.Minimum;
-            _myPanel.RangeEnd.Value = c.Maximum;
+            // MinimumValue..MaximumValue. A default criterion is not pushed into the boxes.
+            if ( c != default(InclusiveRangeFilterCriterion<decimal>) )
+            {
+                _myPanel.RangeStart.Value = c.Minimum;
+                _myPanel.RangeEnd.Value = c.Maximum;
+            }
 
             base.OnCriterionChanged( e );
         }
