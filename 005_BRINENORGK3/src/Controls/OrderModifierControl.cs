@@ -65,6 +65,7 @@ namespace BRINENOR.GK3.Controls
 				{
 					case 0:
 						lblInstrument.Text = "Instrument";
+						CheckElements();
 						break;
 
 					case 1:
@@ -99,6 +100,7 @@ namespace BRINENOR.GK3.Controls
 
 					case 2:
 						lblInstrument.Text = "Instrument";
+						CheckElements();
 						break;
 
 					default:
