@@ -141,12 +141,12 @@ namespace BRINENOR.GK3.Controls
 					break;
 				case PriceDisplayMode.Decimal:
 					price = instrument.GetPrice(this._currentValue.Decimal, RoundingOption.Default);
-					this.Text = price.Custom.ToString(CultureInfo.InvariantCulture);
+					this.Text = price.Custom.ToString(CultureInfo.CurrentCulture);
 					break;
 				default:
 					throw new InvalidOperationException();
 				}
-				this.Value = this.Instrument.GetPrice(PriceDecimal.Custom(0.0), RoundingOption.Exact);
+				this.Value = price;
 			}
 		}
 		[DesignerSerializationVisibility(DesignerSerializationVisibility.Hidden), Browsable(false), Bindable(true)]
@@ -341,7 +341,12 @@ namespace BRINENOR.GK3.Controls
 				{
 					// Decimal mode parses with the current culture, matching GetNumberText's
 					// output.
-					PriceDecimal value = PriceDecimal.Custom(double.Parse(this.Text));
+					double parsed;
+					if (!double.TryParse(this.Text, out parsed))
+					{
+						return;
+					}
+					PriceDecimal value = PriceDecimal.Custom(parsed);
 					// Typed values outside the limits are clamped, not rejected, unlike the Value
 					// setter which throws.
 					this.Value = this.Constrain(this.Instrument.GetPrice(value, RoundingOption.Default));
