@@ -526,7 +526,7 @@ namespace BRINENOR.GK3.Controls
                 var priceFunction = PriceFunction.Invoke();
                 // A non-finite result is shown as raw text such as NaN or Infinity instead of a
                 // formatted price.
-                if (priceFunction.IsFinite())
+                if (priceFunction.IsFinite() && _instrumentList.Primary != null)
                 {
                     var thr = _instrumentList.Primary.GetPrice(PriceDecimal.Custom(priceFunction), side).String;
                     lblTheoPrice.Text = thr;
