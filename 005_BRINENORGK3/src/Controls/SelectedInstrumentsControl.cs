@@ -38,6 +38,7 @@ namespace BRINENOR.GK3.Controls
                 if (_instrumentList != null)
                 {
                     _instrumentPairs.Clear();
+                    CurrentIndex = 0;
                     _instrumentList.References.CollectionChanged -= InstrumentList_CollectionChanged;
                 }
 
