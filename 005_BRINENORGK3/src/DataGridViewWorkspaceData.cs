@@ -61,8 +61,8 @@ namespace BRINENOR.GK3
 			DataGridViewColumn sortedColumn = dgv.SortedColumn;
 			if (sortedColumn != null)
 			{
-				// With no sorted column, _sortedColumnInfo keeps Index 0 and LoadTo would sort on
-				// the first column ascending.
+				// With no sorted column, _sortedColumnInfo stays default with Width 0, which no
+				// real column has, and LoadTo then skips the sort.
 				this._sortedColumnInfo = new DataGridViewWorkspaceData.ColumnInfo(dgv, dgv.SortedColumn);
 				SortOrder sortOrder = dgv.SortOrder;
 				if (sortOrder != SortOrder.Ascending)
@@ -146,7 +146,7 @@ namespace BRINENOR.GK3
 			if (bindingList != null && bindingList.SupportsSorting)
 			{
 				int index3 = this._sortedColumnInfo.Index;
-				if (index3 >= 0 && index3 < columns.Count)
+				if (this._sortedColumnInfo.Width > 0 && index3 >= 0 && index3 < columns.Count)
 				{
 					// A failed sort is written out and ignored so the rest of the layout still
 					// applies.
