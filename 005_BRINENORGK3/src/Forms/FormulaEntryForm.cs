@@ -44,7 +44,10 @@ namespace BRINENOR.GK3.Forms {
 		}
 
 		private void btnCancel_Click(object sender, EventArgs e) { Close(); }
-		private void FormulaEntryForm_FormClosed(object sender, FormClosedEventArgs e) { txtFormulaBox.ParserProvider.DisposeIfDisposable(); }
+		private void FormulaEntryForm_FormClosed(object sender, FormClosedEventArgs e) {
+			Formulae.ListChanged -= Formulae_ListChanged;
+			txtFormulaBox.ParserProvider.DisposeIfDisposable();
+		}
 
 		private void FormulaEntryForm_Load(object sender, EventArgs e) {
 			if(this.DesignMode) {
