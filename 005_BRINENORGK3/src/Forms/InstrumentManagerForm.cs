@@ -161,10 +161,9 @@ namespace BRINENOR.GK3.Forms
                         this.CheckForMatches();
                         break;
                     case NotifyCollectionChangedAction.Remove:
-                        // Any removal from the instrument collection closes the whole window
-                        // rather than removing individual rows. BeginInvoke defers the Close until
-                        // the current callback has finished.
-                        this.BeginInvoke(new Action(this.Close));
+                        // Any removal from the instrument collection removes the affected rows
+                        // from the form.
+                        this.RemoveOptions(e.OldItems);
                         break;
                 }
             });
