@@ -295,7 +295,11 @@ namespace BRINENOR.GK3.Forms
         /// </summary>
         private void SetAuditTrailVisibility(bool visible)
         {
-            if (_auditTrailForm.Visible == visible) return;
+            if (_auditTrailForm.Visible == visible)
+            {
+                ControlHelper.Post(this, () => UpdateAuditTrailButton(visible));
+                return;
+            }
             if (visible) DoUpdateAuditTrailLocation();
             _auditTrailForm.Visible = visible;
             if (visible)
@@ -518,9 +522,9 @@ namespace BRINENOR.GK3.Forms
         private void openWorkspaceDialog_FileOk(object sender, CancelEventArgs e)
         {
             btnOpenWorkspace.Enabled = false;
-            // The file is read and loaded on a pool thread, which keeps the UI responsive. Open
-            // stays disabled so loads cannot overlap, and it is re-enabled on both the failure and
-            // the success path.
+            // The file is read on a pool thread, which keeps the UI responsive, and the workspace
+            // is loaded on this form's thread. Open stays disabled so loads cannot overlap, and it
+            // is re-enabled on both the failure and the success path.
             Task.Factory.StartNew(() =>
             {
                 Stream fileStream;
@@ -552,7 +556,7 @@ namespace BRINENOR.GK3.Forms
                         WorkspaceData newWorkspace = (WorkspaceData)serializer.ReadObject(readStream);
                         BeginInvoke(new Action(ShowAuditTrail));
                         _logger.InfoFormat("Loading local workspace: {0}", openWorkspaceDialog.FileName);
-                        newWorkspace.Load();
+                        Invoke(new Action(newWorkspace.Load));
                     }
                     catch (Exception exception)
                     {
@@ -885,6 +889,11 @@ namespace BRINENOR.GK3.Forms
                     catch (Exception exception)
                     {
                         MessageBox.Show(this, "Could not save workspace: " + exception.Message);
+                        break;
+                    }
+                    if (msg != null)
+                    {
+                        MessageBox.Show(this, "Could not save workspace: " + msg);
                         break;
                     }
                     btnSaveWorkspace.Enabled = true;
