@@ -133,6 +133,7 @@ namespace BRINENOR.GK3.Forms
             CreatePrintableDataGridView();
 
             InitializePrintProvider();
+            printDialog.Document = printDocument;
             if (printDialog.ShowDialog(this) == System.Windows.Forms.DialogResult.OK)
             {
                 printDocument.Print();
@@ -194,6 +195,9 @@ namespace BRINENOR.GK3.Forms
                 {
                     if (i.Strike > max && i.Strike.HasValue) max = i.Strike.Value;
                     if (i.Strike < min && i.Strike.HasValue) min = i.Strike.Value;
+                }
+                foreach (CALRAREN.IInstrumentGreek i in greekInsts.Where(x=>x.Underlying == _underlying && x.Strike.HasValue))
+                {
                     if (i.Strike < interval && i.Strike > min && i.Strike.HasValue) interval = i.Strike.Value;
                 }
                 txtStrikeStart.Text = min.ToString();
@@ -367,7 +371,7 @@ namespace BRINENOR.GK3.Forms
         private void FillRows()
         {
             Int32 row = 0;
-            for (Double price = _priceStart; price <= _priceEnd; price += _priceInterval)
+            for (Double price = _priceStart; row < _rowCount; price = _priceStart + row * _priceInterval)
             {
                 // Slot 0 is the price label, and slots 1.._colCount are DataItems[row, i - 1].
                 Object[] items = new Object[_colCount+1];
@@ -593,7 +597,7 @@ namespace BRINENOR.GK3.Forms
 
         private void dgvVols_CellFormatting(Object sender, DataGridViewCellFormattingEventArgs e)
         {
-            if (e.ColumnIndex == descriptionDataGridViewTextBoxColumn.DisplayIndex)
+            if (e.ColumnIndex == descriptionDataGridViewTextBoxColumn.DisplayIndex && e.RowIndex >= 0)
             {
                 var vitem = (VolatilityDataItem)dgvVols.Rows[e.RowIndex].DataBoundItem;
                 // Puts are shaded so they can be told apart from calls of the same strike.
