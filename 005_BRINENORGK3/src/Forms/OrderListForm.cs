@@ -521,8 +521,8 @@ internal partial class OrderListForm : WorkspaceForm
         }
 
         /// <summary>
-        /// Keeps the existing grid item and swaps the order it shows. The map entry stays keyed by
-        /// the old order.
+        /// Keeps the existing grid item and swaps the order it shows. The map entry is moved to
+        /// the new order.
         /// </summary>
         private void InvalidateOrder(Order oldOrder, Order newOrder)
         {
@@ -530,6 +530,8 @@ internal partial class OrderListForm : WorkspaceForm
             if (OrderItemMap.TryGetValue(oldOrder, out item))
             {
                 item.Order = newOrder;
+                OrderItemMap.Remove(oldOrder);
+                OrderItemMap[newOrder] = item;
             }
         }
 
@@ -712,7 +714,7 @@ internal partial class OrderListForm : WorkspaceForm
         private void dataGridView_CellContextMenuStripNeeded(object sender, DataGridViewCellContextMenuStripNeededEventArgs e)
         {
             // Only column headers (row -1) get the filter menu. Data cells get none.
-            if (e.RowIndex != -1) { return; }
+            if (e.RowIndex != -1 || e.ColumnIndex == -1) { return; }
 
             var columnIndex = e.ColumnIndex;
             var column = dataGridView.Columns[columnIndex];
