@@ -142,6 +142,7 @@ namespace BRINENOR.GK3.Forms {
             // _order is read once, so every case uses the same order even if Order is reassigned
             // while the handler runs.
             var order = _order;
+            if ( order == null ) return;
             switch ( e.PropertyName ) {
                 case StatusPropertyName:
                 case IsStalePropertyName:
