@@ -68,9 +68,13 @@ namespace BRINENOR.GK3.Forms
 			txtName.ForeColor = Color.Black;
 			using (flpLegs.SuspendLayoutBlock())
 			{
-				flpLegs.Controls.Clear();
+				UpdateNoLegsSelectedVisible(UpdateNoLegsSelectedVisibleType.Adding);
 				foreach (var leg in spreadInstrument.Legs.Select(leg => new LegControl(leg)))
+				{
+					leg.RemoveClicked += legControl_RemoveClicked;
+					leg.PriceMultiplierChanged += Leg_PriceMultiplierChanged;
 					flpLegs.Controls.Add(leg);
+				}
 			}
 			UpdateDecimalPlaces();
 			var decimals = spreadInstrument.NativeDecimals;
