@@ -283,6 +283,7 @@ namespace BRINENOR.GK3.Forms
 			#endregion
 
 			// Loop through the order boxes and transform them back into orders
+			var pendingAdds = new List<Action>();
 			foreach (var box in RegularOrderBoxes)
 			{
 				var order = box.GetOrder();
@@ -293,7 +294,7 @@ namespace BRINENOR.GK3.Forms
 					return;
 				}
 
-				_formulaStrategy.AddOrder(order);
+				pendingAdds.Add(() => _formulaStrategy.AddOrder(order));
 			}
 
 			foreach (var box in EventOrderBoxes)
@@ -306,8 +307,11 @@ namespace BRINENOR.GK3.Forms
 					return;
 				}
 
-				_formulaStrategy.AddEventOrder(order);
+				pendingAdds.Add(() => _formulaStrategy.AddEventOrder(order));
 			}
+
+			foreach (var add in pendingAdds)
+				add();
 
 			// Set the strategy's name
 			_formulaStrategy.Name = txtName.Text;
