@@ -163,7 +163,10 @@ namespace BRINENOR.GK3.Forms
                     // The list kept from subscription time is used, so the handler is removed from
                     // the same list it was added to even if the strategy's Instruments has since
                     // been replaced.
-                    this._instrumentList.PrimaryChanged -= this.InstrumentList_PrimaryChanged;
+                    if (this._instrumentList != null)
+                    {
+                        this._instrumentList.PrimaryChanged -= this.InstrumentList_PrimaryChanged;
+                    }
                 }
 
                 this._strategy = value;
@@ -284,7 +287,19 @@ namespace BRINENOR.GK3.Forms
 
                 case "Instruments":
                 {
-                    this.Instrument = this.Strategy.Instruments != null ? this.Strategy.Instruments.Primary : null;
+                    if (this._instrumentList != null)
+                    {
+                        this._instrumentList.PrimaryChanged -= this.InstrumentList_PrimaryChanged;
+                    }
+
+                    this._instrumentList = this.Strategy.Instruments;
+
+                    if (this._instrumentList != null)
+                    {
+                        this._instrumentList.PrimaryChanged += this.InstrumentList_PrimaryChanged;
+                    }
+
+                    this.Instrument = this._instrumentList != null ? this._instrumentList.Primary : null;
                 }
                 break;
             }
