@@ -140,12 +140,12 @@ namespace BRINENOR.GK3.Forms
                 return;
             }
 
-            // The ID is looked up by name, so the first workspace with a matching name wins, and
-            // the ID stays 0 if no name matches.
+            // The ID is looked up from the workspace behind the selected row, and the ID stays 0
+            // if no workspace matches.
             int selectedWorkspaceID = 0;
             for ( int i = 0; i < _myWorkspaceArray.Count(); i++ )
             {
-                if ( !_myWorkspaceArray[i].name.Equals( workspaceName ) )
+                if ( !ReferenceEquals( _myWorkspaceArray[ i ], lvMyWorkspaces.SelectedItems[ 0 ].Tag ) )
                 {
                     continue;
                 }
@@ -445,6 +445,7 @@ namespace BRINENOR.GK3.Forms
                 {
                     dgvSharedWorkspaces.Rows[ _selectedRow ].Selected = true;
                 }
+                _selectionChanging = false;
 
                 return;
             }
@@ -454,8 +455,7 @@ namespace BRINENOR.GK3.Forms
                 return;
             }
 
-            // The flag is cleared only on the first selection change after the worker has
-            // finished.
+            // The flag is also cleared on a selection change after the worker has finished.
             _selectionChanging = false;
 
             if ( dgvSharedWorkspaces.SelectedRows.Count > 0 )
