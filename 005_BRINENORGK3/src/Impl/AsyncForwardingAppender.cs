@@ -66,6 +66,9 @@ namespace BRINENOR.GK3.Impl
             lock (_appenderLock) {
                 if (_appenderAttachedImpl == null) {
                     _appenderAttachedImpl = new AppenderAttachedImpl();
+                    lock (_shutdownMutex) {
+                        _shutdownInvoked = false;
+                    }
 
                     // Start thread that actually calls appenders, but only when there are appenders included.
                     _thread = new Thread(RunThread) {
@@ -100,9 +103,11 @@ namespace BRINENOR.GK3.Impl
             lock (_appenderLock) {
                 if (_appenderAttachedImpl == null)
                     return;
-                // Stopping the thread is one-way: once _shutdownInvoked is set it never resets, so
-                // appenders added later start a new thread that exits on its first wake-up.
+                // Waits for the worker to exit, so appenders added later start a new thread
+                // with _shutdownInvoked cleared.
                 StopThread();
+                if (_thread != null && _thread != Thread.CurrentThread)
+                    _thread.Join();
                 _appenderAttachedImpl.RemoveAllAppenders();
                 _appenderAttachedImpl = null;
             }
