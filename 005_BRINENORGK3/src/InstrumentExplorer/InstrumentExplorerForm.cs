@@ -62,15 +62,15 @@ namespace BRINENOR.GK3.InstrumentExplorer
                 .OrderBy((x) => x.Name)
                 .Cast<object>().ToArray());
 
-            // When nothing was chosen, the first adapter by name becomes the default. An empty
-            // list leaves the selection null.
-            if (selected == null && cmbAdapter.Items.Count > 0)
+            // When nothing was chosen, or the chosen adapter is gone, the first adapter by name
+            // becomes the default. An empty list leaves the selection null.
+            if ((selected == null || !cmbAdapter.Items.Contains(selected)) && cmbAdapter.Items.Count > 0)
                 selected = cmbAdapter.Items[0];
 
             cmbAdapter.SelectedItem = selected;
 
-            // If the previous adapter is gone from the new list, SelectedItem stays null and
-            // differs from selected, so the handler is called directly.
+            // If the previous adapter is gone and the new list is empty, SelectedItem stays null
+            // and differs from selected, so the handler is called directly.
             if (cmbAdapter.SelectedItem != selected)
             {
                 cmbAdapter_SelectedIndexChanged(cmbAdapter, EventArgs.Empty);
@@ -80,7 +80,10 @@ namespace BRINENOR.GK3.InstrumentExplorer
         private void cmbAdapter_SelectedIndexChanged(object sender, EventArgs e)
         {
             if (cmbAdapter.SelectedItem == null)
+            {
+                instrumentExplorer.Adapter = null;
                 return;
+            }
 
             instrumentExplorer.Adapter = (((AdapterInfo)cmbAdapter.SelectedItem)?.Runtime.Adapter);
         }
