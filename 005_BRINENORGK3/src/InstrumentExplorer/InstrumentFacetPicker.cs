@@ -48,6 +48,7 @@ namespace BRINENOR.GK3.InstrumentExplorer
                     dlvItems.EmptyListMsg = "Waiting on " + _facet.AdapterInfo.Name + " for matching " + _facet.NamePlural.ToLower();
                     dlvcFacet.Text = _facet.Name;
 
+                    _list.Clear();
                     _facet.Subscribe(_instrumentFacetConsumer);
                 }
             }
