@@ -266,9 +266,14 @@ namespace BRINENOR.GK3
 			/// </summary>
 			public void RemoveFromList()
 			{
-				if (_node == null) return;
-				lock (_owner._playingSoundsListLock) _owner._playingSounds.Remove(_node);
-				_node = null;
+				var owner = _owner;
+				if (owner == null) return;
+				lock (owner._playingSoundsListLock)
+				{
+					if (_node == null) return;
+					if (_node.List == owner._playingSounds) owner._playingSounds.Remove(_node);
+					_node = null;
+				}
 			}
 
 			#endregion
