@@ -117,7 +117,7 @@ namespace BRINENOR.GK3.Strategies
                     {
                         _intervalFunction = GKParser.Parser.Parse(_intervalFormula);
                         // The interval is kept at least 1 tick so ladder levels never share a
-                        // price. UpdateFormulaValues recomputes it with rounding and without this
+                        // price. UpdateFormulaValues recomputes it with rounding and the same
                         // floor.
                         Interval = Math.Max(1/*enforce the min interval*/, (int)_intervalFunction());
                     }
@@ -481,7 +481,7 @@ namespace BRINENOR.GK3.Strategies
                 LotSize = (uint)Math.Round(_lotSizeFunction(), MidpointRounding.AwayFromZero);
 
             if (_intervalFunction != null)
-                Interval = (int)Math.Round(_intervalFunction(), MidpointRounding.AwayFromZero);
+                Interval = Math.Max(1/*enforce the min interval*/, (int)Math.Round(_intervalFunction(), MidpointRounding.AwayFromZero));
 
             if (_profitTargetFunction != null)
                 ProfitTarget = (int)Math.Round(_profitTargetFunction(), MidpointRounding.AwayFromZero);
@@ -676,10 +676,10 @@ namespace BRINENOR.GK3.Strategies
                     order.SwapWith(match);
                     ordersNeedingNewHomes.Remove(newPrice, match);
                     ordersNeedingNewHomes.Remove(orgPrice, order);
-                    // Both orders are recorded again under newPrice so that a later level whose
-                    // target is the same price can still find a candidate.
+                    // Both orders are recorded again under their current prices so that a later
+                    // level whose target is one of those prices can still find a candidate.
                     ordersNeedingNewHomes.Add(newPrice, order);
-                    ordersNeedingNewHomes.Add(newPrice, match);
+                    ordersNeedingNewHomes.Add(orgPrice, match);
                 }
             }
 
