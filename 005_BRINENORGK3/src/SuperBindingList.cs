@@ -211,7 +211,7 @@ namespace BRINENOR.GK3
                         {
                                 // The universal test comes first in AndAlso, so the per-property
                                 // checks run only for items it accepts.
-                                var universalFilterExpr = Expression.Call(Expression.Constant(_universalFilterFunction.Target), _universalFilterFunction.Method, paramExpr);
+                                var universalFilterExpr = Expression.Call(_universalFilterFunction.Target == null ? null : Expression.Constant(_universalFilterFunction.Target), _universalFilterFunction.Method, paramExpr);
                                 if (lambdaExpression != null)
                                 {
                                         lambdaExpression = Expression.AndAlso(universalFilterExpr, lambdaExpression);
@@ -523,7 +523,7 @@ namespace BRINENOR.GK3
                         comparer.Comparer = e.Comparer ?? comparer.GetDefaultComparer();
 
                         // apply the sort direction
-                        IComparer<T> applyComparer = direction == ListSortDirection.Descending ? new NegateComparer<T>(comparer) : (IComparer<T>)comparer;
+                        IComparer<T> applyComparer = direction == ListSortDirection.Ascending ? new NegateComparer<T>(comparer) : (IComparer<T>)comparer;
                         items.Sort(applyComparer);
 
                         // The sorted order is written back without item events, and the grid is
@@ -635,6 +635,7 @@ namespace BRINENOR.GK3
                 {
                         _filteredInList.Clear();
                         _fullList.Clear();
+                        _filteredOutSet.Clear();
                 }
 
                 public bool Contains(object value)
@@ -644,7 +645,8 @@ namespace BRINENOR.GK3
 
                 public int IndexOf(object value)
                 {
-                        return _filteredInList.IndexOf((T)value);
+                        int index = _filteredInList.IndexOf((T)value);
+                        return index < 0 ? index : FlipIndex(index);
                 }
 
                 public void Insert(int index, object value)
@@ -745,7 +747,7 @@ namespace BRINENOR.GK3
 
                 public int IndexOf(T item)
                 {
-                        return _filteredInList.IndexOf(item);
+                        return IndexOf((object) item);
                 }
 
                 void IList<T>.Insert(int index, T item)
