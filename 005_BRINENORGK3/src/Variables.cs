@@ -105,8 +105,9 @@ namespace BRINENOR.GK3
 			if (instrument == InstrumentList.Primary) instVar = _primary;
 			else
 			{
-				// IndexOf may be -1 here; the count check that follows does not guard against it.
+				// Ignores instruments that are neither the primary nor a current reference.
 				var refIndex = InstrumentList.References.IndexOf(instrument);
+				if (refIndex < 0) return;
 				// Instrument List changed! It'll also get updated
 				if (InstrumentList.References.Count != _references.Count) return;
 				instVar = _references[refIndex];
