@@ -234,7 +234,7 @@ namespace BRINENOR.CALRAREN
         {
             // An array's own GetEnumerator is non-generic. Skip(0) yields a generic
             // IEnumerator<Facet> over the same elements.
-            return _items.Skip(0).GetEnumerator();
+            return (_items ?? new Facet[0]).Skip(0).GetEnumerator();
         }
         System.Collections.IEnumerator System.Collections.IEnumerable.GetEnumerator()
         {
