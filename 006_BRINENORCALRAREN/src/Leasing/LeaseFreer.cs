@@ -14,6 +14,7 @@ namespace BRINENOR.CALRAREN.Leasing
         private readonly List<ILeaseRoot> _unfreeable;
         private readonly List<LeasedReference> _leasedReferences;
         private bool _disposed;
+        private bool _lockFailed;
 
         internal LeaseFreer(IReferenceTenant tenant)
         {
@@ -23,9 +24,10 @@ namespace BRINENOR.CALRAREN.Leasing
 
             try
             {
-                // If any store cannot be entered nothing is collected, so Free then releases no
-                // leases and IsFreeable still reports true.
-                if (LockAll(tenant))
+                // If any store cannot be entered nothing is collected, so the freer reports
+                // itself unfreeable.
+                _lockFailed = !LockAll(tenant);
+                if (!_lockFailed)
                 {
                     var store = tenant.LeaseStore;
 
@@ -46,9 +48,9 @@ namespace BRINENOR.CALRAREN.Leasing
             }
             finally
             {
-                // When some lease is unfreeable the locks are released at once, because Free will
-                // throw and never release them.
-                if (_unfreeable.Count != 0)
+                // When some lease is unfreeable or a store could not be entered the locks are
+                // released at once, because Free will throw and never release them.
+                if (_unfreeable.Count != 0 || _lockFailed)
                 {
                     ExitLocks();
                 }
@@ -113,7 +115,7 @@ namespace BRINENOR.CALRAREN.Leasing
         /// </summary>
         public void Free()
         {
-            if (_unfreeable.Count != 0)
+            if (_unfreeable.Count != 0 || _lockFailed)
                 throw new InvalidOperationException("Cannot free lease");
             if (_disposed)
                 throw new ObjectDisposedException(GetType().Name);
@@ -133,6 +135,6 @@ namespace BRINENOR.CALRAREN.Leasing
             get { return _unfreeable.AsReadOnly(); }
         }
 
-        public bool IsFreeable { get { return _unfreeable.Count == 0; } }
+        public bool IsFreeable { get { return _unfreeable.Count == 0 && !_lockFailed; } }
     }
 }
