@@ -58,7 +58,7 @@ namespace BRINENOR.CALRAREN.Leasing
 
         public override int GetHashCode()
         {
-            return HashCodeHelper.GetHashCodeShallow(_leasedReference);
+            return _leasedReference.GetHashCode();
         }
 
         public override bool Equals(object obj)
