@@ -124,12 +124,13 @@ namespace BRINENOR.CALRAREN
             {
                 _logger.DebugFormat("AddOrder called for {0}", order);
                 OrderData orderData = new OrderData();
-                // On a duplicate, the stored entry is kept and the fresh orderData is used only
-                // for this call. Working volume for that order may then be counted again.
+                // On a duplicate, the stored entry is kept and used, so only the difference in
+                // working volume is applied.
                 if (!_orderDatas.TryAdd(order, orderData))
                 {
                     // One way this happens is a duplicate order callback for the same order.
                     _logger.ErrorFormat("Failed to add order {0}", order);
+                    orderData = _orderDatas[order];
                 }
                 UpdateOrderPNL(order, order.WorkingQuantity, orderData);
             }
