@@ -376,7 +376,7 @@ namespace BRINENOR.CALRAREN
 			// returns the price string unchanged.
 			if (format != null && format.Length == 1 && format[0] == 'd')
 				return _priceDecimal.ToString(formatProvider);
-			return _priceString.ToString(formatProvider);
+			return _priceString;
 		}
 
 		private static void ThrowIfNotSameInstrument(ref Price price1, ref Price price2)
