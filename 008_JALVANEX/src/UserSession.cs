@@ -26,7 +26,7 @@ namespace JALVANEX
         private static void StartTrusting()
         {
             ServicePointManager.ServerCertificateValidationCallback+= requireValidCertificate;
-            ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls;
+            ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls | SecurityProtocolType.Tls12;
         }
 
         private static void StopTrusting()
