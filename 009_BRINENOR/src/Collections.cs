@@ -4,6 +4,7 @@ using System.Collections.Generic;
 using System.Collections.ObjectModel;
 using System.Collections.Specialized;
 using System.Linq;
+using System.Runtime.Serialization;
 using System.Threading;
 
 namespace BRINENOR
@@ -18,13 +19,15 @@ namespace BRINENOR
         // Const Fields: Nil
 
         // Readonly Fields
-        private readonly ThreadLocal<SimpleMonitor> _monitor = new ThreadLocal<SimpleMonitor>(() => new SimpleMonitor());
+        [NonSerialized]
+        private ThreadLocal<SimpleMonitor> _monitor = new ThreadLocal<SimpleMonitor>(() => new SimpleMonitor());
         /// <summary>
         /// One lock guards both the items and event raising: writers take an upgradeable read lock,
         /// write under an inner write lock, then notify while still holding the upgradeable lock,
         /// so no other writer can change the list before subscribers see it.
         /// </summary>
-        private readonly ReaderWriterLockSlim _locker = new ReaderWriterLockSlim();
+        [NonSerialized]
+        private ReaderWriterLockSlim _locker = new ReaderWriterLockSlim();
         /// <summary>
         /// Handed out through ConsumerManager so callers can read and subscribe without getting the
         /// mutating Collection API.
@@ -108,6 +111,13 @@ namespace BRINENOR
         // Indexers: Nil
 
         // Methods
+
+        [OnDeserialized]
+        private void OnDeserialized(StreamingContext context)
+        {
+            _monitor = new ThreadLocal<SimpleMonitor>(() => new SimpleMonitor());
+            _locker = new ReaderWriterLockSlim();
+        }
 
         private void CopyFrom(IEnumerable<T> collection)
         {
@@ -393,6 +403,7 @@ namespace BRINENOR
 
         // Nested types
 
+        [Serializable]
         public struct Consumer
         {
             // Const Fields: Nil
