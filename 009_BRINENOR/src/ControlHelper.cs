@@ -42,7 +42,11 @@ namespace BRINENOR
             if (@this == null)
                 throw new NullReferenceException();
 
-            return @this.FindForm().PointToScreen(@this.ClientOffset(p));
+            Form outerForm = @this.FindForm();
+            while (outerForm.Parent != null && outerForm.Parent.FindForm() != null)
+                outerForm = outerForm.Parent.FindForm();
+
+            return outerForm.PointToScreen(@this.ClientOffset(p));
         }
 
         public static Point CenterOffset(this Control @this)
