@@ -43,8 +43,14 @@ namespace BRINENOR
         ~DisposeList()
         {
             // Runs on the finalizer thread, so members may already have been finalized, and an
-            // aggregate exception thrown here ends the process.
-            if (!_disposed) Dispose();
+            // aggregate exception is caught here so that it cannot end the process.
+            try
+            {
+                if (!_disposed) Dispose();
+            }
+            catch (AggregateException)
+            {
+            }
         }
 
         public Boolean Add(IDisposable d)
