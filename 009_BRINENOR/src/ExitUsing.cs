@@ -57,7 +57,7 @@ namespace BRINENOR
         /// </summary>
         public void Add(Action x)
         {
-            // Add and Remove can leave _exit null, and Dispose then throws NullReferenceException.
+            // Add and Remove can leave _exit null, and Dispose then runs no action.
             _exit += x;
         }
 
@@ -74,7 +74,10 @@ namespace BRINENOR
         /// </summary>
         public void Dispose()
         {
-            _exit();
+            if(_exit != null)
+            {
+                _exit();
+            }
         }
     }
 }
