@@ -209,9 +209,11 @@ namespace BRINENOR.GK3
                                         }
                                         else
                                         {
-                                            // This mutates the set passed in by the first
-                                            // ChangeItem call for this item.
-                                            bufferedChanges.UnionWith(changedProperties);
+                                            // The merged properties go into a new set, so the set
+                                            // passed in by the caller is left as it was.
+                                            HashSet<string> mergedChanges = new HashSet<string>(bufferedChanges);
+                                            mergedChanges.UnionWith(changedProperties);
+                                            _bufferedChanges[item] = mergedChanges;
                                             shouldEmit = true;
                                         }
                                     }
