@@ -31,7 +31,12 @@ namespace BRINENOR
             public Handle(Dispatcher dispatcher)
             {
                 _dispatcher = dispatcher;
-                _dispatcher.ShutdownFinished += _dispatcher_ShutdownFinished;
+                WeakReference weakSelf = new WeakReference(this);
+                _dispatcher.ShutdownFinished += (sender, e) =>
+                {
+                    Handle self = weakSelf.Target as Handle;
+                    if (self != null) self._dispatcher_ShutdownFinished(sender, e);
+                };
             }
 
             private void _dispatcher_ShutdownFinished(Object sender, EventArgs e)
