@@ -348,9 +348,8 @@ namespace BRINENOR
             
             // try to load the type
             @this = Type.GetType(@this.AssemblyQualifiedName);
-            // Type.GetType returns null if loading fails, and in that case IsReflectionOnly throws
-            // NullReferenceException.
-            return (IsReflectionOnly(@this)) ? null : @this;
+            // Type.GetType returns null if loading fails, and in that case null is returned.
+            return (@this == null || IsReflectionOnly(@this)) ? null : @this;
         }
 
         #endregion
