@@ -198,9 +198,8 @@ namespace BRINENOR.SpreadBandit
             // don't throw on non-accepted types; just return false
             try
             {
-                // Only a boxed KeyValuePair of OrderID and Order passes this cast. Anything else,
-                // including a bare OrderID key, yields false.
-                return Contains( (KeyValuePair<OrderID, Order>)item );
+                // Only an OrderID key passes this cast. Anything else yields false.
+                return ContainsKey( (OrderID)item );
             }
             catch( InvalidCastException )
             {
