@@ -276,6 +276,7 @@ namespace BRINENOR.SpreadBandit.@internal {
 			// other managed objects, so it only drops the pointer, which turns later events into
 			// no-ops.
 			if ( disposing ) {
+				ReleaseOwner();
 				UnsubscribeAll();
 			} else {
 				ReleaseOwner();
