@@ -64,10 +64,13 @@ namespace BRINENOR.GK3.Adapters.XTAPI_Adapter
             var identifier = Instrument.Identifier;
 
             var instrObj = new TTInstrObj();
-            instrObj.Exchange = identifier[0].Identifier;
-            instrObj.ProdType = identifier[1].Identifier;
-            instrObj.Product = identifier[2].Identifier;
-            instrObj.Contract = identifier[3].Identifier;
+            if (identifier.Count == 4)
+            {
+                instrObj.Exchange = identifier[0].Identifier;
+                instrObj.ProdType = identifier[1].Identifier;
+                instrObj.Product = identifier[2].Identifier;
+                instrObj.Contract = identifier[3].Identifier;
+            }
             // Implied prices are kept separate from direct prices, which the depth reading uses as
             // separate arrays.
             instrObj.MergeImpliedsIntoDirect = 0;
