@@ -295,7 +295,7 @@ namespace BRINENOR.GK3.Controls
         {
             // A header click has row index -1, and only headers get the filter menu. A new menu is
             // built each time so it shows the column's current criteria.
-            if (e.RowIndex != -1) return;
+            if (e.RowIndex != -1 || e.ColumnIndex == -1) return;
             int columnIndex = e.ColumnIndex;
             var column = dgvFills.Columns[columnIndex];
             this._filterContextMenu = new FilterContextMenu<FillPanelDataItem>(this._fills, column, this.dgvFills,
