@@ -46,6 +46,7 @@ namespace GK3.Tests
         public void TernaryPicksABranch()
         {
             Assert.Equal(20, Evaluate("1 > 2 ? 10 : IsNaN(NaN) ? 20 : 30"));
+            Assert.Equal(10, Evaluate("IsNum(0) ? 10 : 20"));
         }
 
         [Fact]

@@ -499,6 +499,11 @@ namespace GK3.Tests
             Assert.Equal(ListChangedType.ItemDeleted, told.Single().ListChangedType);
             Assert.Equal(1, told.Single().NewIndex);
             Assert.Equal(new[] { c, a }, Shown(list));
+
+            // a sort shows the rows in its direction, and a row's index is where it is shown
+            list.ApplySort(TypeDescriptor.GetProperties(typeof(FilterRow))["Name"], ListSortDirection.Ascending);
+            Assert.Equal(new[] { a, c }, Shown(list));
+            Assert.Equal(0, list.IndexOf(a));
         }
 
         /// <summary>The rows as the grid shows them, newest first.</summary>

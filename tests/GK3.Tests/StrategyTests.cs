@@ -158,6 +158,30 @@ namespace GK3.Tests
         }
 
         [Fact]
+        public void BookStackerKeepsItsLevelsATickApartWhenItsIntervalComesToNothing()
+        {
+            var strategy = NewBookStacker("100", false);
+            strategy.IntervalFormula = "0";
+            Enable(strategy, 4);
+            Assert.Equal(new[] { "Buy 1 @ 99.75", "Buy 1 @ 99.50", "Sell 1 @ 100.25", "Sell 1 @ 100.50" }, Live());
+        }
+
+        [Fact]
+        public void BookStackerHandsOnTheOrderItSwappedAwayToALaterLevel()
+        {
+            var strategy = NewBookStacker("Primary.Bid", false);
+            strategy.OrderCount = 3;
+            Enable(strategy, 6);
+            var buys = new[] { Working(Side.Buy, "99.75"), Working(Side.Buy, "99.50"), Working(Side.Buy, "99.25") };
+
+            // a tick up: the bids at 99.75 and 99.50 stay, each taking the level below its own, and
+            // only the lowest is moved to the top
+            Quote(100.25, 100.50);
+            WaitFor(() => buys[2].IsPending, "the replace");
+            Assert.False(buys[0].IsPending || buys[1].IsPending);
+        }
+
+        [Fact]
         public void BookStackerBuiltInItsFormIsEditedAfterTheFormHasClosed()
         {
             var builder = new BookStackerForm();

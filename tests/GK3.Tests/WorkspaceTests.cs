@@ -138,6 +138,7 @@ namespace GK3.Tests
             Assert.Equal("GK3 - desk", opened["title"]);
             Assert.Equal("", opened["listed after delete"]);
             Assert.Equal("0", opened["workspaces on the server"]);
+            Assert.Equal("Could not save workspace: No such workspace of yours.", opened["saved after delete"]);
         }
 
         [Fact]
@@ -697,6 +698,9 @@ namespace GK3.Tests
             string error;
             _seen["workspaces on the server"] = Program.UserSession.GetWorkspaceList(out error).Length.ToString();
             Click(central, "Close");
+            // saving over the deleted workspace says why it could not
+            Later(() => Handle(_main, "btnSaveWorkspace_Click"));
+            _seen["saved after delete"] = MessageText();
         }
 
         public void Share()
