@@ -99,17 +99,17 @@ namespace BRINENOR.GK3
 			}).ToList<DataGridViewWorkspaceData.ColumnInfo>();
 			DataGridViewColumnCollection columns = dgv.Columns;
 			int count = columns.Count;
-			int num = 0;
+			int nextDisplayIndex = 0;
 			for (int i = 0; i < list.Count; i++)
 			{
 				DataGridViewWorkspaceData.ColumnInfo value = list[i];
 				int index = value.Index;
 				if (index < count && index >= 0)
 				{
-					int num2 = num++;
-					if (value.DisplayIndex != num2)
+					int displayIndex = nextDisplayIndex++;
+					if (value.DisplayIndex != displayIndex)
 					{
-						value.DisplayIndex = num2;
+						value.DisplayIndex = displayIndex;
 						list[i] = value;
 					}
 				}
@@ -118,41 +118,41 @@ namespace BRINENOR.GK3
 			// place.
 			foreach (DataGridViewWorkspaceData.ColumnInfo columnInfo in list)
 			{
-				int index2 = columnInfo.Index;
-				if (index2 < count && index2 >= 0)
+				int columnIndex = columnInfo.Index;
+				if (columnIndex < count && columnIndex >= 0)
 				{
-					DataGridViewColumn dataGridViewColumn = columns[index2];
+					DataGridViewColumn dataGridViewColumn = columns[columnIndex];
 					dataGridViewColumn.DisplayIndex = columnInfo.DisplayIndex;
 					dataGridViewColumn.Visible = columnInfo.Visible;
 					dataGridViewColumn.Width = columnInfo.Width;
 				}
 			}
-			DataGridViewWorkspaceData.ColumnInfo columnInfo2 = list.LastOrDefault(delegate(DataGridViewWorkspaceData.ColumnInfo x)
+			DataGridViewWorkspaceData.ColumnInfo lastFrozen = list.LastOrDefault(delegate(DataGridViewWorkspaceData.ColumnInfo x)
 			{
 				return x.LastFrozenColumn;
 			});
-			if (columnInfo2.LastFrozenColumn)
+			if (lastFrozen.LastFrozenColumn)
 			{
-				int index4 = columnInfo2.Index;
+				int frozenIndex = lastFrozen.Index;
 				// When the saved column is gone, the grid's last column is frozen instead.
-				DataGridViewColumn dataGridViewColumn3 = (index4 < columns.Count) ? columns[index4] : columns.GetLastColumn(DataGridViewElementStates.None, DataGridViewElementStates.None);
-				if (dataGridViewColumn3 != null)
+				DataGridViewColumn frozenColumn = (frozenIndex < columns.Count) ? columns[frozenIndex] : columns.GetLastColumn(DataGridViewElementStates.None, DataGridViewElementStates.None);
+				if (frozenColumn != null)
 				{
-					dataGridViewColumn3.Frozen = true;
+					frozenColumn.Frozen = true;
 				}
 			}
 			IBindingList bindingList = dgv.DataSource as IBindingList;
 			// Grid.Sort on a bound grid needs a source that can sort.
 			if (bindingList != null && bindingList.SupportsSorting)
 			{
-				int index3 = this._sortedColumnInfo.Index;
-				if (this._sortedColumnInfo.Width > 0 && index3 >= 0 && index3 < columns.Count)
+				int sortedIndex = this._sortedColumnInfo.Index;
+				if (this._sortedColumnInfo.Width > 0 && sortedIndex >= 0 && sortedIndex < columns.Count)
 				{
 					// A failed sort is written out and ignored so the rest of the layout still
 					// applies.
 					try
 					{
-						dgv.Sort(columns[index3], this._sortDirection);
+						dgv.Sort(columns[sortedIndex], this._sortDirection);
 					}
 					catch
 					{
