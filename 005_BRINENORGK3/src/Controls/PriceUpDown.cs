@@ -170,10 +170,10 @@ namespace BRINENOR.GK3.Controls
 				}
 				// A value of another instrument skips the limit checks and switches Instrument to
 				// it, which clears both limits.
-				bool flag = this._currentValue.Instrument != value.Instrument;
+				bool otherInstrument = this._currentValue.Instrument != value.Instrument;
 				if (this._currentValue.IsValid)
 				{
-					if (flag)
+					if (otherInstrument)
 					{
 						this._currentValue = value;
 						this.Instrument = this._currentValue.Instrument;

@@ -497,11 +497,11 @@ namespace BRINENOR.GK3.Forms
                     DataContractSerializer serializer = CreateDataContractSerializer;
                     try
                     {
-                        WorkspaceData wCorkspace = (WorkspaceData)serializer.ReadObject(stream);
+                        WorkspaceData workspace = (WorkspaceData)serializer.ReadObject(stream);
                         BeginInvoke(new Action(ShowAuditTrail));
                         _logger.InfoFormat("Loading remote workspace: {0}",
                             _workspaceCentralForm.Workspace.name);
-                        wCorkspace.Load(); // has to be called from MainForm's STAThread because of DDE
+                        workspace.Load(); // has to be called from MainForm's STAThread because of DDE
                     }
                     catch (Exception exception)
                     {

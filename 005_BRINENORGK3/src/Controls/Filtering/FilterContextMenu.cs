@@ -459,7 +459,7 @@ namespace BRINENOR.GK3.Controls.Filtering
         {
             // The empty-values setting is saved first and restored after the criteria are rebuilt,
             // so removing the filter does not lose it.
-            bool flag = _underlyingSource.GetIncludeNullValues(_column.PropertyName);
+            bool includeNullValues = _underlyingSource.GetIncludeNullValues(_column.PropertyName);
             _underlyingSource.RemoveFilter(_column.PropertyName);
             foreach (IFilterControl filterControl in this.contextMenuStrip.Items.OfType<IFilterControl>())
             {
@@ -470,7 +470,7 @@ namespace BRINENOR.GK3.Controls.Filtering
                     _underlyingSource.AddFilter(_column.PropertyName, filterControl.Criterion);
                 }
             }
-            _underlyingSource.SetIncludeNullValues(_column.PropertyName, flag);
+            _underlyingSource.SetIncludeNullValues(_column.PropertyName, includeNullValues);
             _underlyingSource.ApplyFilter();
             if (this._underlyingSource.PropertyIsFiltered(_column.PropertyName))
             {
