@@ -693,11 +693,11 @@ namespace BRINENOR.GK3.Strategies
                 {
                     // A non-null result is the failure text. Returning after Disable leaves the
                     // remaining levels unprocessed.
-                    var whyYoLiE = order.UpdateOrder(levelItem.NewPrice, levelItem.OldQuantity);
-                    if (whyYoLiE == null)
+                    var failure = order.UpdateOrder(levelItem.NewPrice, levelItem.OldQuantity);
+                    if (failure == null)
                         continue;
                     // we just lost our orders
-                    Disable(whyYoLiE);
+                    Disable(failure);
                     return;
                 }
             }
@@ -712,10 +712,10 @@ namespace BRINENOR.GK3.Strategies
                 if (orderQuantity == order.Quantity)
                     continue;
                 {
-                    var whyghodwhy = order.UpdateOrder(orderQuantity);
-                    if (whyghodwhy == null)
+                    var failure = order.UpdateOrder(orderQuantity);
+                    if (failure == null)
                         continue;
-                    Disable(whyghodwhy);
+                    Disable(failure);
                     return;
                 }
             }
