@@ -184,19 +184,20 @@ namespace BRINENOR.GK3.Forms
                     return;
                 }
 
-                // Strikes are scanned for min, max and the next strike above min. For example,
-                // strikes 100, 105 and 110 seen in that order give start 100, end 110 and interval
-                // 105 - 100 = 5.
+                // Strikes are scanned for min and max, then for the next strike above min. For
+                // example, strikes 110, 100 and 105 in any order give start 100, end 110 and
+                // interval 105 - 100 = 5.
                 Double min = UInt32.MaxValue;
                 Double interval = UInt32.MaxValue;
                 Double max = 0.0;
+                var strikes = greekInsts.Where(x=>x.Underlying == _underlying && x.Strike.HasValue).ToList();
 
-                foreach (CALRAREN.IInstrumentGreek i in greekInsts.Where(x=>x.Underlying == _underlying && x.Strike.HasValue))
+                foreach (CALRAREN.IInstrumentGreek i in strikes)
                 {
                     if (i.Strike > max && i.Strike.HasValue) max = i.Strike.Value;
                     if (i.Strike < min && i.Strike.HasValue) min = i.Strike.Value;
                 }
-                foreach (CALRAREN.IInstrumentGreek i in greekInsts.Where(x=>x.Underlying == _underlying && x.Strike.HasValue))
+                foreach (CALRAREN.IInstrumentGreek i in strikes)
                 {
                     if (i.Strike < interval && i.Strike > min && i.Strike.HasValue) interval = i.Strike.Value;
                 }

@@ -455,9 +455,6 @@ namespace BRINENOR.GK3.Forms
                 return;
             }
 
-            // The flag is also cleared on a selection change after the worker has finished.
-            _selectionChanging = false;
-
             if ( dgvSharedWorkspaces.SelectedRows.Count > 0 )
             {
                 _selectedRow = dgvSharedWorkspaces.SelectedRows[ 0 ].Index;

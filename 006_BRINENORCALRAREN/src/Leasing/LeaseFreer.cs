@@ -50,7 +50,7 @@ namespace BRINENOR.CALRAREN.Leasing
             {
                 // When some lease is unfreeable or a store could not be entered the locks are
                 // released at once, because Free will throw and never release them.
-                if (_unfreeable.Count != 0 || _lockFailed)
+                if (!IsFreeable)
                 {
                     ExitLocks();
                 }
@@ -115,7 +115,7 @@ namespace BRINENOR.CALRAREN.Leasing
         /// </summary>
         public void Free()
         {
-            if (_unfreeable.Count != 0 || _lockFailed)
+            if (!IsFreeable)
                 throw new InvalidOperationException("Cannot free lease");
             if (_disposed)
                 throw new ObjectDisposedException(GetType().Name);
