@@ -21,10 +21,12 @@ Namespace DALLEDEX.TraceListener
         Me.Saving = GetAttribute(poNode, "Saving", "False")
         Me.Streaming = GetAttribute(poNode, "Streaming", "False")
         Me.HostAddress = GetAttribute(poNode, "HostAddress", "")
-        Me.Timer = Convert.ToInt32(GetAttribute(poNode, "Timer", "30000"))
+        Dim iTimer As Integer
+        If Integer.TryParse(GetAttribute(poNode, "Timer", "30000"), iTimer) Then Me.Timer = iTimer
         Me.Path = GetAttribute(poNode, "Path", "")
         ' The attribute is in millions of bytes, so "5" gives 5,000,000.
-        Me.MaxFileSize = (Convert.ToInt64(GetAttribute(poNode, "MaxFileSize", "5")) * 1000 * 1000)
+        Dim lMaxFileSize As Long
+        If Long.TryParse(GetAttribute(poNode, "MaxFileSize", "5"), lMaxFileSize) Then Me.MaxFileSize = (lMaxFileSize * 1000 * 1000)
         Me.Timing = GetAttribute(poNode, "Timing", "False")
         Me.KeepDays = Convert.ToInt32(GetAttribute(poNode, "KeepDays", "7"))
         Me.MinFreeDiskSpace = Convert.ToInt32(GetAttribute(poNode, "MinFreeDiskSpace", "100"))
@@ -42,9 +44,9 @@ Namespace DALLEDEX.TraceListener
 
         Dim args() As String = Split(psInitData, ",")
         Me.Path = Trim(args(0))
-        ' With no second item the index fails, leaving MaxFileSize at its default and Timing
-        ' False.
-        Me.MaxFileSize = (Convert.ToInt64(args(1)) * 1000 * 1000)
+        ' With no valid numeric second item, MaxFileSize keeps its default.
+        Dim lSize As Long
+        If args.Length > 1 AndAlso Long.TryParse(args(1), lSize) Then Me.MaxFileSize = (lSize * 1000 * 1000)
 
         Me.Timing = False
         ' Every item, including path and size, is checked case-insensitively.
