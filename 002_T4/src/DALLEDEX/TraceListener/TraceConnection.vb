@@ -129,12 +129,14 @@ Class TraceConnection
                 mbSendingQueue = True
                 Dim loColl As ICollection = moQueue.DequeueAll
                 If loColl IsNot Nothing AndAlso loColl.Count > 0 Then
-                    ' Stops at the first failed send. Items already taken from the queue by
-                    ' DequeueAll are not put back.
+                    ' After the first failed send, that item and every later one taken by
+                    ' DequeueAll are put back on the queue for the next connect.
+                    Dim lbFailed As Boolean = False
                     For Each loMsg As Message In loColl
-                        If Not SendMessage(loMsg) Then
+                        If lbFailed OrElse Not SendMessage(loMsg) Then
                             'Queue Send failed
-                            Exit For
+                            lbFailed = True
+                            moQueue.Enqueue(loMsg)
                         End If
                     Next
                 End If
@@ -151,12 +153,12 @@ Class TraceConnection
         Try
             If moSocket IsNot Nothing Then
                 Try
-                    ' Shutdown and Close are called only on a connected socket, but the reference
-                    ' is cleared either way.
+                    ' Shutdown is called only on a connected socket. Close is called and the
+                    ' reference is cleared either way.
                     If moSocket.Connected Then
                         moSocket.Shutdown(SocketShutdown.Both)
-                        moSocket.Close()
                     End If
+                    moSocket.Close()
                 Catch ex As Exception
 
                 End Try
@@ -609,10 +611,8 @@ Class TraceConnection
             Else
 
                 SyncLock moPendingMessages.SyncRoot
-                    If Not mbReadyForMessages Then
-                        moPendingMessages.Enqueue(poMessage)
-                        lbDirect = False
-                    End If
+                    moPendingMessages.Enqueue(poMessage)
+                    lbDirect = False
                 End SyncLock
 
                 ' Holding more than miMaxNotReadyMessages (100) messages drops the connection.
