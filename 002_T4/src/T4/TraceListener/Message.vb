@@ -100,12 +100,12 @@ Namespace T4.TraceListener
                 Return mbData
             End Get
             Set(ByVal pbValue As Byte())
-                ' mbData is assigned before parsing, so if the parse throws, it holds the new
-                ' array while mbPrepared keeps its old value.
-                mbData = pbValue
+                ' mbData is assigned only after parsing succeeds, so if the parse throws, the
+                ' cached array and mbPrepared keep their old values.
                 SyncLock SyncRoot
                     Try
-                        ParseMessageBytes(mbData)
+                        ParseMessageBytes(pbValue)
+                        mbData = pbValue
                         mbPrepared = True
                     Catch ex As Exception
                         Throw ex
