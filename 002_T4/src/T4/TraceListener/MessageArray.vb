@@ -79,6 +79,7 @@ Namespace T4.TraceListener
             'Already locked by ParseMessageBytes.
             'Message count.
             Dim lsCount As Short = poReader.ReadInt16
+            moCol.Clear()
             'Read in message data.
             For liIndex As Integer = 0 To lsCount - 1
                 'Message data.
@@ -88,13 +89,15 @@ Namespace T4.TraceListener
                 ' If the stream ends early, ReadBytes returns fewer bytes than the length without
                 ' throwing.
                 Dim lbMsgBytes() As Byte = poReader.ReadBytes(liMsgLength)
-                ' An entry whose type code maps to Nothing makes the next line throw, so a nested
-                ' MessageArray cannot be read back.
+                ' A nested MessageArray is built here; any other entry whose type code maps to
+                ' Nothing is skipped.
                 Dim loMessage As Message = Message.GetMessageFromMessageType(lsMsgType, lsMsgVer)
-                loMessage.Bytes = lbMsgBytes
-                ' Parsed messages are appended to any items already present, since the list is not
-                ' cleared first.
-                moCol.Add(loMessage)
+                If loMessage Is Nothing AndAlso lsMsgType = CType(MessageType.MessageArray, Short) Then loMessage = New MessageArray
+                If loMessage IsNot Nothing Then
+                    loMessage.Bytes = lbMsgBytes
+                    ' The list was cleared before the loop, so it holds only the parsed messages.
+                    moCol.Add(loMessage)
+                End If
             Next
         End Sub
         '------------------------------------------------------------------------------------------------------
