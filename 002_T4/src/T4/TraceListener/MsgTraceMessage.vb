@@ -33,7 +33,7 @@ Namespace T4.TraceListener
         'Build the XML array.
         Protected Overrides Function BuildMessageXML() As String
             ' Time.ToString uses the current culture, so this text differs between machines.
-            Return String.Format("<{0} MessageID=""{1}"" MachineName=""{2}"" TraceFile=""{3}"" Time=""{4}"" Thread=""{5}"" Message=""{6}"" Category=""{7}""></{8}>", Me.MessageType.ToString, MessageID, MachineName, TraceFile, Time.ToString, Thread, Message, Category, Me.MessageType.ToString)
+            Return String.Format("<{0} MessageID=""{1}"" MachineName=""{2}"" TraceFile=""{3}"" Time=""{4}"" Thread=""{5}"" Message=""{6}"" Category=""{7}""></{8}>", Me.MessageType.ToString, System.Security.SecurityElement.Escape(MessageID), System.Security.SecurityElement.Escape(MachineName), System.Security.SecurityElement.Escape(TraceFile), System.Security.SecurityElement.Escape(Time.ToString), System.Security.SecurityElement.Escape(Thread), System.Security.SecurityElement.Escape(Message), System.Security.SecurityElement.Escape(Category), Me.MessageType.ToString)
         End Function
     End Class
 End Namespace
