@@ -38,7 +38,7 @@ Namespace T4.TraceListener
                 End If
 
                 'Create file.
-                msFilename = String.Format("{0}_{1}{2}_{3:yyyyMMdd}_{4:HHmmss}.{5}", psPathFile, lsInstance, lsPID, Now, Now, lsTraceHeader)
+                msFilename = String.Format("{0}_{1}{2}_{3:yyyyMMdd}_{3:HHmmss}.{4}", psPathFile, lsInstance, lsPID, Now, lsTraceHeader)
 
                 'Open file for shared access.
                 Dim loFileStream As New FileStream(Me.msFilename, FileMode.Append, FileAccess.Write, FileShare.Read)
