@@ -154,11 +154,11 @@ Public Class Account
                 RaiseEvent AccountUpdate(Me)
 
                 Select Case moUpdateMessage.Status
-                    Case AccountStatus.NotAccessible, _
-                         AccountStatus.NotConnected
-                        ' Completeness is dropped and position connection data is reset. The
-                        ' account UPL totals and warning levels keep their last values.
-                        mbComplete = False
+                    Case AccountStatus.NotAccessible
+                        ' NotConnected has the same value. Position connection data is reset, but
+                        ' completeness is kept so a later AccountDetails can resubscribe; a local
+                        ' disconnect drops completeness in DeInitialiseConnectionData. The account
+                        ' UPL totals and warning levels keep their last values.
                         moPositions.DeInitialiseConnectionData()
                 End Select
 
