@@ -788,21 +788,25 @@ Public Class AccountList
     ''' Any exception returns poDefault unchanged. The ByRef argument itself is never reassigned.
     ''' </summary>
     Public Function AccountPicker(ByRef poDefault As Account) As Account
+        Dim loPicker As frmAccountPicker = Nothing
         Try
-            Dim loPicker As New frmAccountPicker
+            loPicker = New frmAccountPicker
             AccountPicker = loPicker.DisplaySingle(moHost, poDefault)
-            loPicker.Dispose()
         Catch loEx As Exception
             AccountPicker = poDefault
+        Finally
+            If loPicker IsNot Nothing Then loPicker.Dispose()
         End Try
     End Function
     Public Function AccountPickerMulti(ByRef poDefault As ArrayList) As ArrayList
+        Dim loPicker As frmAccountPicker = Nothing
         Try
-            Dim loPicker As New frmAccountPicker
+            loPicker = New frmAccountPicker
             AccountPickerMulti = loPicker.DisplayMultiple(moHost, poDefault)
-            loPicker.Dispose()
         Catch loEx As Exception
             AccountPickerMulti = poDefault
+        Finally
+            If loPicker IsNot Nothing Then loPicker.Dispose()
         End Try
     End Function
 
