@@ -350,7 +350,7 @@ Partial Public Class ActiveMarketRequest
 						End If
 					End While
 
-					If moPendingChartDataRequests.Count = 0 Then
+					If menStatus = ChartDataRequestStatus.Processing AndAlso moPendingChartDataRequests.Count = 0 Then
 						menStatus = ChartDataRequestStatus.Success
 						Exit While
 					End If
@@ -511,6 +511,9 @@ Partial Public Class ActiveMarketRequest
 				End If
 
 			Next
+
+			' The relation list is complete.
+			Threading.Monitor.PulseAll(moQueueLock)
 		End SyncLock
 	End Sub
 
