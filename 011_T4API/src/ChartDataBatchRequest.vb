@@ -454,12 +454,14 @@ Friend Class ChartDataBatchRequest
                 For Each oContractSpec As ContractSpec In moRequestContracts
 
                     'Check for cached data.
+                    Dim olContractCachedRanges As New List(Of DateRange)
                     If Not moLocalCache Is Nothing Then
-                        olCachedRanges = moLocalCache.RetrieveBatchDateRanges(oContractSpec.ExchangeID, oContractSpec.ContractID, msMarketID, menDataType, mdtSessionStartTime, mdtSessionEndTime, moRequestedDates)
+                        olContractCachedRanges = moLocalCache.RetrieveBatchDateRanges(oContractSpec.ExchangeID, oContractSpec.ContractID, msMarketID, menDataType, mdtSessionStartTime, mdtSessionEndTime, moRequestedDates)
+                        olCachedRanges.AddRange(olContractCachedRanges)
                     End If
 
                     'Compute server reqest dates.
-                    Dim olServerRequestRange As List(Of DateRange) = ComputeServerRequestDateRange(olCachedRanges, oContractSpec.ActiveDates, moRequestedDates)
+                    Dim olServerRequestRange As List(Of DateRange) = ComputeServerRequestDateRange(olContractCachedRanges, oContractSpec.ActiveDates, moRequestedDates)
 
                     'Get data from server.
                     For Each oDateRange As DateRange In olServerRequestRange
@@ -630,6 +632,7 @@ Friend Class ChartDataBatchRequest
                 poMsg.RequestID)
 
             menStatus = ChartDataRequestStatus.Failed
+            msFailMessage = "Request failed."
             Return
         End If
 
@@ -865,6 +868,9 @@ Friend Class ChartDataBatchRequest
                 End If
 
             Next
+
+            ' This wakes ProcessRequest to check again whether the relations and market lists have loaded.
+            Threading.Monitor.PulseAll(moQueueLock)
         End SyncLock
 
     End Sub
