@@ -557,7 +557,7 @@ Friend Class ChartDataCacheManager
                 End Try
             Next
         Catch loEx As Exception
-            If goSwitchTrace.TraceError Then Tracing.ErrorTrace("ChartDataCacheManager.RetrieveChartTradeDates() Query Failed. MarketID: {0}, StartDate: {1:yyyy-MM-dd}, EndDate: {2:yyyy-MM-dd}, Error: {4}",
+            If goSwitchTrace.TraceError Then Tracing.ErrorTrace("ChartDataCacheManager.RetrieveChartTradeDates() Query Failed. MarketID: {0}, StartDate: {1:yyyy-MM-dd}, EndDate: {2:yyyy-MM-dd}, Error: {3}",
                                        psMarketID,
                                        pdtStartDate,
                                        pdtEndDate,
@@ -733,7 +733,8 @@ Friend Class ChartDataCacheManager
     ''' </summary>
     Private Shared Sub CheckCacheFile(ByVal psCacheFile As String)
         If Not File.Exists(psCacheFile) Then
-            CreateCacheFile(psCacheFile)
+            Using loNewConn As SQLiteConnection = CreateCacheFile(psCacheFile)
+            End Using
         Else
             Dim loConn As New SQLiteConnection
             ' Synchronous=Off means writes do not wait for the disk to flush. A crash or power
