@@ -169,7 +169,7 @@ Partial Public Class ChartDataMarketVolumeRequest
 						End If
 					Loop
 					' Determine if we are finished
-					If moPendingChartDataRequests.Count = 0 Then
+					If menStatus = ChartDataRequestStatus.Processing AndAlso moPendingChartDataRequests.Count = 0 Then
 						' All done and successful
 						menStatus = ChartDataRequestStatus.CompletedSuccess
 						Exit Do
