@@ -153,6 +153,12 @@ Friend Class ChartManager
 		If goSwitchTrace.TraceInfo = True Then
 			Trace.WriteLine("ChartManager::moConChart_Connected", "API")
 		End If
+		' A copy, because the Elapsed handler can set the field to Nothing under SyncRoot.
+		Dim loOldTimer As Timers.Timer = moChartTimer
+		If loOldTimer IsNot Nothing Then
+			loOldTimer.Stop()
+			loOldTimer.Dispose()
+		End If
 		moChartTimer = New Timers.Timer(1000)
 		moChartTimer.Start()
 	End Sub
