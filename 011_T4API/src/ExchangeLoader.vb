@@ -17,6 +17,8 @@ Public Class ExchangeLoader
 	Private moTag As Object
 	Private mbLoadRequested As Boolean = False
 	Private msExchangeID As String
+	Private mbListHandled As Boolean = False
+	Private ReadOnly moListLock As New Object
 #End Region
 
 #Region "Events"
@@ -94,6 +96,11 @@ Public Class ExchangeLoader
 
 #Region "Event Handlers"
 	Private Sub ExchangeListComplete()
+		SyncLock moListLock
+			If mbListHandled Then Exit Sub
+			mbListHandled = True
+		End SyncLock
+
 		moExchange = moExchanges.Item(msExchangeID)
 
 		If moExchange Is Nothing Then
