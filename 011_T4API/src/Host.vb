@@ -484,7 +484,8 @@ Public Class Host
               loLoginResponse.UserID = UserID
               loLoginResponse.UserName = Username
               loLoginResponse.TagData1 = loMessage.TagData1
-              ProcessMasterLoginResponse(loLoginResponse)
+              Disconnect()
+              RaiseEvent LoginFailure(loLoginResponse.Result)
               Exit For
             End If
 
@@ -528,6 +529,7 @@ Public Class Host
           End If
 
 
+          Try
           Select Case loMessage.MessageType
 
             Case MessageType.Disconnected
@@ -594,6 +596,9 @@ Public Class Host
             Case Else
               moMarketData.Message(loMessage)
           End Select
+          Catch ex As Exception
+            Trace.WriteLine(String.Format("Host::OnReceiveQueue Message [{0}] Error: {1}", loMessage.MessageType, ex.ToString), "Error")
+          End Try
         Next
       Catch ex As Exception
         Trace.WriteLine(String.Format("Host::OnReceiveQueue Error: {0}", ex.ToString), "Error")
@@ -739,7 +744,7 @@ Public Class Host
 
   Public ReadOnly Property IsConnected() As Boolean
     Get
-      Dim lbConnected As Boolean = True
+      Dim lbConnected As Boolean = (moConMain IsNot Nothing OrElse moConQuote IsNot Nothing)
       If moConMain IsNot Nothing Then lbConnected = lbConnected And moConMain.IsConnected
       If moConQuote IsNot Nothing Then lbConnected = lbConnected And moConQuote.IsConnected
       Return lbConnected
