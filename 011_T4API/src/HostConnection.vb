@@ -137,7 +137,7 @@ Friend Class HostConnection
             End If
         Next
 
-        If moConnection Is Nothing Then
+        If moConnection Is Nothing AndAlso moSvrConfigAdmin IsNot Nothing Then
             For Each oConnection As Connections.ConnectionSvrConfiguration.ConnectionServer In moSvrConfigAdmin
                 If UCase(oConnection.Description) = UCase(msSpecificServer) Then
                     moConnection = Connections.Connection.CreateConnection(oConnection, False)
@@ -238,8 +238,8 @@ Friend Class HostConnection
     End Sub
 
     Private Sub moConnection_Verify(ByVal psRemoteName As String, ByVal psDomainName As String, ByRef pbValid As Boolean) Handles moConnection.Verify
-        If psRemoteName.StartsWith("CN=*.tradelogin.example") _
-        OrElse psRemoteName.StartsWith("CN=*.sim.tradelogin.example") _
+        If psRemoteName = "CN=*.tradelogin.example" OrElse psRemoteName.StartsWith("CN=*.tradelogin.example,") _
+        OrElse psRemoteName = "CN=*.sim.tradelogin.example" OrElse psRemoteName.StartsWith("CN=*.sim.tradelogin.example,") _
         OrElse psRemoteName Like "*.tradelogin.example" _
         OrElse psDomainName Like "*.tradelogin.example" Then
             pbValid = True
@@ -347,7 +347,7 @@ Friend Class HostConnection
 #Region "Admin Servers"
     Friend Function CheckAdminUserConnection(ByVal psRoles As String) As Boolean
         Dim bSwitch As Boolean = False
-        If (menMode = DriverMode.SLAVE OrElse menMode = DriverMode.API) AndAlso msSpecificServer = "" Then
+        If (menMode = DriverMode.SLAVE OrElse menMode = DriverMode.API) AndAlso msSpecificServer = "" AndAlso moSvrConfigAdmin IsNot Nothing Then
             'Is entitled to connect to the admin server and is not connected to an admin server
             If User.IsInRole(psRoles, "Administrator") OrElse User.IsInRole(psRoles, "RiskManager") OrElse User.IsInRole(psRoles, "AllAccounts") Then
                 'administrator user on any server will connected to the admin servers
