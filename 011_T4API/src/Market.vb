@@ -1138,7 +1138,7 @@ Public Class Market
         End If
 
         If bHasValue Then
-            If iValue <> miTradeValue Then
+            If iValue <> miTradeValue OrElse Not mbTradeValue Then
                 miTradeValue = iValue
                 mbTradeValue = True
                 Return True
@@ -1796,9 +1796,17 @@ Public Class Market
         End Sub
 
         Friend Sub ProcessTradeVolume(ByVal poMessage As MsgMarketTradeVolume, ByVal piTTV As Integer)
-            ' only update this dataset if it is complete
-            If poMessage.Complete Then
+            ' a complete message replaces this dataset; a change set takes an incremental message as
+            ' it is, and a complete dataset merges its per-price volumes
+            If poMessage.Complete OrElse Not moMsg.Complete Then
                 moMsg = poMessage
+            Else
+                For i As Integer = 0 To poMessage.Count - 1
+                    Dim item_ As MsgMarketTradeVolume.TradeVolume = poMessage.GetByIndex(i)
+                    If item_ IsNot Nothing Then
+                        moMsg.UpdateVolume(item_.Ticks, item_.Volume, item_.Time)
+                    End If
+                Next
             End If
         End Sub
 
