@@ -31,10 +31,10 @@ Public Class MarketChartData
     ''' even if later elements are valid.
     ''' </summary>
     Friend Sub New(ByVal poMessages As ICollection, ByVal penRequestedDataType As ChartDataType)
+        menRequestedDataType = penRequestedDataType
         If Not poMessages Is Nothing AndAlso poMessages.Count > 0 Then
             ' Count > 0 is required because the first element is read directly below.
             moChartDataMessages = New ArrayList(poMessages)
-            menRequestedDataType = penRequestedDataType
             If TypeOf moChartDataMessages(miCurrentMessageIndex) Is Messages.MsgChartData Then
                 Dim loMsg As Messages.MsgChartData = DirectCast(moChartDataMessages(miCurrentMessageIndex), Messages.MsgChartData)
                 ' A message that already holds the requested type is read directly. Otherwise its
