@@ -120,7 +120,7 @@ Public Class MarketLoader
     Private Sub LoadMarket(ByVal psExchangeID As String, ByVal psContractID As String, ByVal psMarketID As String, ByVal pbAllowAlternate As Boolean, ByVal psMarketDetails As String)
 
         If mbLoadRequested = False Then
-            mbLoadRequested = False
+            mbLoadRequested = True
             msExchangeID = psExchangeID
             msContractID = psContractID
             msMarketID = psMarketID
