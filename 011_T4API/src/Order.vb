@@ -165,15 +165,13 @@ Public Class Order
             moUpdateMessage.Change = loMsg.Change
             moUpdateMessage.ExchangeTime = loMsg.ExchangeTime
             Select Case loMsg.Change
-                ' On a failed revision the order is marked finished with no working volume, and
-                ' the requested New* values are copied into Current*.
+                ' On a failed revision the requested New* values revert to Current*. This undoes
+                ' the New* values that CreateRevise set.
                 Case OrderChange.chgFailedRevision
-                    moUpdateMessage.Status = OrderStatus.stsFinished
-                    moUpdateMessage.WorkingVolume = 0
-                    moUpdateMessage.CurrentVolume = moUpdateMessage.NewVolume
-                    moUpdateMessage.CurrentLimitTicks = moUpdateMessage.NewLimitTicks
-                    moUpdateMessage.CurrentStopTicks = moUpdateMessage.NewStopTicks
-                    moUpdateMessage.CurrentMaxShow = moUpdateMessage.NewMaxShow
+                    moUpdateMessage.NewVolume = moUpdateMessage.CurrentVolume
+                    moUpdateMessage.NewLimitTicks = moUpdateMessage.CurrentLimitTicks
+                    moUpdateMessage.NewStopTicks = moUpdateMessage.CurrentStopTicks
+                    moUpdateMessage.NewMaxShow = moUpdateMessage.CurrentMaxShow
                     moUpdateMessage.SubmitTime = loMsg.Time
                 ' On a failed pull the requested values revert to Current*. This undoes the
                 ' NewVolume of 0 that CreatePull set.
@@ -292,10 +290,12 @@ Public Class Order
                     moUpdateMessage.PriceType = PriceType.prtLimit
                     moUpdateMessage.CurrentLimitTicks = moUpdateMessage.CurrentStopTicks
                     moUpdateMessage.CurrentStopTicks = 0
-                ' The limit ticks are left as they were. Only the type changes, to prtStop.
+                ' The limit ticks are left as they were. The type changes to prtLimit and the stop
+                ' ticks are cleared.
                 Case PriceType.prtStopLimit
                     ' Stop limit orders will retain original limit amount
-                    moUpdateMessage.PriceType = PriceType.prtStop
+                    moUpdateMessage.PriceType = PriceType.prtLimit
+                    moUpdateMessage.CurrentStopTicks = 0
             End Select
             ' The following values must always be copied from the message to the update in
             ' ProcessOrderTrade as they can be changed by the account servers without a
