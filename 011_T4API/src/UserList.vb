@@ -107,7 +107,7 @@ Public Class UserList
 
         lsUsername = Left(psUsername, 20)
         lsPassword = Left(psPassword, 20)
-        lsNewPassword = Left(psPassword, 20)
+        lsNewPassword = Left(psNewPassword, 20)
 
         loUser = Me.Item(lsUsername)
 
