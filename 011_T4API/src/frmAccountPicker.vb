@@ -188,16 +188,23 @@ Friend Class frmAccountPicker
     Private Sub AccountDetails(ByVal poAccounts As AccountList.UpdateList)
 
         Dim loAccount As Account
+        Dim lbSelected As Boolean
 
         Try
             For Each loAccount In poAccounts
+                lbSelected = False
                 ' Removing and re-adding replaces the entry with the updated account, and because
                 ' lstAccount is Sorted, the Add puts it back in order. An account that is not yet
                 ' listed is simply added.
                 If lstAccount.Items.Contains(loAccount) Then
+                    lbSelected = lstAccount.SelectedItems.Contains(loAccount)
                     lstAccount.Items.Remove(loAccount)
                 End If
-                lstAccount.Items.Add(loAccount)
+                If lbSelected Then
+                    lstAccount.SetSelected(lstAccount.Items.Add(loAccount), True)
+                Else
+                    lstAccount.Items.Add(loAccount)
+                End If
             Next
         Catch ex As Exception
             ' Catching exception that rises up when user logs out of the trading app when account detail
