@@ -358,6 +358,7 @@ Friend Class frmContractPicker
                         If loContracts.Complete Then
                             ContractListComplete(loContracts)
                         Else
+                            RemoveHandler loContracts.ContractListComplete, AddressOf ContractListCompleteHandler
                             AddHandler loContracts.ContractListComplete, AddressOf ContractListCompleteHandler
                         End If
 
@@ -461,6 +462,7 @@ Friend Class frmContractPicker
     ''' </summary>
     Private Sub ContractListComplete(ByVal poContracts As ContractList)
         Try
+            RemoveHandler poContracts.ContractListComplete, AddressOf ContractListCompleteHandler
 
             Me.Cursor = Cursors.Default
 
@@ -485,10 +487,10 @@ Friend Class frmContractPicker
 
                             If String.IsNullOrEmpty(lsSearchText) Then
                                 blnMatched = True
-                            ElseIf loContract.ContractID.ToUpper Like lsSearchText & "*" Then
+                            ElseIf loContract.ContractID.ToUpper.StartsWith(lsSearchText, StringComparison.Ordinal) Then
                                 blnMatched = True
                             ElseIf chkIncDescriptions.Checked AndAlso _
-                              loContract.Description.ToUpper Like "*" & lsSearchText & "*" Then
+                              loContract.Description.ToUpper.Contains(lsSearchText) Then
                                 blnMatched = True
                             End If
 
@@ -735,10 +737,10 @@ Friend Class frmContractPicker
                     Dim llasMatch As Boolean = False
                     If String.IsNullOrEmpty(lsSearchText) Then
                         llasMatch = True
-                    ElseIf loContract.ContractID.ToUpper Like lsSearchText & "*" Then
+                    ElseIf loContract.ContractID.ToUpper.StartsWith(lsSearchText, StringComparison.Ordinal) Then
                         llasMatch = True
                     ElseIf chkIncDescriptions.Checked AndAlso _
-                        loContract.Description.ToUpper Like "*" & lsSearchText & "*" Then
+                        loContract.Description.ToUpper.Contains(lsSearchText) Then
                         llasMatch = True
                     End If
 
@@ -796,6 +798,7 @@ Friend Class frmContractPicker
                     MarketListComplete(loMarketList)
                 End If
             Else
+                e.Node.Nodes.Add("dummy")
                 e.Cancel = True
             End If
 
