@@ -87,6 +87,7 @@ Friend Class frmLogin
 
         ' SystemModal keeps the notice above other windows while it is open.
         MsgBox(psText, MsgBoxStyle.Exclamation + MsgBoxStyle.SystemModal, ResourceManager.GetResourceString("Notification"))
+        Me.TopMost = True
 
     End Sub
 
@@ -706,6 +707,7 @@ Friend Class frmLogin
             End If
 
             moReg.SetValue("LastUser", psUsername)
+            moReg.Close()
 
         Catch ex As Exception
             'Just ignore problems.
@@ -738,6 +740,7 @@ Friend Class frmLogin
             End Select
 
             lsTmp = loReg.GetValue("LastUser", "")
+            loReg.Close()
 
         Catch ex As Exception
             lsTmp = ""
@@ -787,6 +790,7 @@ Friend Class frmLogin
             End If
 
             moReg.SetValue("LastCultureName", psLanguage)
+            moReg.Close()
 
         Catch ex As Exception
             'Just ignore problems.
@@ -817,6 +821,7 @@ Friend Class frmLogin
             End Select
 
             lsTmp = Trim(loReg.GetValue("LastCultureName", ""))
+            loReg.Close()
 
         Catch ex As Exception
             lsTmp = ""
@@ -850,6 +855,7 @@ Friend Class frmLogin
             End Select
 
             lsTmp = loReg.GetValue("LastFirm", "")
+            loReg.Close()
 
         Catch ex As Exception
             lsTmp = ""
@@ -899,6 +905,7 @@ Friend Class frmLogin
             End If
 
             moReg.SetValue("LastFirm", psFirm)
+            moReg.Close()
 
         Catch ex As Exception
             'Just ignore problems.
@@ -1028,7 +1035,7 @@ Friend Class frmLogin
 
                     lsPassword = Trim(txtOldPass.Text)
                     If lsPassword <> "" Then
-                        If txtNewPass.Text <> Trim(txtNewPass2.Text) Then
+                        If Trim(txtNewPass.Text) <> Trim(txtNewPass2.Text) Then
                             'Password check not the same.
                             MsgBox(ResourceManager.GetResourceString("Your new passwords don't match") & ".  " & ResourceManager.GetResourceString("Try again."), MsgBoxStyle.Exclamation, ResourceManager.GetResourceString("Password Change Failed"))
                             txtNewPass.Text = ""
