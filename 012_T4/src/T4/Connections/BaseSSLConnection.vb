@@ -61,6 +61,7 @@ Namespace T4.Connections
 
         Protected Overrides Sub OnConnectRequest()
             If Not mbConnecting Then
+                Dim loProxySocket As Socket = Nothing
                 Try
                     mbConnecting = True
 
@@ -98,7 +99,7 @@ Namespace T4.Connections
 
                         If goSwitchTrace.TraceInfo Then Trace.WriteLine("BaseSSLConnection::OnConnectRequest " & GetDescription() & " Connecting to Proxy Server: " & loProxyUri.Host & ":" & loProxyUri.Port, "Connection")
 
-                        Dim loProxySocket As New Socket(loHostIP.AddressFamily, SocketType.Stream, ProtocolType.Tcp)
+                        loProxySocket = New Socket(loHostIP.AddressFamily, SocketType.Stream, ProtocolType.Tcp)
                         SetSocketOptions(loProxySocket)
                         loProxySocket.Connect(loIPEP)
 
@@ -122,16 +123,20 @@ Namespace T4.Connections
                         If InStr(lsResponse, " 200 ") > 0 Then
                             If goSwitchTrace.TraceInfo Then Trace.WriteLine("BaseSSLConnection::OnConnectRequest " & GetDescription() & " Connection Established", "Connection")
                             moSocket = loProxySocket
+                            loProxySocket = Nothing
                             StartSocket()
                             mbConnecting = False
                         Else
                             If goSwitchTrace.TraceError Then Trace.WriteLine("BaseSSLConnection::OnConnectRequest " & GetDescription() & " Connection Failed", "Error")
+                            loProxySocket.Close()
+                            loProxySocket = Nothing
                             RaiseDisconnectedThread("Connection Failed")
                             mbConnecting = False
                         End If
                     End If
                 Catch ex As Exception
                     If goSwitchTrace.TraceError Then Trace.WriteLine("BaseSSLConnection::OnConnectRequest " & GetDescription() & " Error: " & ex.ToString, "Error")
+                    If loProxySocket IsNot Nothing Then loProxySocket.Close()
                     RaiseDisconnectedThread("Error: " & ex.Message)
                     mbConnecting = False
                 End Try
@@ -278,7 +283,7 @@ Namespace T4.Connections
 
                             If moCertificate IsNot Nothing Then
                                 moWriteState.SSLStream = New SslStream(New NetworkStream(moSocket), False)
-                                moWriteState.SSLStream.BeginAuthenticateAsServer(moCertificate, False, SslProtocols.Default, False, AddressOf SSL_AuthenticateAsServer, moWriteState)
+                                moWriteState.SSLStream.BeginAuthenticateAsServer(moCertificate, False, SslProtocols.Tls Or SslProtocols.Tls12, False, AddressOf SSL_AuthenticateAsServer, moWriteState)
                             Else
                                 moWriteState.SSLStream = New SslStream(New NetworkStream(moSocket), False, AddressOf SSL_RemoteCertificateValidationCallback)
 
@@ -290,7 +295,7 @@ Namespace T4.Connections
                                     lsCommonName = UCase("*." & lsaHostParts(lsaHostParts.GetUpperBound(0) - 1) & "." & lsaHostParts(lsaHostParts.GetUpperBound(0)))
                                 End If
 
-                                moWriteState.SSLStream.BeginAuthenticateAsClient(lsCommonName, Nothing, SslProtocols.Default, False, AddressOf SSL_AuthenticateAsClient, moWriteState)
+                                moWriteState.SSLStream.BeginAuthenticateAsClient(lsCommonName, Nothing, SslProtocols.Tls Or SslProtocols.Tls12, False, AddressOf SSL_AuthenticateAsClient, moWriteState)
                             End If
                         Else
                             If goSwitchTrace.TraceInfo Then Trace.WriteLine("BaseSSLConnection::StartSocket " & GetDescription() & " Skipping Start as already started", "Connection")
