@@ -276,6 +276,7 @@ Namespace T4.Connections
                             RaiseConnection(loConn)
                         Else
                             If goSwitchTrace.TraceError Then Trace.WriteLine("SSLConnectionRawSvr::Socket_Accept No Certificate is loaded", "Error")
+                            loSocket.Close()
                         End If
                     Else
                         If goSwitchTrace.TraceError Then Trace.WriteLine("SSLConnectionRawSvr::Socket_Accept No Socket was obtained", "Error")
@@ -405,6 +406,7 @@ Namespace T4.Connections
                             RaiseConnection(loConn)
                         Else
                             If goSwitchTrace.TraceError Then Trace.WriteLine("SSLConnectionSvr::Socket_Accept No Certificate is loaded", "Error")
+                            loSocket.Close()
                         End If
                     Else
                         If goSwitchTrace.TraceError Then Trace.WriteLine("SSLConnectionSvr::Socket_Accept No Socket was obtained", "Error")
@@ -498,7 +500,7 @@ Namespace T4.Connections
                             ' Content-Length uses the string length of the body, including its
                             ' trailing CRLF. ASCII encoding writes one byte per character, so this
                             ' equals the byte count sent.
-                            Dim lsRedirect As String = String.Format("HTTP/1.1 302 Object moved{0}Date: {1:ddd, dd MMM yyyy HH:mm:ss} GMT{0}Server: T4{0}Location: {2}{0}Content-Length: {3}{0}Content-Type: text/html{0}{0}{4}", vbCrLf, Now.ToUniversalTime, msRedirectURL, lsBody.Length, lsBody)
+                            Dim lsRedirect As String = String.Format(System.Globalization.CultureInfo.InvariantCulture, "HTTP/1.1 302 Object moved{0}Date: {1:ddd, dd MMM yyyy HH:mm:ss} GMT{0}Server: T4{0}Location: {2}{0}Content-Length: {3}{0}Content-Type: text/html{0}{0}{4}", vbCrLf, Now.ToUniversalTime, msRedirectURL, lsBody.Length, lsBody)
                             Try
                                 ' Send and close errors are swallowed so one bad client cannot
                                 ' stop the accept loop.
