@@ -66,13 +66,14 @@ Public Class WebTestConnectionSvr
                 moConnection.Name = "WebTestConnectionSvr"
                 moConnection.Batching = T4.Connections.Connection.BatchSetting.None
                 moConnection.ReadyForMessages = True
+                moWait.Reset()
                 moConnection.Connect()
                 ' One AutoResetEvent serves both waits. Connected or ConnectFailed sets it, and
                 ' after 5 seconds the wait gives up. IsConnected is checked instead of the wait
                 ' result, so a timeout and a refused connection both end as "Connect failed".
                 moWait.WaitOne(5000, False)
                 If moConnection.IsConnected Then
-                    sHeader = "GET /" & sFile & " HTTP/1.1 " & vbCrLf & _
+                    sHeader = "GET /" & sFile & " HTTP/1.1" & vbCrLf & _
                               "Host: " & sHost & vbCrLf & _
                               "Connection: keep-alive" & vbCrLf & _
                               "User-Agent: WebTestConnectionSvr" & _
