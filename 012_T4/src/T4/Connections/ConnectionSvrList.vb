@@ -338,10 +338,10 @@ Namespace T4.Connections
 			''' -----------------------------------------------------
 			Public ReadOnly Property Item(ByVal index As Integer) As String
 				Get
-					' Hashtable has no positional access. The Integer is used as a key, so this
-					' only finds entries added through Add with an Integer key. With the string
-					' keys set by the constructors it returns Nothing.
-					Return moHash.Item(index)
+					' Hashtable has no positional access, so the values are copied and indexed
+					' in the same order GetEnumerator returns them.
+					Dim loValues As New ArrayList(moHash.Values)
+					Return CStr(loValues(index))
 				End Get
 			End Property
 
@@ -523,6 +523,7 @@ Namespace T4.Connections
 			Dim loConnectionSvr As ConnectionSvr
 			' The flag lets a tick that starts after StopListening report Stopped instead of
 			' restarting servers.
+			SyncLock moCol
 			If (mbShouldBeListening) Then
 				nSuccessful = 0
 				nFailed = 0
@@ -547,6 +548,7 @@ Namespace T4.Connections
 			Else
 				menState = ConnectionSvrState.Stopped
 			End If
+			End SyncLock
 
 		End Sub
 
@@ -562,6 +564,7 @@ Namespace T4.Connections
 			Dim loConnectionSvr As ConnectionSvr
 			' The flag is cleared before the timer is disposed so a tick that begins meanwhile
 			' does not start servers again.
+			SyncLock moCol
 			mbShouldBeListening = False
 			If Not moTimer Is Nothing Then
 				moTimer.Dispose()
@@ -572,6 +575,7 @@ Namespace T4.Connections
 				loConnectionSvr.StopListening()
 			Next
 			menState = ConnectionSvrState.Stopped
+			End SyncLock
 
 		End Sub
 
