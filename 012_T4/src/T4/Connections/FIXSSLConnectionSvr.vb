@@ -149,10 +149,13 @@ Namespace T4.Connections
                      RaiseConnection(loConnection)
                   Else
                      If goSwitchTrace.TraceError Then Trace.WriteLine("FIXSSLConnectionSvr::Socket_Accept No Certificate is loaded", "Error")
+                     loNewSocket.Close()
                   End If
                Else
                   If goSwitchTrace.TraceError Then Trace.WriteLine("FIXSSLConnectionSvr::Socket_Accept No Socket was obtained", "Error")
                End If
+            ElseIf loNewSocket IsNot Nothing Then
+               loNewSocket.Close()
             End If
          Catch loEx As Exception
             If ShouldBeListening Then
