@@ -132,11 +132,11 @@ Public Class ByteUtil
 	End Function
 
 	Public Shared Function ShtHiWord(ByVal word As Short) As Byte
-		Return (word >> 8)
+		Return ((word >> 8) And &HFF)
 	End Function
 
 	Public Shared Function IntMakeWord(ByVal loWord As Short, ByVal hiWord As Short) As Integer
-		Return CInt(hiWord) << 16 Or loWord And &H7FFF
+		Return CInt(hiWord) << 16 Or loWord And &HFFFF
 	End Function
 
 	Public Shared Function IntLoWord(ByVal word As Integer) As Short
@@ -152,7 +152,7 @@ Public Class ByteUtil
 	End Function
 
 	Public Shared Function LngLoWord(ByVal word As Long) As Integer
-		Return (word And &HFFFFFFFFL)
+		Return ((word << 32) >> 32)
 	End Function
 
 	Public Shared Function LngHiWord(ByVal word As Long) As Integer
