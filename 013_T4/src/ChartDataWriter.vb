@@ -194,7 +194,7 @@ Public MustInherit Class ChartDataWriter
                                         ByVal piTradeCount As Integer, ByVal piTradesAtBid As Integer, ByVal piTradesAtOffer As Integer,
                                         ByVal pbDueToSpread As Boolean)
         If Not pbDueToSpread Then
-            If (miBarCloseTicks <> piTradeTicks) Then
+            If (mlBarStartTime = 0) OrElse (miBarCloseTicks <> piTradeTicks) Then
                 SaveCurrentTickChange()
 
                 ' The start and close times bracket the first and last trade at this price.
@@ -398,8 +398,9 @@ Public MustInherit Class ChartDataWriter
                 Dim llBarStartTime As Long = GetBarStartTime(plTimeTicks)
                 If (mlBarStartTime <> llBarStartTime) Then
                     SaveCurrentTickChange()
-                    ' Resetting the start time to 0 marks that no bar is pending.
+                    ' Resetting the start and close times to 0 marks that no bar is pending.
                     mlBarStartTime = 0
+                    mlBarCloseTime = 0
                 End If
             End If
         Else
