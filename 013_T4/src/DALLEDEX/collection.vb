@@ -46,8 +46,8 @@ Namespace Global.DALLEDEX
     ''' </summary>
     Public Sub Add(ByVal poValue As Object, ByVal key As String)
       SyncLock SyncRoot
-        moKeys.Add(key)
         moValues.Add(key, poValue)
+        moKeys.Add(key)
       End SyncLock
 
       Exit Sub
@@ -60,7 +60,12 @@ Namespace Global.DALLEDEX
     Public Sub Insert(ByVal poValue As Object, ByVal key As String, ByVal index As Integer)
       SyncLock SyncRoot
         moKeys.Insert(index, key)
-        moValues.Add(key, poValue)
+        Try
+          moValues.Add(key, poValue)
+        Catch
+          moKeys.RemoveAt(index)
+          Throw
+        End Try
       End SyncLock
 
       Exit Sub
@@ -566,8 +571,11 @@ Namespace Global.DALLEDEX
       Else
         ' On a key collision, the value is moved past all [0, 1) keys. For example, if 0.3 is
         ' taken while Count is 5, the key becomes 5.3.
-        moSorted.Add(key + moSorted.Count, value)
+        key = key + moSorted.Count
+        moSorted.Add(key, value)
       End If
+
+      Return moSorted.IndexOfKey(key)
 
     End Function
 
@@ -581,7 +589,7 @@ Namespace Global.DALLEDEX
 
 #Region "ICollection"
     Public Sub CopyTo(ByVal array As System.Array, ByVal index As Integer) Implements System.Collections.ICollection.CopyTo
-      moSorted.CopyTo(array, index)
+      moSorted.Values.CopyTo(array, index)
     End Sub
 
     Public ReadOnly Property Count() As Integer Implements System.Collections.ICollection.Count
@@ -646,7 +654,9 @@ Namespace Global.DALLEDEX
       Dim liIndex As Integer
 
       liIndex = moSorted.IndexOfValue(value)
-      RemoveAt(liIndex)
+      If liIndex >= 0 Then
+        RemoveAt(liIndex)
+      End If
     End Sub
 
     Public Sub RemoveAt(ByVal index As Integer) Implements System.Collections.IList.RemoveAt
