@@ -301,9 +301,9 @@ Namespace Global.DALLEDEX
 
       ' After quit, the loop keeps running while the last pass found messages.
       While mbQuit = False Or liCounter > 0
-        moWaitHandle.WaitOne()
+        If liCounter = 0 Then moWaitHandle.WaitOne()
 
-        ' On each wake, moQueue1 is read only when moQueue0 had nothing. Each batch goes to the
+        ' On each pass, moQueue1 is read only when moQueue0 had nothing. Each batch goes to the
         ' callback in a single call.
         loMsgs = moQueue0.DequeueAll()
         If loMsgs Is Nothing Then
@@ -392,7 +392,7 @@ Namespace Global.DALLEDEX
       Dim loForward As ArrayList
 
       While mbQuit = False Or liCounter > 0
-        moWaitHandle.WaitOne()
+        If liCounter = 0 Then moWaitHandle.WaitOne()
 
         loMsgs = moQueue.DequeueAll()
         If loMsgs Is Nothing Then
