@@ -147,7 +147,7 @@ Public Class MarketUtil
                 ' with a leading '-' the list is a list of ones to ignore
                 If psSupportedExchanges.Contains("*") Then
                     ' can't use InStr to compare if there are wildcards, use LIKE
-                    Return Not (vsExcID(1) Like psSupportedExchanges)
+                    Return Not (vsExcID(1) Like psSupportedExchanges.TrimStart("-"))
                 Else
                     ' Both the list and the name are wrapped in commas, so "CM" cannot match
                     ' inside "CME". Spaces are removed, and the comparison ignores case.
