@@ -78,6 +78,8 @@ Public Class Password
             vxDescription = vxDoc.CreateNode(Xml.XmlNodeType.Element, "Description", "")
             vxDescription.InnerText = "The password must not contain three or more characters from the Username"
             vxRequirement.AppendChild(vxDescription)
+            vxRequirement = vxDoc.CreateNode(Xml.XmlNodeType.Element, "Requirement", "")
+            vxRoot.AppendChild(vxRequirement)
             vxDescription = vxDoc.CreateNode(Xml.XmlNodeType.Element, "Description", "")
             vxDescription.InnerText = "The password must not contain repeating groups of three or more characters"
             vxRequirement.AppendChild(vxDescription)
@@ -111,6 +113,8 @@ Public Class Password
             vxDescription = vxDoc.CreateNode(Xml.XmlNodeType.Element, "Description", "")
             vxDescription.InnerText = "The password must not contain three or more characters from the Username"
             vxRequirement.AppendChild(vxDescription)
+            vxRequirement = vxDoc.CreateNode(Xml.XmlNodeType.Element, "Requirement", "")
+            vxRoot.AppendChild(vxRequirement)
             vxDescription = vxDoc.CreateNode(Xml.XmlNodeType.Element, "Description", "")
             vxDescription.InnerText = "The password must not contain repeating groups of three or more characters"
             vxRequirement.AppendChild(vxDescription)
