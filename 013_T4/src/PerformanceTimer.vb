@@ -55,7 +55,7 @@ Public Class PerformanceTimer
  End Property
  Public ReadOnly Property ElapsedTimeSpan() As TimeSpan
   Get
-   Dim ts As New TimeSpan(_ElapsedTicks)
+   Dim ts As New TimeSpan(CLng(_ElapsedMilliseconds * TimeSpan.TicksPerMillisecond))
    Return ts
   End Get
  End Property
