@@ -183,7 +183,7 @@ Public Class PriceConversion
                     Case "27"
                         ' For example, 6561 gives 102 × 1000 + 33 × 10 / 2 = 102165. ConvertPrice
                         ' turns 102165 back into 6561.
-                        dblDisplay = Fix(piTicks / 64) * 1000 + (piTicks Mod 64 * 10) / 2
+                        dblDisplay = Fix(piTicks / 64) * 1000 + ((piTicks Mod 64) * 10) / 2
                     Case "I0"
                         If piTicks = 0 Then
                             dblDisplay = 0
@@ -388,7 +388,7 @@ Public Class PriceConversion
                         ' Reverses code "25" in ConvertTicks: 10208 gives 102 × 32 + 8 = 3272.
                         Return Convert.ToInt32(Fix(pdblPrice / 100) * 32 + (pdblPrice Mod 100))
                     Case "27"
-                        Return Convert.ToInt32(Fix(pdblPrice / 1000) * 64 + (pdblPrice Mod 1000 * 2 / 10))
+                        Return Convert.ToInt32(Fix(pdblPrice / 1000) * 64 + ((pdblPrice Mod 1000) * 2 / 10))
                     Case "I0"
                         If pdblPrice = 0 Then
                             Return 0
