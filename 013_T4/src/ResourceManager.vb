@@ -70,6 +70,7 @@ Public Class ResourceManager
 				If aTokens.Count > 0 AndAlso aTranslations.Length - 1 = aTokens.Count Then
 					Dim sFormat As String = ""
 					For i As Integer = 0 To aTranslations.Length - 1
+						aTranslations(i) = aTranslations(i).Replace("{", "{{").Replace("}", "}}")
 						If i = aTranslations.Length - 1 Then
 							sFormat &= aTranslations(i)
 						Else
@@ -78,8 +79,8 @@ Public Class ResourceManager
 					Next
 					Dim aTokenValues(aTokens.Count - 1) As String
 					aTokens.CopyTo(aTokenValues)
-					' A brace in the translated text makes String.Format throw, so the catch below
-					' returns the raw wildcard name.
+					' Braces in the translated text are doubled above, so String.Format keeps them
+					' as literal text.
 					sTranslation = String.Format(sFormat, aTokenValues)
 				Else
 					sTranslation = sBaseResourceString
