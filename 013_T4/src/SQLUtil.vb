@@ -1,8 +1,8 @@
 Public Class SQLUtil
  Public Shared Function FormatSQLDateTime(ByVal pdDate As Date) As String
-  ' Date.MinValue (zero ticks) is written as NULL. The month name follows the current culture.
+  ' Date.MinValue (zero ticks) is written as NULL. The month name follows the invariant culture.
   If pdDate.Ticks > 0 Then
-   Return String.Format("'{0:dd MMM yyyy HH:mm:ss.fff}'", pdDate)
+   Return String.Format(System.Globalization.CultureInfo.InvariantCulture, "'{0:dd MMM yyyy HH:mm:ss.fff}'", pdDate)
   Else
    Return "NULL"
   End If
@@ -24,10 +24,10 @@ Public Class SQLUtil
  End Function
  Public Shared Function ValidateDateRange(ByVal pdDate As Date) As Date
   ' 1753 is the lowest year the SQL Server datetime type accepts.
-  If pdDate < CDate("1/1/1753 12:00:00 AM") Then
-   Return CDate("1/1/1753 12:00:00 AM")
-  ElseIf pdDate > CDate("12/31/9999 11:59:59 PM") Then
-   Return CDate("12/31/9999 11:59:59 PM")
+  If pdDate < #1/1/1753 12:00:00 AM# Then
+   Return #1/1/1753 12:00:00 AM#
+  ElseIf pdDate > #12/31/9999 11:59:59 PM# Then
+   Return #12/31/9999 11:59:59 PM#
   Else
    Return pdDate
   End If
