@@ -66,7 +66,7 @@ Public Class ThreadUtil
   End Try
   Trace.WriteLine(String.Format("ThreadUnhandledExceptionHandler Error: {0}{1}StackTrace: {2}", _
    sException, Environment.NewLine, sStackTrace), "TxtMsg")
-  ShutdownTrace()
+  Trace.Flush()
  End Sub
  ''' <summary>
  ''' The pauses give listeners time to write pending output. Removing from the end keeps the
