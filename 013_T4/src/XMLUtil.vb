@@ -287,8 +287,8 @@ Public Class XMLUtil
 	End Sub
 
 	''' <summary>
-	''' Every child, whatever its node type, is recreated as a namespace-less element with the
-	''' same name. Node values are not copied. poDestinationNode must have an OwnerDocument.
+	''' Every element child is recreated as a namespace-less element with the same name; other
+	''' child nodes such as text are skipped. Node values are not copied. poDestinationNode must have an OwnerDocument.
 	''' </summary>
 	Public Shared Sub CopyChildNodes(ByVal poSourceNode As XmlNode, ByVal poDestinationNode As XmlNode)
 
@@ -298,6 +298,7 @@ Public Class XMLUtil
 		If Not poSourceNode.ChildNodes Is Nothing Then
 
 			For Each loChildNode In poSourceNode.ChildNodes
+				If loChildNode.NodeType <> XmlNodeType.Element Then Continue For
 				' New nodes come from the destination's document so they can be appended
 				' there, which lets source and destination belong to different documents.
 				loNewChildNode = poDestinationNode.OwnerDocument.CreateNode(XmlNodeType.Element, loChildNode.Name, "")
