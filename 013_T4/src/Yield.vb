@@ -121,8 +121,9 @@ Module Yield
 	Public Function CoupPrev(ByVal CurrentCoupon As Date, ByVal MaturityDate As Date, ByVal PaymentsPerYear As Double, ByRef Basis As Short) As Date
 		Dim MonthsPerPeriod As Integer = Convert.ToInt32(12 / PaymentsPerYear)
 		Dim PreviousCoupon As Date
-		PreviousCoupon = CurrentCoupon.AddMonths(-1 * MonthsPerPeriod)
-		If EndOfMonth(CurrentCoupon) And Not EndOfMonth(PreviousCoupon) Then
+		Dim MonthsBack As Integer = (MaturityDate.Year - CurrentCoupon.Year) * 12 + MaturityDate.Month - CurrentCoupon.Month + MonthsPerPeriod
+		PreviousCoupon = MaturityDate.AddMonths(-1 * MonthsBack)
+		If EndOfMonth(MaturityDate) And Not EndOfMonth(PreviousCoupon) Then
 			Do
 				PreviousCoupon = PreviousCoupon.AddDays(1)
 			Loop While Not EndOfMonth(PreviousCoupon)
@@ -153,13 +154,13 @@ Module Yield
 			Day2 = Date2.Day
 			Dim Year2 As Integer = Date2.Year
 			Dim NextDay As Date = Date2.AddDays(1)
-			If NextDay.Month = 3 And Date2.AddDays(1).Day = 1 And Date1.AddDays(1).Month = 3 And Date1.AddDays(1).Day = 1 Then
+			If Basis = 0 And NextDay.Month = 3 And Date2.AddDays(1).Day = 1 And Date1.AddDays(1).Month = 3 And Date1.AddDays(1).Day = 1 Then
 				Day2 = 30
 			End If
-			If Date1.AddDays(1).Month = 3 And Date1.AddDays(1).Day = 1 Then
+			If Basis = 0 And Date1.AddDays(1).Month = 3 And Date1.AddDays(1).Day = 1 Then
 				Day1 = 30
 			End If
-			If Day2 = 31 And Day1 >= 30 Then
+			If Day2 = 31 And (Day1 >= 30 Or Basis = 4) Then
 				Day2 = 30
 			End If
 			If Day1 = 31 Then
@@ -197,8 +198,9 @@ Module Yield
 	Public Function CoupNext(ByVal CurrentCoupon As Date, ByVal MaturityDate As Date, ByVal PaymentsPerYear As Double, ByVal Basis As Short) As Date
 		Dim NextCoupon As Date
 		Dim MonthsPerPeriod As Integer = Convert.ToInt32(12 / PaymentsPerYear)
-		NextCoupon = CurrentCoupon.AddMonths(MonthsPerPeriod)
-		If EndOfMonth(CurrentCoupon) And Not EndOfMonth(NextCoupon) Then
+		Dim MonthsBack As Integer = (MaturityDate.Year - CurrentCoupon.Year) * 12 + MaturityDate.Month - CurrentCoupon.Month - MonthsPerPeriod
+		NextCoupon = MaturityDate.AddMonths(-1 * MonthsBack)
+		If EndOfMonth(MaturityDate) And Not EndOfMonth(NextCoupon) Then
 			Do
 				NextCoupon = NextCoupon.AddDays(1)
 			Loop While Not EndOfMonth(NextCoupon)
@@ -208,11 +210,11 @@ Module Yield
 
 	Public Function CoupDaysNC(ByVal SettleDate As Date, ByVal MaturityDate As Date, ByVal PaymentsPerYear As Double, ByVal Basis As Short) As Double
 		Dim DaysBS As Double
-		If Basis = 0 Or Basis = 2 Or Basis = 3 Or Basis = 4 Then
+		If Basis = 0 Or Basis = 4 Then
 			DaysBS = CoupDaysBS(SettleDate, MaturityDate, PaymentsPerYear, Basis)
 			Dim DaysInPeriod As Double = CoupDays(SettleDate, MaturityDate, PaymentsPerYear, Basis)
 			CoupDaysNC = DaysInPeriod - DaysBS
-		ElseIf Basis = 1 Then
+		ElseIf Basis = 1 Or Basis = 2 Or Basis = 3 Then
 			Dim NextCoupon As Date = CoupNcd(SettleDate, MaturityDate, PaymentsPerYear, Basis)
 			CoupDaysNC = DaysBetween(SettleDate, NextCoupon, Basis)
 		Else
