@@ -281,6 +281,8 @@ Namespace T4.Connections
                     Else
                         If goSwitchTrace.TraceError Then Trace.WriteLine("SSLConnectionRawSvr::Socket_Accept No Socket was obtained", "Error")
                     End If
+                ElseIf loSocket IsNot Nothing Then
+                    loSocket.Close()
                 End If
             Catch loEx As Exception
                 If ShouldBeListening Then
@@ -411,6 +413,8 @@ Namespace T4.Connections
                     Else
                         If goSwitchTrace.TraceError Then Trace.WriteLine("SSLConnectionSvr::Socket_Accept No Socket was obtained", "Error")
                     End If
+                ElseIf loSocket IsNot Nothing Then
+                    loSocket.Close()
                 End If
             Catch loEx As Exception
                 If ShouldBeListening Then
@@ -517,6 +521,8 @@ Namespace T4.Connections
                         Else
                             If goSwitchTrace.TraceError Then Trace.WriteLine("WebRedirectConnectionSvr::Socket_Accept No Socket was obtained", "Error")
                         End If
+                    ElseIf loSocket IsNot Nothing Then
+                        loSocket.Close()
                     End If
                 Catch loEx As Exception
                     If ShouldBeListening Then

@@ -584,6 +584,8 @@ Namespace T4.Connections
                             System.Diagnostics.Trace.WriteLine("SocketConnectionRawSvr::Socket_Accept No Socket was obtained", "Error")
                         End If
                     End If
+                ElseIf NewSocket IsNot Nothing Then
+                    NewSocket.Close()
                 End If
 
             Catch ex As Exception
@@ -710,6 +712,8 @@ Namespace T4.Connections
                             System.Diagnostics.Trace.WriteLine("SocketConnectionSvr::Socket_Accept No Socket was obtained", "Error")
                         End If
                     End If
+                ElseIf NewSocket IsNot Nothing Then
+                    NewSocket.Close()
                 End If
 
             Catch ex As Exception
