@@ -86,8 +86,8 @@ Namespace Messages
             End Get
             Set(ByVal pbValue As Byte())
                 SyncLock SyncRoot
+                    ParseMessageBytes(pbValue)
                     mbData = pbValue
-                    ParseMessageBytes(mbData)
                     mbPrepared = True
                 End SyncLock
             End Set

@@ -64,6 +64,7 @@ Namespace Messages
         End Sub
         Protected Sub BaseParseMessageBytes(ByVal poReader As BinaryReader)
             Dim liCount As Short = poReader.ReadInt16
+            moCol.Clear()
             For liIndex As Integer = 0 To liCount - 1
                 Dim liMsgType As Short = poReader.ReadInt16
                 Dim liMsgVer As Short = poReader.ReadInt16
