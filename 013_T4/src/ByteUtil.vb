@@ -140,7 +140,7 @@ Public Class ByteUtil
 	End Function
 
 	Public Shared Function IntLoWord(ByVal word As Integer) As Short
-		Return (word And &H7FFF)
+		Return ((word << 16) >> 16)
 	End Function
 
 	Public Shared Function IntHiWord(ByVal word As Integer) As Short
