@@ -268,9 +268,9 @@ Namespace T4.Connections
             ElseIf msGUID <> "" Then
                 ' For example, name "Feed" on a server gives
                 ' "Feed_Server_yyyyMMdd_HHmmss_<GUID>.T4ConnectionLog".
-                GetFileName = String.Format("{0}_{1}_{2:yyyyMMdd}_{3:HHmmss}_{4}.T4ConnectionLog", msName, CStr(IIf(mbServer, "Server", "Client")), Now, Now, msGUID)
+                GetFileName = String.Format("{0}_{1}_{2:yyyyMMdd}_{2:HHmmss}_{3}.T4ConnectionLog", msName, CStr(IIf(mbServer, "Server", "Client")), Now, msGUID)
             Else
-                GetFileName = String.Format("{0}_{1:yyyyMMdd}_{2:HHmmss}.T4ConnectionLog", msName, Now, Now)
+                GetFileName = String.Format("{0}_{1:yyyyMMdd}_{1:HHmmss}.T4ConnectionLog", msName, Now)
             End If
         End Function
         Public Sub Close()
