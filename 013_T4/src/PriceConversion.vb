@@ -461,10 +461,8 @@ Public Class PriceConversion
 
     Public Shared Function CalcYield(ByVal pdblParValue As Double, ByVal piYears As Integer, ByVal pdblRate As Double, ByVal pdblPriceValue As Double, ByVal pdblRedemption As Double, ByVal pdblPaymentsPerYear As Double, ByVal piBasis As Integer) As Double
         ' Par is always 100, and the dates always run from 1 Jan 2000 to 1 Jan of 2000 + piYears,
-        ' so only the term in years counts. {0:00} makes 5 into 2005, and piYears must stay
-        ' between 0 and 99 for the string to be a valid date. CDate parses these strings with the
-        ' current culture. The result is scaled by 100.
-        Return Yield.YieldBond(100, CDate("1 jan 2000"), CDate(String.Format("1 jan 20{0:00}", piYears)), pdblRate, pdblPriceValue, pdblRedemption, pdblPaymentsPerYear, CShort(piBasis)) * 100
+        ' so only the term in years counts. The result is scaled by 100.
+        Return Yield.YieldBond(100, New Date(2000, 1, 1), New Date(2000 + piYears, 1, 1), pdblRate, pdblPriceValue, pdblRedemption, pdblPaymentsPerYear, CShort(piBasis)) * 100
     End Function
     Public Shared Function ConvertTicksToDecimal(ByVal pdblTicks As Double, ByVal psPriceCode As String, ByVal piDenominator As Integer, ByVal piNumerator As Integer, ByVal piDecimalModifier As Integer) As Double
         ' A nonzero decimal modifier replaces the denominator as the divisor: 1250 ticks with a

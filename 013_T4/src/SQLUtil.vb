@@ -9,7 +9,7 @@ Public Class SQLUtil
  End Function
  Public Shared Function FormatSQLTime(ByVal pdDate As Date) As String
   If pdDate.Ticks > 0 Then
-   Return String.Format("'{0:HH:mm:ss}'", pdDate)
+   Return String.Format(System.Globalization.CultureInfo.InvariantCulture, "'{0:HH:mm:ss}'", pdDate)
   Else
    Return "NULL"
   End If
