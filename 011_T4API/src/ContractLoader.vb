@@ -18,6 +18,8 @@ Public Class ContractLoader
     Private mbComplete As Boolean = False
     Private moTag As Object
     Private mbLoadRequested As Boolean = False
+    Private mbListHandled As Boolean = False
+    Private ReadOnly moListLock As New Object
 
     Public ReadOnly Property ExchangeID() As String
         Get
@@ -94,6 +96,10 @@ Public Class ContractLoader
 
     End Sub
     Private Sub ContractsLoaded()
+        SyncLock moListLock
+            If mbListHandled Then Exit Sub
+            mbListHandled = True
+        End SyncLock
 
         moContract = moContracts(msContractID)
         If moContract Is Nothing Then

@@ -25,6 +25,8 @@ Public Class MarketLoader
     Private moTag As Object
 
     Private mbLoadRequested As Boolean = False
+    Private mbListHandled As Boolean = False
+    Private ReadOnly moListLock As New Object
 
     ''' <summary>
     ''' Exchange ID
@@ -157,6 +159,11 @@ Public Class MarketLoader
     End Sub
 
     Private Sub MarketsLoaded()
+        SyncLock moListLock
+            If mbListHandled Then Exit Sub
+            mbListHandled = True
+        End SyncLock
+
         Dim loMarket As Market
 
         'Try to find market based on details matching
