@@ -409,6 +409,7 @@ Public MustInherit Class ChartDataWriter
                 If (mlBarStartTime <> llBarStartTime) Then
                     SaveCurrentBar()
                     mlBarStartTime = 0
+                    mlBarCloseTime = 0
                 End If
             End If
         End If
