@@ -525,7 +525,7 @@ Public Class MarketData
     ' No longer maintained
     Public Function ContractPicker(ByRef poDefault As Contract) As Contract
         Try
-            Dim oCon As New frmContractPicker
+            Using oCon As New frmContractPicker
             ' The stored search mode is passed in and read back after the dialog closes, so a
             ' change made by the user carries over to later pickers.
             oCon.SearchByDescription = mblnSearchByDescription
@@ -533,6 +533,7 @@ Public Class MarketData
             mblnSearchByDescription = oCon.SearchByDescription
 
             Return oContract
+            End Using
         Catch ex As Exception
             ' Any exception returns the default unchanged, and the saved search mode is not
             ' updated.
@@ -542,12 +543,13 @@ Public Class MarketData
     ' No longer maintained
     Public Function MarketPicker(ByRef poDefault As Market) As Market
         Try
-            Dim oCon As New frmContractPicker
+            Using oCon As New frmContractPicker
             oCon.SearchByDescription = mblnSearchByDescription
             Dim oMarket As Market = oCon.DisplayMarket(moHost, poDefault)
             mblnSearchByDescription = oCon.SearchByDescription
 
             Return oMarket
+            End Using
         Catch ex As Exception
             ' Any exception returns the default unchanged, and the saved search mode is not
             ' updated.
@@ -557,11 +559,12 @@ Public Class MarketData
     ' No longer maintained
     Public Function MarketPickerMulti(ByRef poDefault As ArrayList, ByRef poFindMarket As Market) As ArrayList
         Try
-            Dim oCon As New frmContractPicker
+            Using oCon As New frmContractPicker
             oCon.SearchByDescription = mblnSearchByDescription
             Dim oMarket As ArrayList = oCon.DisplayMarketMulti(moHost, poDefault, poFindMarket)
             mblnSearchByDescription = oCon.SearchByDescription
             Return oMarket
+            End Using
         Catch ex As Exception
             ' Any exception returns the caller's list unchanged, and the saved search mode is
             ' not updated.
