@@ -82,6 +82,22 @@ Public Class ChartDataTests
         Assert.Equal(New String() {"bar 08:30:00 450000 450000 449950 449950 vol 5"}, ReadAll(bars).Where(Function(r) r.StartsWith("bar")))
     End Sub
 
+    <Theory>
+    <InlineData(ChartDataFormat.T4C, ChartDataType.TickChange, "08:30:05", "08:31:20")>
+    <InlineData(ChartDataFormat.CSV, ChartDataType.TickChange, "08:30:05", "08:31:20")>
+    <InlineData(ChartDataFormat.T4Bin, ChartDataType.Minute, "08:30:00", "08:31:00")>
+    Public Sub ABarFlushedByCheckCurrentBarIsWrittenOnce(format As ChartDataFormat, type As ChartDataType, firstBar As String, secondBar As String)
+        Dim data As New MemoryStream()
+        Dim writer As ChartDataWriter = ChartDataWriter.CreateChartDataWriter(data, TradeDate, MarketID, format, type)
+        writer.SaveTrade(At(8, 30, 5), 2, 450000, 2, 25, 100, "", 12.5, False, BuySell.Buy)
+        writer.CheckCurrentBar(At(8, 31, 10))
+        writer.SaveTrade(At(8, 31, 20), 3, 450000, 5, 25, 100, "", 12.5, False, BuySell.Buy)
+        writer.Dispose()
+        Assert.Equal(New String() {
+            "bar " & firstBar & " 450000 450000 450000 450000 vol 2",
+            "bar " & secondBar & " 450000 450000 450000 450000 vol 3"}, ReadAll(OpenReader(data.ToArray(), format, type)))
+    End Sub
+
     <Fact>
     Public Sub RecordsAtOrAfterTheMostRecentAllowedTimeEndTheData()
         Dim reader As ChartDataReader = ChartDataReader.GetChartDataReader(WriteTicks(ChartDataFormat.T4Bin), TradeDate, MarketID, ChartDataFormat.T4Bin, ChartDataType.Tick, New Date(At(8, 30, 40)))

@@ -166,6 +166,38 @@ Public Class ConnectionsTests
         Return loStream.ToArray
     End Function
 
+    ''' <summary>
+    ''' The received-message queues that connections hand their messages on through.
+    ''' </summary>
+    <Theory>
+    <InlineData(False)>
+    <InlineData(True)>
+    Public Sub JoinAndDisposeDeliversPendingMessagesAndReturns(ByVal pbPriority As Boolean)
+        Dim loGot As New List(Of Object)
+        Dim loInCallback As New ManualResetEventSlim(False)
+        Dim loRelease As New ManualResetEventSlim(False)
+        Dim loCallback As DALLEDEX.EventQueue.OnMessages = Sub(poMsgs)
+                                                               SyncLock loGot
+                                                                   loGot.AddRange(poMsgs.Cast(Of Object))
+                                                               End SyncLock
+                                                               loInCallback.Set()
+                                                               loRelease.Wait(5000)
+                                                           End Sub
+        Dim loQueue As DALLEDEX.EventQueue = If(pbPriority, CType(New DALLEDEX.EventQueueLockFreePriorityThread(loCallback), DALLEDEX.EventQueue), New DALLEDEX.EventQueueLockFreeThread(loCallback))
+        loQueue.Enqueue("a", 0)
+        Assert.True(loInCallback.Wait(5000))
+        ' Queued while the worker is busy, so its signal merges with the one JoinAndDispose gives.
+        loQueue.Enqueue("b", 1)
+        ThreadPool.QueueUserWorkItem(Sub(state)
+                                         Thread.Sleep(200)
+                                         loRelease.Set()
+                                     End Sub)
+        Dim loTimer As Stopwatch = Stopwatch.StartNew()
+        loQueue.JoinAndDispose()
+        Assert.True(loTimer.ElapsedMilliseconds < 5000)
+        Assert.Equal(New Object() {"a", "b"}, loGot)
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         If moListener IsNot Nothing Then moListener.Dispose()
         SyncLock moServerSide

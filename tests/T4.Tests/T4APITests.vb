@@ -318,6 +318,12 @@ Public Class T4APITests
         Assert.Equal(2, loPosition.WorkingBuys)
         ' An open position wants prices to value it, so the API subscribes to the market's depth.
         Assert.Equal(loMarket.MarketID, Sent(Of MsgMarketDepthSubscribe)().MarketID)
+
+        ' An account the server makes inaccessible is subscribed again when its details come back.
+        Reply(New MsgAccountUpdate2 With {.AccountID = "A1", .Status = AccountStatus.NotAccessible, .Balance = 10000})
+        WaitUntil(Function() loAccount.Status = AccountStatus.NotAccessible, "the update was not applied")
+        Reply(New MsgAccountDetails With {.AccountID = "A1", .Account = "Trading one", .Enabled = True})
+        Assert.Equal("A1", Sent(Of MsgAccountSubscribe)().Accounts.Single().AccountID)
     End Sub
 
     <Fact>
@@ -359,6 +365,36 @@ Public Class T4APITests
     End Sub
 
     <Fact>
+    Public Sub TradeValueAndTradeVolumeComeBackAfterASnapshotWithout()
+        Dim loHost As Host = LoggedIn()
+        Dim loMarket As Market = MarketLoaded(loHost)
+        Dim liUpdates As Integer = 0
+        Dim loVolumes As New List(Of Market.TradeVolume)
+        AddHandler loMarket.MarketDepthUpdate, Sub(poMarket As Market) Interlocked.Increment(liUpdates)
+        AddHandler loMarket.MarketTradeVolume, Sub(poMarket As Market, poVolume As Market.TradeVolume)
+                                                   SyncLock loVolumes
+                                                       loVolumes.Add(poVolume)
+                                                   End SyncLock
+                                               End Sub
+        loMarket.DepthSubscribe(DepthBuffer.Smart, DepthLevels.Normal)
+        Dim loSubscribe As MsgMarketDepthSubscribe = Sent(Of MsgMarketDepthSubscribe)()
+        ' A last trade, a snapshot with none and no settlement, then the same last trade again.
+        ReplyTo(loSubscribe, New MsgMarketDepth With {.MarketID = "XCME_ES_H", .Mode = MarketMode.Open, .LastTradeTicks = 500000, .LastTradeVolume = 4},
+                             New MsgMarketDepth With {.MarketID = "XCME_ES_H", .Mode = MarketMode.Open},
+                             New MsgMarketDepth With {.MarketID = "XCME_ES_H", .Mode = MarketMode.Open, .LastTradeTicks = 500000, .LastTradeVolume = 4})
+        WaitUntil(Function() liUpdates = 3, "the snapshots raised no depth update")
+        Assert.True(CBool(GetType(Market).GetProperty("HasTradeValue", Flags).GetValue(loMarket)))
+
+        ' An incremental trade volume is kept in the market's set and handed on.
+        Dim loChange As New MsgMarketTradeVolume With {.MarketID = "XCME_ES_H", .Complete = False}
+        loChange.UpdateVolume(500000, 6, Date.Today)
+        ReplyTo(loSubscribe, loChange)
+        WaitUntil(Function() loVolumes.Count = 1, "MarketTradeVolume was not raised")
+        Assert.Equal(1, loVolumes(0).Count)
+        Assert.Equal(6, loMarket.LastTradeVolume.Item("500000").Volume)
+    End Sub
+
+    <Fact>
     Public Sub OrderSubmittedRevisedPulledAndFilled()
         Dim loHost As Host = LoggedIn()
         Dim loMarket As Market = MarketLoaded(loHost)
@@ -384,6 +420,13 @@ Public Class T4APITests
                                                   .CurrentVolume = 5, .NewVolume = 5, .WorkingVolume = 5, .CurrentLimitTicks = 500000, .NewLimitTicks = 500000}
         ReplyTo(loSubmission, Updates(loWorking))
         WaitUntil(Function() loOrder.IsWorking, "the order did not start working")
+
+        ' A refused revision leaves the order working as it was.
+        Assert.True(loOrder.ReviseTicks(4, 499950))
+        Sent(Of MsgOrderRevision2)()
+        ReplyTo(loSubmission, Updates(New MsgOrderUpdateFailed With {.UniqueID = loOrder.UniqueID, .Change = OrderChange.RevisionFailed, .ResponsePending = ResponsePending.None}))
+        WaitUntil(Function() loOrder.ResponsePending = ResponsePending.None, "the failed revision was not applied")
+        Assert.Equal((True, 5, 500000, 500000), (loOrder.IsWorking, loOrder.WorkingVolume, loOrder.CurrentLimitTicks, loOrder.NewLimitTicks))
 
         Assert.True(loOrder.ReviseTicks(5, 499975))
         Dim loRevised As MsgOrderRevision2.Order = Sent(Of MsgOrderRevision2)().Orders.Single()
@@ -454,6 +497,36 @@ Public Class T4APITests
         Assert.Equal({(500000, 500050, 499975, 500025, 12), (500025, 500075, 500025, 500075, 8)}, loBars)
         Assert.Equal(TimeSpan.FromMinutes(1), loTimes(1) - loTimes(0))
         Assert.Equal(ldTradeDate, loTimes(0).Date)
+    End Sub
+
+    <Fact>
+    Public Sub FailedChartRepliesFailTheirRequests()
+        Dim loHost As Host = LoggedIn()
+        Dim loMarket As Market = MarketLoaded(loHost)
+        Dim loDone As New AutoResetEvent(False)
+        Dim ldTradeDate As Date = Date.Today.AddDays(-3)
+
+        Dim loActive As ActiveMarketRequest = loMarket.Contract.BeginRequestActiveMarket(ldTradeDate, Sub(poRequest As ActiveMarketRequest) loDone.Set())
+        Dim loChartLogin As MsgLogin = Sent(Of MsgLogin)()
+        ReplyTo(loChartLogin, LoginResponse(loChartLogin, LoginResult.Success))
+        Dim loAsk As MsgChartContractDataRequest = Sent(Of MsgChartContractDataRequest)()
+        ReplyTo(loAsk, New MsgChartContractData With {.RequestID = loAsk.RequestID, .Status = ChartRequestStatus.Failed, .TradeDate = loAsk.TradeDate})
+        Assert.True(loDone.WaitOne(10000), "the active market request did not complete")
+        Assert.Equal((ChartDataRequestStatus.Failure, "Request failed at the server."), (loActive.Status, loActive.StatusMessage))
+
+        Dim loVolume As ChartDataMarketVolumeRequest = loMarket.Contract.BeginRequestMarketTradeVolumeData(ldTradeDate, Sub(poRequest As ChartDataMarketVolumeRequest) loDone.Set())
+        loAsk = Sent(Of MsgChartContractDataRequest)()
+        ReplyTo(loAsk, New MsgChartContractData With {.RequestID = loAsk.RequestID, .Status = ChartRequestStatus.Failed, .TradeDate = loAsk.TradeDate})
+        Assert.True(loDone.WaitOne(10000), "the trade volume request did not complete")
+        Assert.Equal((ChartDataRequestStatus.Failed, "Request failed at the server."), (loVolume.Status, loVolume.StatusMessage))
+    End Sub
+
+    <Fact>
+    Public Sub AnotherUserLogsInWithItsNewPassword()
+        Dim loHost As Host = LoggedIn()
+        loHost.Users.LoginUser("second", "old", "fresh")
+        Dim loLogin As MsgLogin = Sent(Of MsgLogin)(Function(m) m.Username = "second")
+        Assert.Equal(("old", "fresh"), (loLogin.Password, loLogin.NewPassword))
     End Sub
 
     Private Shared Function Updates(ByVal poUpdate As MsgOrderUpdateBase) As MsgOrderUpdateMulti
