@@ -479,13 +479,8 @@ Public Class Host
             mlAPIMessageBacklogFailedCount += 1
 
             If mlAPIMessageBacklogFailedCount > 5 Then
-              Dim loLoginResponse As New MsgLoginResponse
-              loLoginResponse.Result = LoginResult.NoResponseFromServer
-              loLoginResponse.UserID = UserID
-              loLoginResponse.UserName = Username
-              loLoginResponse.TagData1 = loMessage.TagData1
               Disconnect()
-              RaiseEvent LoginFailure(loLoginResponse.Result)
+              RaiseEvent LoginFailure(LoginResult.NoResponseFromServer)
               Exit For
             End If
 
