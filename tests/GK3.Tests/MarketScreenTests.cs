@@ -256,6 +256,7 @@ namespace GK3.Tests
                 var choice = menu.Items.OfType<ToolStripFilterComboBox>().First();
                 choice.ComboBox.SelectedItem = InstrumentType.Option;
                 typeof(ComboBox).GetMethod("OnSelectionChangeCommitted", BindingFlags.Instance | BindingFlags.NonPublic).Invoke(choice.ComboBox, new object[] { EventArgs.Empty });
+                Assert.Equal(InstrumentType.Option, choice.SelectedItem);
                 menu.Items.OfType<ToolStripMenuItem>().Single(x => x.Text == "Apply Filter Criteria").PerformClick();
 
                 Until(() => Row(grid, instruments.Item1) == null, "the future filtered out");

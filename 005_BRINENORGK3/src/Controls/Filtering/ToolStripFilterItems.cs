@@ -338,8 +338,8 @@ namespace BRINENOR.GK3.Controls.Filtering
         {
             // SelectedItem is written only when it differs, to avoid reselecting the item that
             // produced this criterion.
-            if ( !Equals( SelectedItem, _criterion.Value ) )
-                SelectedItem = _criterion.Value;
+            if ( !Equals( SelectedItem, _criterion.Value.Value ) )
+                SelectedItem = _criterion.Value.Value;
 
             var h = CriterionChanged;
             if ( h != null )
