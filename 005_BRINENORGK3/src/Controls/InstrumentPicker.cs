@@ -67,7 +67,7 @@ namespace BRINENOR.GK3.Controls
                 // Unknown means no filter was added for this key, so there is nothing to remove.
                 if (oldValue != InstrumentType.Unknown)
                 {
-                    _instruments.RemoveFilter("Type");
+                    _instruments.RemoveFilter("Type", new DiscreetValueFilterCriterion(oldValue, true));
                 }
 
                 if (_filterInstrumentType != InstrumentType.Unknown)
@@ -192,7 +192,7 @@ namespace BRINENOR.GK3.Controls
 
                 if (oldValue != InstrumentType.Unknown)
                 {
-                    _instruments.RemoveFilter("Type");
+                    _instruments.RemoveFilter("Type", new DiscreetValueFilterCriterion(oldValue, false));
                 }
 
                 if (_filterExcludeInstrumentType != InstrumentType.Unknown)
