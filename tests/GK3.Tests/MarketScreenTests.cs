@@ -210,6 +210,10 @@ namespace GK3.Tests
                 Assert.Equal(Side.Buy, order.Side);
                 order.Cancel();
                 Until(() => Cell(grid, future, "WorkingBidQuantity") == "0", "the cancel");
+
+                // with no instrument, there is nothing to buy
+                entry.SelectedInstrument = null;
+                Assert.False(Field<Button>(entry, "btnBuy").Enabled);
             }
         }
 

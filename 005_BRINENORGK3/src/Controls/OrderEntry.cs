@@ -294,6 +294,7 @@ namespace BRINENOR.GK3.Controls
 
           cmbAccount.AccountProvider = null;
           cmbAccount.Enabled = false;
+          CheckPrice();
           return;
         }
 
