@@ -185,6 +185,20 @@ namespace GK3.Tests
                 // the price format switch binds the price columns to their decimal values
                 Field<RadioButton>(Field<OrderEntry>(form, "orderEntry1"), "rbtnDecimal").Checked = true;
                 Assert.Contains(grid.Columns.Cast<DataGridViewColumn>(), x => x.DataPropertyName == "BidDecimal");
+
+                // the order panel's rate box shows the option's rate and reads it back the same under a comma culture
+                var culture = Thread.CurrentThread.CurrentCulture;
+                Thread.CurrentThread.CurrentCulture = new System.Globalization.CultureInfo("de-DE");
+                try
+                {
+                    ((IInstrumentGreek)instruments.Item2).Rate = 0.05;
+                    Choose(Row(grid, instruments.Item2));
+                    Assert.Equal(0.05, Field<OrderEntry>(form, "orderEntry1").Rate);
+                }
+                finally
+                {
+                    Thread.CurrentThread.CurrentCulture = culture;
+                }
             }
         }
 

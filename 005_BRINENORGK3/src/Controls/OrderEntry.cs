@@ -706,7 +706,7 @@ namespace BRINENOR.GK3.Controls
     private void txtRate_TextChanged(object sender, EventArgs e)
     {
       double value;
-      if (double.TryParse(txtRate.Text, out value))
+      if (double.TryParse(txtRate.Text, NumberStyles.Float, CultureInfo.InvariantCulture, out value))
       {
         txtRate.ForeColor = Color.Black;
         txtRate.BackColor = Color.White;
