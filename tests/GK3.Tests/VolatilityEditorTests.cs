@@ -152,6 +152,12 @@ namespace GK3.Tests
         {
             foreach (var name in new[] { "K90", "K95", "K100", "K105", "K110" })
                 NewStrategy(name, 0.20);
+            // a strategy that only sells has no point on the bid curve
+            var seller = Program.StrategyManager.Create<FormulaStrategy>();
+            seller.Instruments.Primary = _instrument;
+            seller.Name = "K115";
+            seller.AddOrder(new FormulaOrder("Primary.Ask + 5", "1", Side.Sell, OrderType.Limit, new Account("A1"), 10, 0.20, true, seller.GKParser, true, true));
+            _window.AddStrategy(seller);
             var editor = OpenEditor();
             var grid = Field<DataGridView>(editor, "dgvStrategies");
             grid.ClearSelection();
@@ -159,7 +165,10 @@ namespace GK3.Tests
             Field<NumericUpDown>(editor, "nudDown").Value = 0.5m;
             Field<CheckBox>(editor, "chkExponential").Checked = true;
             Field<Button>(editor, "btnSkew").PerformClick();
-            Assert.Equal(new[] { 0.235, 0.22, 0.21, 0.205, 0.20 }, editor.VolatilityOrders.Select(x => Math.Round(x.Volatility.Value, 9)));
+            Assert.Equal(new[] { 0.235, 0.22, 0.21, 0.205, 0.20 }, editor.VolatilityOrders.Take(5).Select(x => Math.Round(x.Volatility.Value, 9)));
+            // the chart keeps one point a row, in the rows' order
+            var points = Field<Chart>(editor, "chrtVolatilityChart").Series.FindByName("Bid0").Points;
+            Assert.Equal(new[] { "K90", "K95", "K100", "K105", "K110", "K115" }, points.Select(x => x.AxisLabel));
             editor.Close();
         }
     }

@@ -295,6 +295,11 @@ namespace BRINENOR.GK3.Forms
                 RemoveSelectedPoint(point);
             }
 
+            // The empty placeholders belong to no order, so they are dropped here and made again
+            // below, keeping one point per row in the rows' order.
+            foreach (DataPoint empty in series.Points.Where(x => x.IsEmpty).ToList())
+                series.Points.Remove(empty);
+
             foreach (VolatilityEditOrder order in VolatilityOrders)
             {
                 var oldPoint = series.Points.FirstOrDefault(x => order.Points.Contains(x));
