@@ -237,7 +237,11 @@ namespace GK3.Tests
                 var configurator = new AdapterConfigurator();
                 form.Controls.Add(configurator);
                 form.Show();
+                // an adapter without fields shows a message, which the fields then replace
+                configurator.ConfigurableFields = new ConfigField[0];
+                configurator.ConfigurableFields = new ConfigField[0];
                 configurator.ConfigurableFields = fields;
+                Assert.Empty(configurator.Controls.OfType<Label>());
                 var controls = configurator.Controls.Cast<Control>().SelectMany(x => x.Controls.Cast<Control>()).ToList();
                 controls.OfType<TextBox>().Single().Text = "backup";
                 controls.OfType<NumericUpDown>().Single().Value = 8443;

@@ -135,6 +135,8 @@ namespace BRINENOR.GK3.Controls
                 {
                     // With no fields, a message replaces the grid and the setter returns before
                     // the rows are touched, so _configMetas is left as it was.
+                    if (lblNoFields != null)
+                        Controls.Remove(lblNoFields);
                     lblNoFields = new Label
                     {
                         Text = "There are no configuration fields available for this adapter.",
