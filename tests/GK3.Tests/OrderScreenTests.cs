@@ -199,6 +199,16 @@ namespace GK3.Tests
                 Assert.Equal(new[] { crossing, working }, grid.Rows.Cast<DataGridViewRow>().Select(x => ((OrderListFormItem)x.DataBoundItem).Order).OrderBy(x => x.BaseQuantity));
                 orders.RemoveFilter("OrderQuantity");
 
+                // a date filter shows again in its column's menu, and applying the menu keeps it
+                var today = new BRINENOR.GK3.Controls.Filtering.InclusiveRangeFilterCriterion<DateTime>(DateTime.Today, DateTime.Today.AddDays(1));
+                orders.AddFilter("ChangeTime", today);
+                var needed = new DataGridViewCellContextMenuStripNeededEventArgs(grid.Columns.Cast<DataGridViewColumn>().Single(x => x.DataPropertyName == "ChangeTime").Index, -1);
+                book.GetType().GetMethod("dataGridView_CellContextMenuStripNeeded", BindingFlags.Instance | BindingFlags.NonPublic).Invoke(book, new object[] { grid, needed });
+                needed.ContextMenuStrip.Items.OfType<ToolStripMenuItem>().Single(x => x.Text == "Apply Filter Criteria").PerformClick();
+                Assert.Equal(today, orders.GetFilterCriteria("ChangeTime").First());
+                orders.RemoveFilter("ChangeTime");
+                orders.ApplyFilter();
+
                 // the fill panel lists the fill and the P&L panel makes it a position
                 Field<ToolStripMenuItem>(book, "showFillBookToolStripMenuItem").Checked = true;
                 Field<ToolStripMenuItem>(book, "showPNLPanelToolStripMenuItem").Checked = true;

@@ -188,9 +188,14 @@ namespace BRINENOR.GK3.Controls.Filtering
                         };
                         break;
                     case TypeCode.DateTime:
-                        // The date range input ignores any criterion passed in, so existing date
-                        // criteria come back as empty inputs.
-                        _createFilterItem = x => new ToolStripDateTimeRange();
+                        // An existing date criterion is shown in the range input's pickers.
+                        _createFilterItem = x =>
+                        {
+                            var dr = new ToolStripDateTimeRange();
+                            if (x != null)
+                                dr.Criterion = x;
+                            return dr;
+                        };
                         break;
                     case TypeCode.String:
                         _createFilterItem = x =>
