@@ -118,13 +118,13 @@ Public Class Host
 
       Select Case menServer
         Case APIServerType.Simulator
-          msServerURL = "http://server.sim.platform.example"
+          msServerURL = "https://server.sim.platform.example"
         Case APIServerType.Test
-          msServerURL = "http://server-test.platform.example"
+          msServerURL = "https://server-test.platform.example"
         Case APIServerType.Mirror
-          msServerURL = "http://server-mirror.platform.example"
+          msServerURL = "https://server-mirror.platform.example"
         Case Else
-          msServerURL = "http://server.platform.example|http://www.platform.example"
+          msServerURL = "https://server.platform.example|https://www.platform.example"
       End Select
 
       Trace.WriteLine("Host::New Using ServerURL: " & msServerURL, "API")
