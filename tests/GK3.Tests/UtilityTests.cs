@@ -2,9 +2,11 @@ using System;
 using System.Collections.Generic;
 using System.Collections.Specialized;
 using System.Linq;
+using System.Reflection;
 using System.Threading;
 using System.Windows.Forms;
 using BRINENOR;
+using BRINENOR.CALRAREN.Leasing;
 using BRINENOR.GK3;
 using Xunit;
 
@@ -166,6 +168,30 @@ namespace GK3.Tests
             ReadOnlyDictionary<string, int> view = dictionary.AsReadOnly();
             dictionary["j"] = 3;
             Assert.Equal(2, view.Count);
+        }
+
+        [Fact]
+        public void LeaseFreerLeftToTheFinalizerDoesNotThrow()
+        {
+            using (var freer = new Tenant().LeaseStore.BuildFreer())
+            {
+                // The finalizer runs on a thread of its own, which does not hold the freer's locks.
+                Exception thrown = null;
+                var finalizer = new Thread(() =>
+                {
+                    try { typeof(LeaseFreer).GetMethod("Finalize", BindingFlags.NonPublic | BindingFlags.Instance).Invoke(freer, null); }
+                    catch (TargetInvocationException x) { thrown = x.InnerException; }
+                });
+                finalizer.Start();
+                finalizer.Join();
+                Assert.Null(thrown);
+            }
+        }
+
+        private class Tenant : IReferenceTenant
+        {
+            public Tenant() { LeaseStore = new LeaseStore(this); }
+            public LeaseStore LeaseStore { get; private set; }
         }
     }
 }

@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.Collections.ObjectModel;
+using System.Threading;
 
 namespace BRINENOR.CALRAREN.Leasing
 {
@@ -68,12 +69,18 @@ namespace BRINENOR.CALRAREN.Leasing
         }
 
         /// <summary>
-        /// Releases the locks if the caller forgot Dispose; this runs on the finalizer thread, so
-        /// LeaseStore.Exit must tolerate that.
+        /// Runs on the finalizer thread, which never owns the locks, so Monitor.Exit throws there;
+        /// that is caught, as an exception on the finalizer thread would end the process.
         /// </summary>
         ~LeaseFreer()
         {
-            ExitLocks();
+            try
+            {
+                ExitLocks();
+            }
+            catch (SynchronizationLockException)
+            {
+            }
         }
 
         private void ExitLocks()
