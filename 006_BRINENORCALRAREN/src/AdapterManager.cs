@@ -766,7 +766,7 @@ namespace BRINENOR.CALRAREN
                 var aInfo = adapter.Info;
                 // Shutting down CurrentDispatcher only stops the intended loop when called on the
                 // adapter's own thread.
-                if (Thread.CurrentThread.Name != aInfo.Name)
+                if (Thread.CurrentThread.Name != aInfo.AssemblyName.Name)
                     throw new Exception("adapter_Closed invoked from wrong thread: " + Thread.CurrentThread.Name);
 
                 // Ends the Dispatcher.Run in Run, which then removes, disposes and clears the
@@ -1001,7 +1001,7 @@ namespace BRINENOR.CALRAREN
             runInfo.InstrumentsDoneLoading += AdapterImpl_InstrumentDoneLoading;
 
             // Each adapter runs on its own STA thread named after its assembly; adapter_Closed
-            // compares the thread name with the adapter's Info.Name.
+            // compares the thread name with the adapter's Info.AssemblyName.Name.
             var staThread = new Thread(runInfo.Run)
             {
                 Name = info.AssemblyName.Name

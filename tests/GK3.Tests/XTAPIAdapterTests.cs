@@ -135,6 +135,18 @@ namespace GK3.Tests
                 closed.Dispatcher.Thread.Join();
             }
             Assert.NotNull(_adapter.Runtime);
+
+            // An adapter named apart from its assembly (the name of its thread) ends its thread as well when closed.
+            _adapter.Disconnect();
+            var renamed = new AdapterInfo(Core.AdapterManager, new AdapterInfo.Data
+            {
+                AssemblyFile = _adapter.AssemblyFile, AssemblyName = _adapter.AssemblyName, Name = "XTAPI renamed",
+                OfflineConfigFields = _adapter.OfflineConfigFields, Service = _adapter.Service
+            });
+            Assert.True(renamed.Connect());
+            var thread = renamed.Runtime.Dispatcher.Thread;
+            renamed.Disconnect();
+            Assert.True(thread.Join(10000), "the renamed adapter's thread ends");
         }
 
         [Fact]
