@@ -310,20 +310,25 @@ namespace BRINENOR.CALRAREN
                         }
                     }
 
-                    // Start loading is raised only when no subscription batch is already in
-                    // progress.
-                    if (_currentAdaptersSubscribingToInstruments.Count == 0)
-                        OnInstrumentsStartLoading(EventArgs.Empty);
-
-                    if (adapter != null)
+                    // The pending batch is shared with Adapter_InstrumentSubscribed, which runs on
+                    // adapter threads, so it is only touched under its lock.
+                    lock (_instrumentsToSubscribe)
                     {
-                        // Instruments are tracked through weak references so an unloaded
-                        // instrument does not hold the batch open.
-                        if (wItem.Instruments.Length != 0)
-                            _instrumentsToSubscribe.UnionWith(wItem.Instruments.Select(x => _weakRefs[x]));
+                        // Start loading is raised only when no subscription batch is already in
+                        // progress.
+                        if (_currentAdaptersSubscribingToInstruments.Count == 0)
+                            OnInstrumentsStartLoading(EventArgs.Empty);
 
-                        _currentAdaptersSubscribingToInstruments.Add(adapter);
-                        adapter.InstrumentSubscribed += Adapter_InstrumentSubscribed;
+                        if (adapter != null)
+                        {
+                            // Instruments are tracked through weak references so an unloaded
+                            // instrument does not hold the batch open.
+                            if (wItem.Instruments.Length != 0)
+                                _instrumentsToSubscribe.UnionWith(wItem.Instruments.Select(x => _weakRefs[x]));
+
+                            _currentAdaptersSubscribingToInstruments.Add(adapter);
+                            adapter.InstrumentSubscribed += Adapter_InstrumentSubscribed;
+                        }
                     }
 
                     foreach (var instr in wItem.Instruments)
@@ -347,7 +352,8 @@ namespace BRINENOR.CALRAREN
 
                         if (toRemove)
                         {
-                            _instrumentsToSubscribe.Remove(_weakRefs[instr]);
+                            lock (_instrumentsToSubscribe)
+                                _instrumentsToSubscribe.Remove(_weakRefs[instr]);
                             continue;
                         }
 
@@ -376,24 +382,27 @@ namespace BRINENOR.CALRAREN
         {
             var weakRef = _weakRefs[e.Instrument];
 
-            // Receive all instruments we sent out, also from other adapters.
-            if (!_instrumentsToSubscribe.Remove(weakRef))
-                return;
-
-            // Dead weak references can never be subscribed, so they are dropped to let the batch
-            // finish.
-            _instrumentsToSubscribe.RemoveWhere(x => !x.IsAlive);
-
-            // If we received all the instruments we sent out...
-            if (_instrumentsToSubscribe.Count == 0)
+            lock (_instrumentsToSubscribe)
             {
-                OnInstrumentsDoneLoading(EventArgs.Empty);
+                // Receive all instruments we sent out, also from other adapters.
+                if (!_instrumentsToSubscribe.Remove(weakRef))
+                    return;
 
-                foreach (var adapter in _currentAdaptersSubscribingToInstruments)
-                    adapter.InstrumentSubscribed -= Adapter_InstrumentSubscribed;
+                // Dead weak references can never be subscribed, so they are dropped to let the
+                // batch finish.
+                _instrumentsToSubscribe.RemoveWhere(x => !x.IsAlive);
 
-                _instrumentsToSubscribe.Clear();
-                _currentAdaptersSubscribingToInstruments.Clear();
+                // If we received all the instruments we sent out...
+                if (_instrumentsToSubscribe.Count == 0)
+                {
+                    OnInstrumentsDoneLoading(EventArgs.Empty);
+
+                    foreach (var adapter in _currentAdaptersSubscribingToInstruments)
+                        adapter.InstrumentSubscribed -= Adapter_InstrumentSubscribed;
+
+                    _instrumentsToSubscribe.Clear();
+                    _currentAdaptersSubscribingToInstruments.Clear();
+                }
             }
         }
 
@@ -559,8 +568,11 @@ namespace BRINENOR.CALRAREN
             }
             _reconnectTimers = null;
 
-            _currentAdaptersSubscribingToInstruments.Clear();
-            _instrumentsToSubscribe.Clear();
+            lock (_instrumentsToSubscribe)
+            {
+                _currentAdaptersSubscribingToInstruments.Clear();
+                _instrumentsToSubscribe.Clear();
+            }
             _userSession = null;
 
             // Without removing this handler the static AppDomain event would keep this manager
