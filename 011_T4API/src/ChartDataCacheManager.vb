@@ -1000,7 +1000,12 @@ Friend Class ChartDataCacheManager
             Dim loDeleteCorrupt As SQLiteCommand = poConn.CreateCommand
             loDeleteCorrupt.Transaction = loTran
             loDeleteCorrupt.CommandText = String.Format("DELETE FROM contract_data WHERE last_ref_date_time < {0};", ldtThreshold.Ticks)
-            loDeleteCorrupt.ExecuteNonQuery()
+            Try
+                loDeleteCorrupt.ExecuteNonQuery()
+            Catch loEx As SQLiteException
+                ' CreateCacheFile makes no contract_data table, so this delete fails on the files it
+                ' makes. That failure must not stop the chart_data purge above from being committed.
+            End Try
 
             loTran.Commit()
             If goSwitchTrace.TraceInfo Then Trace.WriteLine("ChartDataCacheManager::PurgeOldData  Purged data not used since " & ldtThreshold.ToString, "API")

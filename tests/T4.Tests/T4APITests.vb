@@ -500,6 +500,24 @@ Public Class T4APITests
     End Sub
 
     <Fact>
+    Public Sub ChartDataUnusedForThirtyDaysIsPurged()
+        Dim loType As Type = GetType(Host).Assembly.GetType("T4.API.ChartDataCacheManager")
+        Dim lsFile As String = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString() & ".dat")
+        Dim loConn As Data.Common.DbConnection = CType(loType.GetMethod("CreateCacheFile", BindingFlags.Static Or BindingFlags.NonPublic).Invoke(Nothing, New Object() {lsFile}), Data.Common.DbConnection)
+        Try
+            Dim loCommand As Data.Common.DbCommand = loConn.CreateCommand()
+            loCommand.CommandText = "INSERT INTO chart_data (market_id, trade_date, start_time, end_time, last_ref_date_time, data_type) VALUES ('XCME_ES_H', '20240315', '00:00', '00:00', " & Now.AddDays(-40).Ticks & ", 1);"
+            loCommand.ExecuteNonQuery()
+            Invoke(FormatterServices.GetUninitializedObject(loType), "PurgeOldData", loConn, Nothing)
+            loCommand.CommandText = "SELECT COUNT(*) FROM chart_data;"
+            Assert.Equal(0L, CLng(loCommand.ExecuteScalar()))
+        Finally
+            loConn.Dispose()
+            IO.File.Delete(lsFile)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub FailedChartRepliesFailTheirRequests()
         Dim loHost As Host = LoggedIn()
         Dim loMarket As Market = MarketLoaded(loHost)
