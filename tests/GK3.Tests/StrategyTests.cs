@@ -232,6 +232,19 @@ namespace GK3.Tests
             // the event order sells the fill's quantity at its price plus 0.1, rounded up
             WaitFor(() => strategy.Status == StrategyStatus.Disabled, "the strategy disabled");
             Assert.Equal(new[] { "Sell 2 @ 100.00" }, Live());
+
+            // fired while the other side is being pulled, two event orders are alternatives: the
+            // one that fills completes the strategy and the other is cancelled
+            Working(Side.Sell, "100.00").DoDeleted();
+            strategy = NewFormulaStrategy("Primary.Bid - 0.1", true);
+            strategy.AddOrder(new FormulaOrder("Primary.Ask + 1", "2", Side.Sell, OrderType.Limit, s_account, 10, 0.2, true, strategy.GKParser, true, true));
+            strategy.AddEventOrder(new FormulaEventOrder("Fill.Price + 0.6", "Fill.Qty", false, OrderType.Limit, s_account, _instrument, TimeInForce.GTC, true, strategy.GKParser));
+            Enable(strategy, 2);
+            Fill(Working(Side.Buy, "99.75"));
+            WaitFor(() => Live().Length == 3, "the event orders");
+            AcknowledgeAll();
+            Fill(Working(Side.Sell, "100.00"));
+            WaitFor(() => Working(Side.Sell, "100.50").IsPending, "the other event order cancelled");
         }
 
         [Fact]

@@ -241,8 +241,8 @@ namespace BRINENOR.GK3.Strategies
     /// </summary>
     private void Complete()
     {
-      // Complete runs once every event order has filled, so this cancel pass normally finds no
-      // live event order to cancel.
+      // Complete runs when any event order has filled, so this cancel pass pulls the other
+      // event orders still live.
       Status = StrategyStatus.Complete;
       // An order has been filled
       // We need to cancel all other event orders
@@ -1023,10 +1023,7 @@ namespace BRINENOR.GK3.Strategies
           case OrderStatus.Filled:
             UnhookEventOrder(e.Order);
             // Complete the overall strategy as one of the possible outcomes has been filled
-            if (EventOrders.All(x => x.LiveOrder == null))
-            {
-              Complete();
-            }
+            Complete();
             break;
           default:
             // Fail case - anything but a working order is bad
