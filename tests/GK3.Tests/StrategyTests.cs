@@ -303,6 +303,22 @@ namespace GK3.Tests
             Assert.Equal(BRINENOR.SpreadBandit.PriceDisplayMode.Decimal, spread.PriceDisplayMode);
             Assert.Equal("1.750", spread.MergedBid.String);
 
+            // an edit refused for want of an active quoting leg, its message answered, leaves the
+            // spread in place
+            using (var editor = (SpreadStrategyForm)Activator.CreateInstance(typeof(SpreadStrategyForm), BindingFlags.NonPublic | BindingFlags.Instance, null, new object[] { spread }, null))
+            using (var timer = new System.Windows.Forms.Timer { Interval = 50 })
+            {
+                Field<CheckBox>(Field<FlowLayoutPanel>(editor, "flpLegs").Controls.OfType<LegControl>().First(), "chkActiveQuoting").Checked = false;
+                timer.Tick += (sender, e) =>
+                {
+                    var message = Application.OpenForms.Cast<System.Windows.Forms.Form>().FirstOrDefault(x => x.Visible && x.GetType().Name == "MessageBoxForm");
+                    if (message != null) message.DialogResult = DialogResult.OK;
+                };
+                timer.Start();
+                Assert.False((bool)Call(editor, "CreateInstrument"));
+            }
+            Assert.Contains(spread, Program.Instruments.GetSnapshot());
+
             // a spread bid quotes the active leg against the other leg's bid
             var order = new Order(spread, new Account("S1"), Side.Buy, OrderType.Limit, 1, OrderSource.Manual, null, spread.GetPrice("1.500"));
             Assert.True(spread.NewOrder(order));

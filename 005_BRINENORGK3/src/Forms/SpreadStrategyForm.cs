@@ -236,12 +236,11 @@ namespace BRINENOR.GK3.Forms
 
 		private bool CreateInstrument()
 		{
-			// try to detach the existing spread
 			var existing = _instrument != null ? _instrument.Reference : null;
 			if (existing != null)
 			{
-				// Working orders block overwriting, and that check comes before the detach so a
-				// refused save leaves the existing spread attached.
+				// Working orders block overwriting, and that check, like every other refusal, comes
+				// before the detach so a refused save leaves the existing spread attached.
 				if (existing.Orders.Values.Any(x => x.SimpleStatus == SimpleOrderStatus.Working))
 				{
 					// you can't lift DOMs etc. with a spread
@@ -249,8 +248,6 @@ namespace BRINENOR.GK3.Forms
 									MessageBoxButtons.OK, MessageBoxIcon.Error);
 					return false;
 				}
-				if (!InstrumentHelper.BeginDetach(existing, this, "Spread cannot be saved") )
-					return false;
 			}
 			var legControls = EnumerableHelper.ToList(flpLegs.Controls.OfType<LegControl>(), flpLegs.Controls.Count);
 			var anyValidating = false;
@@ -286,6 +283,19 @@ namespace BRINENOR.GK3.Forms
 			{
 				spreadInstrument.Dispose();
 				MessageBox.Show(this, "The price increment for the resulting spread is too low", "Invalid Input", MessageBoxButtons.OK, MessageBoxIcon.Error);
+				return false;
+			}
+			// A name held by an instrument other than the existing spread is refused before the detach.
+			if (Program.Instruments.Consume(x => x.Any(i => i != existing && i.Identifier == spreadInstrument.Identifier)))
+			{
+				spreadInstrument.Dispose();
+				MessageBox.Show(this, "Spread must have a unique name.", "Invalid Input", MessageBoxButtons.OK, MessageBoxIcon.Error);
+				return false;
+			}
+			// try to detach the existing spread
+			if (existing != null && !InstrumentHelper.BeginDetach(existing, this, "Spread cannot be saved"))
+			{
+				spreadInstrument.Dispose();
 				return false;
 			}
 			// AddInstrument returns false on a name clash.
