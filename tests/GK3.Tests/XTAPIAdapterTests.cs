@@ -111,6 +111,28 @@ namespace GK3.Tests
         }
 
         [Fact]
+        public void PartlyFilledOrderFirstSeenInTheOrderSetWorksWhatIsLeft()
+        {
+            var instrument = OpenWithPrices("ES Dec30");
+            var order = new Order(instrument, new Account("SIM"), Side.Buy, OrderType.Limit, 1000, OrderSource.Manual, "test", instrument.GetPrice(instrument.DirectAsk, 10));
+            Assert.True(instrument.NewOrder(order));
+            WaitFor(() => order.FillQuantity > 0, "a fill");
+            var far = instrument.GetPrice(instrument.DirectBid, -40);
+            Assert.True(order.Replace(1000, far));
+            WaitFor(() => order.LimitPrice.Decimal.Value == far.Decimal.Value, "the order moved away");
+
+            // A program that starts anew finds the order already partly filled in the gateway's order set.
+            _adapter.Runtime.Adapter.GetType().GetMethod("ForgetOrder").Invoke(_adapter.Runtime.Adapter, new object[] { order });
+            _adapter.Disconnect();
+            OpenWithPrices("ES Dec30");
+            Order found = null;
+            WaitFor(() => (found = instrument.Orders.Values.FirstOrDefault(x => x.NativeOrderID == order.NativeOrderID && x != order)) != null, "the order found");
+            Assert.Equal(1000u - order.FillQuantity, found.WorkingQuantity);
+            Assert.True(found.Cancel());
+            WaitFor(() => found.SimpleStatus == SimpleOrderStatus.Finished, "the order cancelled");
+        }
+
+        [Fact]
         public void OrderOffTheTickIsRejected()
         {
             var instrument = OpenWithPrices("ES Dec30");

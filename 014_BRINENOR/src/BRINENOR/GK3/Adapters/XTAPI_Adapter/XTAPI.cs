@@ -482,9 +482,9 @@ namespace BRINENOR.GK3.Adapters.XTAPI_Adapter
                         Side mySide = xtIsBuy != 0 ? Side.Buy : Side.Sell;
                         OrderType myOrderType;
                         uint myQty = (uint)values.xtQty;
-                        // The working quantity is all-or-nothing: the full quantity when any
-                        // amount is working, otherwise zero.
-                        uint myWorkQty = (uint)(values.xtWrk != 0 ? values.xtQty : 0);
+                        // The working quantity is the amount the gateway reports still working,
+                        // which is less than the full quantity once part of the order is filled.
+                        uint myWorkQty = (uint)values.xtWrk;
 
                         DateTime myOpenExpireTime = xtExpiry ?? default(DateTime);
                         TimeInForce myTimeInForce;
