@@ -128,6 +128,7 @@ namespace GK3.Tests
             Order found = null;
             WaitFor(() => (found = instrument.Orders.Values.FirstOrDefault(x => x.NativeOrderID == order.NativeOrderID && x != order)) != null, "the order found");
             Assert.Equal(1000u - order.FillQuantity, found.WorkingQuantity);
+            Assert.False(found.StopPrice.IsValid);
             Assert.True(found.Cancel());
             WaitFor(() => found.SimpleStatus == SimpleOrderStatus.Finished, "the order cancelled");
         }

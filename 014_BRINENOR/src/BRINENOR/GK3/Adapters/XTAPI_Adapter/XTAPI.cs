@@ -361,9 +361,10 @@ namespace BRINENOR.GK3.Adapters.XTAPI_Adapter
                 xtStopDbl = values.Pop();
                 xtOrdStatus = (TTOrdStatus?)values.Pop();
 
-                // A null price string yields an empty price rather than a parse.
+                // A null price string, or a null or empty stop string, yields an empty price rather
+                // than a parse.
                 limitPrice = xtPriceStr != null ? adapterInstrument.CreatePrice(xtPriceStr, xtPriceDbl) : Price.Empty;
-                stopPrice = xtStopStr != null ? adapterInstrument.CreatePrice(xtStopStr, xtStopDbl) : Price.Empty;
+                stopPrice = !string.IsNullOrEmpty(xtStopStr) ? adapterInstrument.CreatePrice(xtStopStr, xtStopDbl) : Price.Empty;
             }
         }
 
@@ -1083,9 +1084,9 @@ namespace BRINENOR.GK3.Adapters.XTAPI_Adapter
             uint newWorkingQuantity = (uint)wrkQty;
             Price price = adapterInstrument.CreatePrice(priceStr, priceDbl);
             Price oldPrice = adapterInstrument.CreatePrice(oldPriceStr, oldPriceDbl);
-            // An empty stop string means no stop price. The limit price strings are always parsed.
-            Price stop = stopStr.Length > 0 ? adapterInstrument.CreatePrice(stopStr, stopDbl) : Price.Empty;
-            Price oldStop = oldStopStr.Length > 0 ? adapterInstrument.CreatePrice(oldStopStr, oldStopDbl) : Price.Empty;
+            // A null or empty stop string means no stop price. The limit price strings are always parsed.
+            Price stop = !string.IsNullOrEmpty(stopStr) ? adapterInstrument.CreatePrice(stopStr, stopDbl) : Price.Empty;
+            Price oldStop = !string.IsNullOrEmpty(oldStopStr) ? adapterInstrument.CreatePrice(oldStopStr, oldStopDbl) : Price.Empty;
 
             if (newWorkingQuantity == oldQty && priceStr == oldPriceStr && stopStr == oldStopStr)
                 return;
