@@ -94,6 +94,15 @@ namespace GK3.Tests
             WaitFor(() => order.SimpleStatus == SimpleOrderStatus.Finished, "the order cancelled");
             Assert.Equal(OrderStatus.Cancelled, order.Status);
             Assert.False(order.Cancel());
+
+            // A stop order has no limit price: its change is taken all the same.
+            var stop = new Order(instrument, new Account("SIM"), Side.Buy, OrderType.Stop, 1, OrderSource.Manual, "test", Price.Empty, instrument.GetPrice(instrument.DirectAsk, 40), default(DateTime), TimeInForce.GTC, 0);
+            Assert.True(instrument.NewOrder(stop));
+            WaitFor(() => stop.SimpleStatus == SimpleOrderStatus.Working, "the stop order working");
+            Assert.True(stop.Replace(2, stop.StopPrice));
+            WaitFor(() => stop.BaseQuantity == 2, "the stop order changed");
+            Assert.True(stop.Cancel());
+            WaitFor(() => stop.SimpleStatus == SimpleOrderStatus.Finished, "the stop order cancelled");
         }
 
         [Fact]

@@ -1082,9 +1082,10 @@ namespace BRINENOR.GK3.Adapters.XTAPI_Adapter
             // The new working quantity is compared with the old total quantity, and price and stop
             // are compared by their string forms; when all three match, no update is raised.
             uint newWorkingQuantity = (uint)wrkQty;
-            Price price = adapterInstrument.CreatePrice(priceStr, priceDbl);
-            Price oldPrice = adapterInstrument.CreatePrice(oldPriceStr, oldPriceDbl);
-            // A null or empty stop string means no stop price. The limit price strings are always parsed.
+            // A null limit price string means no limit price, as for a market or stop order; a
+            // null or empty stop string means no stop price.
+            Price price = priceStr != null ? adapterInstrument.CreatePrice(priceStr, priceDbl) : Price.Empty;
+            Price oldPrice = oldPriceStr != null ? adapterInstrument.CreatePrice(oldPriceStr, oldPriceDbl) : Price.Empty;
             Price stop = !string.IsNullOrEmpty(stopStr) ? adapterInstrument.CreatePrice(stopStr, stopDbl) : Price.Empty;
             Price oldStop = !string.IsNullOrEmpty(oldStopStr) ? adapterInstrument.CreatePrice(oldStopStr, oldStopDbl) : Price.Empty;
 
