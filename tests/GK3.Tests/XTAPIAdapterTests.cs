@@ -138,6 +138,10 @@ namespace GK3.Tests
             WaitFor(() => (found = instrument.Orders.Values.FirstOrDefault(x => x.NativeOrderID == order.NativeOrderID && x != order)) != null, "the order found");
             Assert.Equal(1000u - order.FillQuantity, found.WorkingQuantity);
             Assert.False(found.StopPrice.IsValid);
+            // Topped up by what is filled, the order works its former quantity again.
+            Assert.True(found.Replace(1000 + order.FillQuantity, far));
+            WaitFor(() => found.BaseQuantity == 1000 + order.FillQuantity, "the order topped up");
+            Assert.Equal(1000u, found.WorkingQuantity);
             Assert.True(found.Cancel());
             WaitFor(() => found.SimpleStatus == SimpleOrderStatus.Finished, "the order cancelled");
         }

@@ -1079,8 +1079,9 @@ namespace BRINENOR.GK3.Adapters.XTAPI_Adapter
             string oldStopStr = previousValues.Pop();
             double oldStopDbl = previousValues.Pop();
 
-            // The new working quantity is compared with the old total quantity, and price and stop
-            // are compared by their string forms; when all three match, no update is raised.
+            // The new working quantity is compared with the order's working quantity so far, and
+            // price and stop are compared by their string forms; when all three match, no update
+            // is raised.
             uint newWorkingQuantity = (uint)wrkQty;
             // A null limit price string means no limit price, as for a market or stop order; a
             // null or empty stop string means no stop price.
@@ -1089,7 +1090,7 @@ namespace BRINENOR.GK3.Adapters.XTAPI_Adapter
             Price stop = !string.IsNullOrEmpty(stopStr) ? adapterInstrument.CreatePrice(stopStr, stopDbl) : Price.Empty;
             Price oldStop = !string.IsNullOrEmpty(oldStopStr) ? adapterInstrument.CreatePrice(oldStopStr, oldStopDbl) : Price.Empty;
 
-            if (newWorkingQuantity == oldQty && priceStr == oldPriceStr && stopStr == oldStopStr)
+            if (newWorkingQuantity == order.WorkingQuantity && priceStr == oldPriceStr && stopStr == oldStopStr)
                 return;
 
             order.DoUpdated(qty,
