@@ -522,14 +522,14 @@ namespace BRINENOR.SpreadBandit.@internal
                 {
                     throw new InvalidOperationException("Didn't unsubscribe from all events");
                 }
+                // The owner is cleared before the write lock is released, so handlers that start
+                // after this point see null and return at once.
+                this._owner = null;
             }
             finally
             {
                 this._subscriptionMutex.ExitWriteLock();
             }
-            // The owner is cleared after the write lock is released, so handlers that start after
-            // this point see null and return at once.
-            this._owner = null;
         }
 
         /// <summary>
