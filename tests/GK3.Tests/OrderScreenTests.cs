@@ -204,6 +204,10 @@ namespace GK3.Tests
                 orders.AddFilter("ChangeTime", today);
                 var needed = new DataGridViewCellContextMenuStripNeededEventArgs(grid.Columns.Cast<DataGridViewColumn>().Single(x => x.DataPropertyName == "ChangeTime").Index, -1);
                 book.GetType().GetMethod("dataGridView_CellContextMenuStripNeeded", BindingFlags.Instance | BindingFlags.NonPublic).Invoke(book, new object[] { grid, needed });
+                // its calendar drops down and closes up again
+                var picker = needed.ContextMenuStrip.Items.OfType<BRINENOR.GK3.Controls.Filtering.ToolStripDateTimeRange>().First().Control.Controls.OfType<DateTimePicker>().First();
+                foreach (string raise in new[] { "OnDropDown", "OnCloseUp" })
+                    typeof(DateTimePicker).GetMethod(raise, BindingFlags.Instance | BindingFlags.NonPublic).Invoke(picker, new object[] { EventArgs.Empty });
                 needed.ContextMenuStrip.Items.OfType<ToolStripMenuItem>().Single(x => x.Text == "Apply Filter Criteria").PerformClick();
                 Assert.Equal(today, orders.GetFilterCriteria("ChangeTime").First());
                 orders.RemoveFilter("ChangeTime");

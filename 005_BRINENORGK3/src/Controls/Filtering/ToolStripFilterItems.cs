@@ -114,17 +114,23 @@ namespace BRINENOR.GK3.Controls.Filtering
         {
             // Builds parameterless delegates to the static SuspendMenuMode and ResumeMenuMode
             // methods of the internal ModalMenuFilter type. The Lazy wrappers mean each method is
-            // looked up and compiled only on first use, not when the class loads.
+            // looked up and compiled only on first use, not when the class loads. Without the type
+            // each delegate does nothing.
             Func<string, Action> compile = methodName =>
-                    Expression.Lambda<Action>( Expression.Call( ModalMenuFilter.GetMethod( methodName, BindingFlags.Static | BindingFlags.Public | BindingFlags.NonPublic ) ) ).Compile();
+            {
+                Type filter = ModalMenuFilter;
+                return filter == null ? () => { } :
+                    Expression.Lambda<Action>( Expression.Call( filter.GetMethod( methodName, BindingFlags.Static | BindingFlags.Public | BindingFlags.NonPublic ) ) ).Compile();
+            };
             _suspendMenuMode = new Lazy<Action>( () => compile( "SuspendMenuMode" ) );
             _resumeMenuMode = new Lazy<Action>( () => compile( "ResumeMenuMode" ) );
         }
 
         /// <summary>
         /// Scans every type in the Windows Forms assembly by full name because ModalMenuFilter is a
-        /// nested internal type. If no type matches, this returns null and the first suspend or
-        /// resume call fails.
+        /// nested internal type. If no type matches, as in Mono's Windows Forms, whose calendar
+        /// drop-down needs no suspension, this returns null and the suspend and resume calls do
+        /// nothing.
         /// </summary>
         private static Type ModalMenuFilter
         {
