@@ -280,6 +280,10 @@ namespace GK3.Tests
                 Until(() => Row(grid, instruments.Item1) == null, "the future filtered out");
                 Assert.NotNull(Row(grid, instruments.Item2));
                 Assert.EndsWith(FilterColumn.Symbol.ToString(), grid.Columns.Cast<DataGridViewColumn>().Single(x => x.DataPropertyName == "Type").HeaderText);
+
+                // finalizing a filter item leaves its box alone, as on .NET
+                typeof(ToolStripItem).GetMethod("Dispose", BindingFlags.Instance | BindingFlags.NonPublic, null, new[] { typeof(bool) }, null).Invoke(choice, new object[] { false });
+                Assert.False(choice.ComboBox.IsDisposed);
             }
         }
 

@@ -16,6 +16,14 @@ namespace BRINENOR.GK3.Controls.Filtering
 
         public ToolStripFilterItem( Control c ) : base( c ) { }
 
+        protected override void Dispose( bool disposing )
+        {
+            // Mono's host disposes its control from the finalizer too, on the finalizer's thread,
+            // where that ends the process. As on .NET, the control is disposed only when disposing.
+            if ( disposing || Type.GetType( "Mono.Runtime" ) == null )
+                base.Dispose( disposing );
+        }
+
         public IFilterCriterion Criterion
         {
             get
@@ -299,6 +307,14 @@ namespace BRINENOR.GK3.Controls.Filtering
                 ComboBox.SelectionChangeCommitted += ( sender, e ) => OnSelectionChangeCommitted( e );
         }
 
+        protected override void Dispose( bool disposing )
+        {
+            // Mono's host disposes its control from the finalizer too, on the finalizer's thread,
+            // where that ends the process. As on .NET, the control is disposed only when disposing.
+            if ( disposing || Type.GetType( "Mono.Runtime" ) == null )
+                base.Dispose( disposing );
+        }
+
         protected override void OnSelectionChangeCommitted( EventArgs e )
         {
             base.OnSelectionChangeCommitted( e );
@@ -358,6 +374,14 @@ namespace BRINENOR.GK3.Controls.Filtering
     internal class ToolStripFilterTextBox : ToolStripTextBox, IFilterControl
     {
         private StringContainsFilterCriterion _criterion;
+
+        protected override void Dispose( bool disposing )
+        {
+            // Mono's host disposes its control from the finalizer too, on the finalizer's thread,
+            // where that ends the process. As on .NET, the control is disposed only when disposing.
+            if ( disposing || Type.GetType( "Mono.Runtime" ) == null )
+                base.Dispose( disposing );
+        }
 
         protected override void OnTextChanged( EventArgs e )
         {
