@@ -18,10 +18,18 @@ namespace BRINENOR.GK3.Controls.Filtering
 
         protected override void Dispose( bool disposing )
         {
-            // Mono's host disposes its control from the finalizer too, on the finalizer's thread,
-            // where that ends the process. As on .NET, the control is disposed only when disposing.
-            if ( disposing || Type.GetType( "Mono.Runtime" ) == null )
+            if ( HandsOnDispose( disposing ) )
                 base.Dispose( disposing );
+        }
+
+        /// <summary>
+        /// Mono's tool strip host disposes its control from the finalizer too, on the finalizer's
+        /// thread, where that ends the process. As on .NET, a filter item's control is disposed
+        /// only when disposing.
+        /// </summary>
+        internal static bool HandsOnDispose( bool disposing )
+        {
+            return disposing || Type.GetType( "Mono.Runtime" ) == null;
         }
 
         public IFilterCriterion Criterion
@@ -309,9 +317,7 @@ namespace BRINENOR.GK3.Controls.Filtering
 
         protected override void Dispose( bool disposing )
         {
-            // Mono's host disposes its control from the finalizer too, on the finalizer's thread,
-            // where that ends the process. As on .NET, the control is disposed only when disposing.
-            if ( disposing || Type.GetType( "Mono.Runtime" ) == null )
+            if ( ToolStripFilterItem.HandsOnDispose( disposing ) )
                 base.Dispose( disposing );
         }
 
@@ -377,9 +383,7 @@ namespace BRINENOR.GK3.Controls.Filtering
 
         protected override void Dispose( bool disposing )
         {
-            // Mono's host disposes its control from the finalizer too, on the finalizer's thread,
-            // where that ends the process. As on .NET, the control is disposed only when disposing.
-            if ( disposing || Type.GetType( "Mono.Runtime" ) == null )
+            if ( ToolStripFilterItem.HandsOnDispose( disposing ) )
                 base.Dispose( disposing );
         }
 
