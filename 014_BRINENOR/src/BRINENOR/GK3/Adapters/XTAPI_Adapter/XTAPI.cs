@@ -1073,7 +1073,8 @@ namespace BRINENOR.GK3.Adapters.XTAPI_Adapter
             string stopStr = values.Pop();
             double stopDbl = values.Pop();
 
-            uint oldQty = (uint)previousValues.Pop();
+            // The old quantity is read past; the working quantity is compared with the order's.
+            previousValues.Pop();
             string oldPriceStr = previousValues.Pop();
             double oldPriceDbl = previousValues.Pop();
             string oldStopStr = previousValues.Pop();
