@@ -46,13 +46,13 @@ namespace GK3.Tests
             _adapter.Dispose();
         }
 
-        /// <summary>A strategy in the window with one buy order whose theo rises with its volatility.</summary>
-        private FormulaStrategy NewStrategy(string name, double volatility)
+        /// <summary>A strategy in the window with one buy order whose theo rises with its volatility, or one sell order.</summary>
+        private FormulaStrategy NewStrategy(string name, double volatility, Side side = Side.Buy)
         {
             var strategy = Program.StrategyManager.Create<FormulaStrategy>();
             strategy.Instruments.Primary = _instrument;
             strategy.Name = name;
-            strategy.AddOrder(new FormulaOrder("Primary.Bid - 5 + Volatility * 10", "1", Side.Buy, OrderType.Limit,
+            strategy.AddOrder(new FormulaOrder(side == Side.Buy ? "Primary.Bid - 5 + Volatility * 10" : "Primary.Ask + 5", "1", side, OrderType.Limit,
                 new Account("A1"), 10, volatility, true, strategy.GKParser, true, true));
             _window.AddStrategy(strategy);
             return strategy;
@@ -153,11 +153,7 @@ namespace GK3.Tests
             foreach (var name in new[] { "K90", "K95", "K100", "K105", "K110" })
                 NewStrategy(name, 0.20);
             // a strategy that only sells has no point on the bid curve
-            var seller = Program.StrategyManager.Create<FormulaStrategy>();
-            seller.Instruments.Primary = _instrument;
-            seller.Name = "K115";
-            seller.AddOrder(new FormulaOrder("Primary.Ask + 5", "1", Side.Sell, OrderType.Limit, new Account("A1"), 10, 0.20, true, seller.GKParser, true, true));
-            _window.AddStrategy(seller);
+            NewStrategy("K115", 0.20, Side.Sell);
             var editor = OpenEditor();
             var grid = Field<DataGridView>(editor, "dgvStrategies");
             grid.ClearSelection();
@@ -169,6 +165,38 @@ namespace GK3.Tests
             // the chart keeps one point a row, in the rows' order
             var points = Field<Chart>(editor, "chrtVolatilityChart").Series.FindByName("Bid0").Points;
             Assert.Equal(new[] { "K90", "K95", "K100", "K105", "K110", "K115" }, points.Select(x => x.AxisLabel));
+            editor.Close();
+        }
+
+        [Fact]
+        public void GridEditorTakesAVolatilityOnEnterAndPassesOverRowsWithNoOrderInTheShownSeries()
+        {
+            NewStrategy("K95", 0.20);
+            NewStrategy("K100", 0.22);
+            NewStrategy("K105", 0.20, Side.Sell);
+            var editor = OpenEditor();
+            var box = Field<NumericUpDown>(editor, "nudVolEdit");
+            var column = Field<DataGridViewColumn>(editor, "volatilityPercentDataGridViewTextBoxColumn").Index;
+            Action<string, EventArgs> handle = (name, e) =>
+                editor.GetType().GetMethod(name, BindingFlags.NonPublic | BindingFlags.Instance).Invoke(editor, new object[] { editor, e });
+            Action<int> click = row => handle("dgvStrategies_CellMouseClick",
+                new DataGridViewCellMouseEventArgs(column, row, 0, 0, new MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0)));
+            Action enter = () => handle("nudVolEdit_KeyDown", new KeyEventArgs(Keys.Return));
+
+            // 21% typed into the first row is taken, and the editor moves down a row
+            click(0);
+            box.Value = 21;
+            enter();
+            Assert.Equal(0.21, editor.VolatilityOrders[0].Volatility.Value, 9);
+            Assert.True(box.Visible);
+            // the seller has no bid, so Enter on the row above it hides the editor, a click on it opens none,
+            // and a scroll while no cell is edited leaves it hidden
+            enter();
+            Assert.False(box.Visible);
+            click(2);
+            Assert.False(box.Visible);
+            handle("dgvStrategies_Scroll", new ScrollEventArgs(ScrollEventType.SmallIncrement, 1));
+            Assert.False(box.Visible);
             editor.Close();
         }
     }

@@ -41,7 +41,7 @@ namespace BRINENOR.GK3.Forms
         private Timer _ignoreUpdatesTimer;
         private VolatilityEditOrder _skewOrder;
         private LegendItem __hoveringLegendItem;
-        private int _currentRowIndex;
+        private int _currentRowIndex = -1;
         private int _currentColumnIndex;
         private bool _suppressDgvSelectionChanged;
         /// <summary>
@@ -1331,12 +1331,14 @@ namespace BRINENOR.GK3.Forms
 
             if (colIndex != volatilityPercentDataGridViewTextBoxColumn.Index || rowIndex == -1)
                 return;
-            
+            var row = dgvStrategies.Rows[rowIndex];
+            var volOrder = (VolatilityEditOrder)row.DataBoundItem;
+            // A row with no order at the shown index has no volatility to edit.
+            if (volOrder.Order == null)
+                return;
 
             _currentRowIndex = rowIndex;
             _currentColumnIndex = colIndex;
-            var row = dgvStrategies.Rows[rowIndex];
-            var volOrder = (VolatilityEditOrder)row.DataBoundItem;
             var cell = row.Cells[colIndex];
             
             var displayRect = dgvStrategies.GetCellDisplayRectangle(colIndex, rowIndex, true);
@@ -1344,7 +1346,7 @@ namespace BRINENOR.GK3.Forms
             var screenPoint = displayRect.Location + new Size(dgvStrategies.Location);
 
             // An empty rectangle means the cell is scrolled out of view, which hides the editor.
-            nudVolEdit.Visible = !screenPoint.IsEmpty;
+            nudVolEdit.Visible = !displayRect.IsEmpty;
 
             nudVolEdit.Location = screenPoint;
             nudVolEdit.BringToFront();
@@ -1367,15 +1369,17 @@ namespace BRINENOR.GK3.Forms
             var volOrder = (VolatilityEditOrder)cell.OwningRow.DataBoundItem;
             volOrder.VolatilityPercent = (double)nudVolEdit.Value;
             // evaluate theo
-            volOrder.Order.GKParser.Variables.Volatility.Value = (double)nudVolEdit.Value * 0.01;
             if (volOrder.Order == null || volOrder.Order.GKParser.Variables.InstrumentList == null || volOrder.Order.GKParser.Variables.InstrumentList.Primary == null || volOrder.PriceFunction == null)
                 return;
+            volOrder.Order.GKParser.Variables.Volatility.Value = (double)nudVolEdit.Value * 0.01;
             volOrder.TheoPrice = (double)volOrder.OriginalStrategy.Instruments.Primary.GetPrice(
                 PriceDecimal.Custom(volOrder.PriceFunction()), volOrder.Order.Side).Custom;
             UpdateChart();
             int row = cell.RowIndex + 1;
-            if (row >= dgvStrategies.RowCount)
+            // The editor stops at the last row, and at a row with no order at the shown index.
+            if (row >= dgvStrategies.RowCount || ((VolatilityEditOrder)dgvStrategies.Rows[row].DataBoundItem).Order == null)
             {
+                _currentRowIndex = -1;
                 nudVolEdit.Visible = false;
                 return;
             }
@@ -1383,10 +1387,11 @@ namespace BRINENOR.GK3.Forms
             cell = dgvStrategies.CurrentCell;
             volOrder = (VolatilityEditOrder)cell.OwningRow.DataBoundItem;
 
+            _currentRowIndex = row;
             var displayRect = dgvStrategies.GetCellDisplayRectangle(cell.ColumnIndex, row, true);
             var screenPoint = displayRect.Location + new Size(dgvStrategies.Location);
 
-            nudVolEdit.Visible = !screenPoint.IsEmpty;
+            nudVolEdit.Visible = !displayRect.IsEmpty;
 
             nudVolEdit.Location = screenPoint;
             nudVolEdit.BringToFront();
@@ -1404,11 +1409,12 @@ namespace BRINENOR.GK3.Forms
             if (nudVolEdit == null || volOrder == null)
                 return;
             volOrder.VolatilityPercent = (double)nudVolEdit.Value;
+            _currentRowIndex = -1;
             nudVolEdit.Visible = false;
-            volOrder.Order.GKParser.Variables.Volatility.Value = (double)nudVolEdit.Value * 0.01;
             // evaluate theo
             if (volOrder.Order == null || volOrder.Order.GKParser.Variables.InstrumentList == null || volOrder.Order.GKParser.Variables.InstrumentList.Primary == null || volOrder.PriceFunction == null)
                 return;
+            volOrder.Order.GKParser.Variables.Volatility.Value = (double)nudVolEdit.Value * 0.01;
             volOrder.TheoPrice = (double)volOrder.OriginalStrategy.Instruments.Primary.GetPrice(
                 PriceDecimal.Custom(volOrder.PriceFunction()), volOrder.Order.Side).Custom;
             UpdateChart();
@@ -1423,13 +1429,15 @@ namespace BRINENOR.GK3.Forms
 
         /// <summary>
         /// Keeps the overlay editor on its cell while the grid scrolls, and hides it when the cell
-        /// leaves view.
+        /// leaves view. With no cell being edited it stays hidden.
         /// </summary>
         private void dgvStrategies_Scroll(object sender, ScrollEventArgs e)
         {
+            if (_currentRowIndex == -1)
+                return;
             var displayRect = dgvStrategies.GetCellDisplayRectangle(_currentColumnIndex, _currentRowIndex, false);
             var screenPoint = displayRect.Location + new Size(dgvStrategies.Location);
-            nudVolEdit.Visible = !screenPoint.IsEmpty;
+            nudVolEdit.Visible = !displayRect.IsEmpty;
             nudVolEdit.Location = screenPoint;
         }
 
