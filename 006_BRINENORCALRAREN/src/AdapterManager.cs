@@ -314,17 +314,18 @@ namespace BRINENOR.CALRAREN
                     // adapter threads, so it is only touched under its lock.
                     lock (_instrumentsToSubscribe)
                     {
-                        // Start loading is raised only when no subscription batch is already in
-                        // progress.
-                        if (_currentAdaptersSubscribingToInstruments.Count == 0)
-                            OnInstrumentsStartLoading(EventArgs.Empty);
-
-                        if (adapter != null)
+                        // A batch is only started by a launched adapter with instruments to
+                        // subscribe, as only their subscriptions end it.
+                        if (adapter != null && wItem.Instruments.Length != 0)
                         {
+                            // Start loading is raised only when no subscription batch is already
+                            // in progress.
+                            if (_currentAdaptersSubscribingToInstruments.Count == 0)
+                                OnInstrumentsStartLoading(EventArgs.Empty);
+
                             // Instruments are tracked through weak references so an unloaded
                             // instrument does not hold the batch open.
-                            if (wItem.Instruments.Length != 0)
-                                _instrumentsToSubscribe.UnionWith(wItem.Instruments.Select(x => _weakRefs[x]));
+                            _instrumentsToSubscribe.UnionWith(wItem.Instruments.Select(x => _weakRefs[x]));
 
                             _currentAdaptersSubscribingToInstruments.Add(adapter);
                             adapter.InstrumentSubscribed += Adapter_InstrumentSubscribed;
@@ -688,66 +689,76 @@ namespace BRINENOR.CALRAREN
             // reflection-only mode.
             AppDomain.CurrentDomain.ReflectionOnlyAssemblyResolve += onResolveAssembly;
 
-            var query =
-                from customAttributeData in assembly.GetCustomAttributesData()
-                let adapterAttr = typeof(AdapterAttribute).AsReflectionOnly()
-                where customAttributeData.Constructor.DeclaringType == adapterAttr
-                select customAttributeData;
-
-            var adapterAttributeData = query.FirstOrDefault();
-
-            if (adapterAttributeData == null)
+            try
             {
-                logger.WarnFormat("Spotted non-adapter assembly {0} in the adapters directory", assemblyFile);
+                var query =
+                    from customAttributeData in assembly.GetCustomAttributesData()
+                    let adapterAttr = typeof(AdapterAttribute).AsReflectionOnly()
+                    where customAttributeData.Constructor.DeclaringType == adapterAttr
+                    select customAttributeData;
+
+                var adapterAttributeData = query.FirstOrDefault();
+
+                if (adapterAttributeData == null)
+                {
+                    logger.WarnFormat("Spotted non-adapter assembly {0} in the adapters directory", assemblyFile);
+                    return null;
+                }
+
+                // NOTE MakeAttribute doesn't always work when custom attributes refer to types defined in the target assembly.
+                // Unfortunate, but we shouldn't ever encounter a problem that bad. Hopefully.
+                var adapterAttribute = adapterAttributeData.MakeAttribute<AdapterAttribute>();
+
+                var name = adapterAttribute.Name;
+
+                var offlineConfigFields = new ConfigField[] { };
+                if (adapterAttribute.OfflineConfigType != null)
+                {
+                    // Reflectively acquire a list of all public fields and properties
+                    // which are tagged with a ConfigFieldAttribute
+                    var members =
+                        from memberInfo in adapterAttribute.OfflineConfigType.GetMembers(BindingFlags.Public | BindingFlags.Instance)
+                        where memberInfo.MemberType ==
+                              MemberTypes.Field ||
+                              (memberInfo.MemberType == MemberTypes.Property
+                                  && ((PropertyInfo)memberInfo).CanWrite)
+                        let configAttrs =
+                            (from customAttr in memberInfo.GetCustomAttributesData()
+                             where customAttr.Constructor.DeclaringType.ReflectionEquals(typeof(ConfigFieldAttribute))
+                             select customAttr.MakeAttribute<ConfigFieldAttribute>()).ToArray()
+                        orderby (configAttrs.Length != 0) ? configAttrs[0].Order : Int32.MaxValue, memberInfo.Name
+                        select new
+                        {
+                            memberInfo,
+                            configAttrs
+                        };
+
+                    var q = members.Select(a => new ConfigField(a.memberInfo, a.configAttrs.FirstOrDefault()));
+
+                    offlineConfigFields = q.ToArray();
+                }
+
+                return new AdapterInfo.Data
+                {
+                    AssemblyFile = assemblyFile,
+                    AssemblyName = dll,
+                    Name = name,
+                    OfflineConfigFields = offlineConfigFields,
+                    ShortInstrumentDescriptionFormat = adapterAttribute.ShortInstrumentDescriptionFormat,
+                    LongInstrumentDescriptionFormat = adapterAttribute.LongInstrumentDescriptionFormat,
+                    Service = adapterAttribute.Service
+                };
+            }
+            catch (Exception x)
+            {
+                // One unreadable adapter assembly is skipped; the others are still discovered.
+                logger.Error("Problem encountered reading adapter information from " + assemblyFile, x);
                 return null;
             }
-
-            // NOTE MakeAttribute doesn't always work when custom attributes refer to types defined in the target assembly.
-            // Unfortunate, but we shouldn't ever encounter a problem that bad. Hopefully.
-            var adapterAttribute = adapterAttributeData.MakeAttribute<AdapterAttribute>();
-
-            var name = adapterAttribute.Name;
-
-            var offlineConfigFields = new ConfigField[] { };
-            if (adapterAttribute.OfflineConfigType != null)
+            finally
             {
-                // Reflectively acquire a list of all public fields and properties
-                // which are tagged with a ConfigFieldAttribute
-                var members =
-                    from memberInfo in adapterAttribute.OfflineConfigType.GetMembers(BindingFlags.Public | BindingFlags.Instance)
-                    where memberInfo.MemberType ==
-                          MemberTypes.Field ||
-                          (memberInfo.MemberType == MemberTypes.Property
-                              && ((PropertyInfo)memberInfo).CanWrite)
-                    let configAttrs =
-                        (from customAttr in memberInfo.GetCustomAttributesData()
-                         where customAttr.Constructor.DeclaringType.ReflectionEquals(typeof(ConfigFieldAttribute))
-                         select customAttr.MakeAttribute<ConfigFieldAttribute>()).ToArray()
-                    orderby (configAttrs.Length != 0) ? configAttrs[0].Order : Int32.MaxValue, memberInfo.Name
-                    select new
-                    {
-                        memberInfo,
-                        configAttrs
-                    };
-
-                var q = members.Select(a => new ConfigField(a.memberInfo, a.configAttrs.FirstOrDefault()));
-
-                offlineConfigFields = q.ToArray();
+                AppDomain.CurrentDomain.ReflectionOnlyAssemblyResolve -= onResolveAssembly;
             }
-
-            // Not in a finally, so an exception above leaves this handler registered.
-            AppDomain.CurrentDomain.ReflectionOnlyAssemblyResolve -= onResolveAssembly;
-
-            return new AdapterInfo.Data
-            {
-                AssemblyFile = assemblyFile,
-                AssemblyName = dll,
-                Name = name,
-                OfflineConfigFields = offlineConfigFields,
-                ShortInstrumentDescriptionFormat = adapterAttribute.ShortInstrumentDescriptionFormat,
-                LongInstrumentDescriptionFormat = adapterAttribute.LongInstrumentDescriptionFormat,
-                Service = adapterAttribute.Service
-            };
         }
 
         private class LaunchAdapterImplContext
@@ -793,7 +804,13 @@ namespace BRINENOR.CALRAREN
                     try
                     {
                         if (!LaunchAdapter())
+                        {
+                            // An adapter that did not connect gets no runtime, so nothing else
+                            // would dispose it.
+                            if (Adapter != null)
+                                Adapter.Dispose();
                             return;
+                        }
 
                         Runtime = new AdapterInfo.AdapterRuntime(Info, Adapter, System.Windows.Threading.Dispatcher.CurrentDispatcher);
                     }

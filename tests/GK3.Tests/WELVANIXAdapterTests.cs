@@ -51,11 +51,19 @@ namespace GK3.Tests
         {
             var launched = new ManualResetEvent(false);
             Core.AdapterManager.LaunchAttemptComplete += (sender, e) => launched.Set();
+            var starts = 0;
+            Core.AdapterManager.InstrumentsStartLoading += (sender, e) => starts++;
             var item = _adapter.ToWorkspace();
             item.Launched = true;
-            Core.AdapterManager.FromWorkspace(new[] { item });
+            // a later entry, whose default account tells that the first one is done with
+            var next = Core.AdapterManager.Adapters["XTAPI"].ToWorkspace();
+            next.DefaultAccount = new Account("NEXT");
+            Core.AdapterManager.FromWorkspace(new[] { item, next });
             Assert.True(launched.WaitOne(20000), "the launch did not end");
             Assert.Null(_adapter.Runtime);
+            Assert.True(SpinWait.SpinUntil(() => Core.AdapterManager.Adapters["XTAPI"].DefaultAccount == next.DefaultAccount, 10000), "the next entry");
+            // an entry that did not launch starts no loading of instruments, which nothing would end
+            Assert.Equal(0, starts);
             Assert.Contains("AdapterException: License ID formatted incorrectly", _log.Contents);
             Assert.Equal("SIMFIRM", _adapter.OfflineConfigFields.Single(x => x.Name == "Firm").Value);
 
