@@ -491,9 +491,9 @@ namespace BRINENOR.GK3.Forms
                         MessageBox.Show(this, "Could not load workspace: " + msg);
                         return;
                     }
-                    // The revision data comes back as a string, and it is turned into bytes with
-                    // the system's default ANSI code page before it reaches the serializer.
-                    Stream stream = new MemoryStream(Encoding.Default.GetBytes(revisionData));
+                    // The revision data comes back as a string read as UTF-8, and it is turned back
+                    // into the UTF-8 bytes that the serializer wrote.
+                    Stream stream = new MemoryStream(Encoding.UTF8.GetBytes(revisionData));
                     DataContractSerializer serializer = CreateDataContractSerializer;
                     try
                     {
